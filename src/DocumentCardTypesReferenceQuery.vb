@@ -1,0 +1,39 @@
+Imports SBRSE
+
+Friend Class DocumentCardTypesReferenceQuery
+    Inherits GeneralReferenceQuery
+
+    Public Sub New(ByVal Reference As TelreLor.WebAccess.API.Reference)
+        MyBase.New(Reference)
+    End Sub
+
+    ''' <summary>
+    ''' Card types that the settings mark invisible each yield a [name]!="x" condition. These
+    ''' are joined with | and appended to any existing expression with &amp;. With no hidden
+    ''' types the expression is unchanged. Without EDocTypes settings the query returns no
+    ''' records.
+    ''' </summary>
+    Protected Overrides Function PrepareExecution() As Boolean
+        Dim result As Boolean = MyBase.PrepareExecution()
+        If result Then
+            If Extension.AvailableObjectsSettings.EDocTypes IsNot Nothing Then
+                Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                Dim orConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocTypes.Values _
+                    .Where(Function(CardType) Not CardType.IsVisible) _
+                    .Select(Function(CardType) String.Format("[{0}]!=""{1}""", Constants.DocumentCardTypesReference.REQ_NAME, CardType.Name))
+                If orConditions.Count > 0 Then
+                    If String.IsNullOrEmpty(Me.FExpression) Then
+                        Me.FExpression = "(" & String.Join("|", orConditions.ToArray()) & ")"
+                    Else
+                        Me.FExpression &= " & (" & String.Join("|", orConditions.ToArray()) & ")"
+                    End If
+                Else
+                    result = True
+                End If
+            Else
+                result = False
+            End If
+            Return result
+        End If
+    End Function
+End Class
