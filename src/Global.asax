@@ -1,0 +1,1 @@
+<%@ Application Inherits="TelreLor.WebAccess.Global_asax" %>

@@ -1,0 +1,2 @@
+Namespace SBRSE
+End Namespace
