@@ -17,11 +17,11 @@ Friend Class DocumentKindsReferenceQuery
         Dim result As Boolean = MyBase.PrepareExecution()
         If result Then
             If Extension.AvailableObjectsSettings.EDocKinds IsNot Nothing Then
-                Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
                 Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocKinds.Values _
                     .Where(Function(Kind) Not Kind.IsVisible) _
                     .Select(Function(Kind) New With {Kind, .Code = Kind.Name.PadLeft(reqCount, " "c)}) _
-                    .Select(Function(e) String.Format("[{0}]!=""{1}""", Constants.ReferenceRequisites.REQ_CODE, e.Code))
+                    .Select(Function(e) String.Format("[{0}]!=""{1}""", SBRSE.Constants.ReferenceRequisites.REQ_CODE, e.Code))
                 If andConditions.Count > 0 Then
                     If String.IsNullOrEmpty(Me.FExpression) Then
                         Me.FExpression = "(" & String.Join("&", andConditions.ToArray()) & ")"

@@ -198,7 +198,7 @@ Public Class Extension
                With AvailableObjectsSettings
                    If Not .References Is Nothing Then
                        If .References.Contains(ReferenceName) Then
-                           If .References(ReferenceName).AccessMode <= ReferencesSettings.ReferenceAccessMode.Deny Then
+                           If .References(ReferenceName).AccessMode <= ItemAccessMode.None Then
                                Return False
                            End If
                        End If
@@ -234,11 +234,11 @@ Public Class Extension
                With AvailableObjectsSettings
                    If Not .References Is Nothing Then
                        If .References.Contains(ReferenceName) Then
-                           If .References(ReferenceName).AccessMode <= ReferencesSettings.ReferenceAccessMode.ReadOnly Then
+                           If .References(ReferenceName).AccessMode <= ItemAccessMode.ReadOnly Then
                                CheckBkResult = False
                            End If
                        Else
-                           If .References.RemainsAccessMode > ReferencesSettings.ReferenceAccessMode.ReadOnly Then
+                           If .References.RemainsAccessMode > ItemAccessMode.ReadOnly Then
                                CheckBkResult = True
                            End If
                        End If

@@ -98,9 +98,9 @@ Friend Class GeneralReferenceQuery
         Me.FQueryOptions = Options
         If (Options And ReferenceQueryOption.OnlyActiveRecords) = ReferenceQueryOption.OnlyActiveRecords Then
             If String.IsNullOrEmpty(Me.FExpression) Then
-                Me.FExpression &= String.Format("[{0}]=""{1}""", Constants.MainSectionRequisites.REQ_STATE, Constants.MainSectionRequisites.REQ_STATE_ACTIVE)
+                Me.FExpression &= String.Format("[{0}]=""{1}""", SBRSE.Constants.MainSectionRequisites.REQ_STATE, SBRSE.Constants.MainSectionRequisites.REQ_STATE_ACTIVE)
             Else
-                Me.FExpression &= String.Format(" & [{0}]=""{1}""", Constants.MainSectionRequisites.REQ_STATE, Constants.MainSectionRequisites.REQ_STATE_ACTIVE)
+                Me.FExpression &= String.Format(" & [{0}]=""{1}""", SBRSE.Constants.MainSectionRequisites.REQ_STATE, SBRSE.Constants.MainSectionRequisites.REQ_STATE_ACTIVE)
             End If
         End If
         Return Me

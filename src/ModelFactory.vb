@@ -423,7 +423,7 @@ Public Class ModelFactory
     ''' <returns>Модель папки</returns>
     Private Function GetFolderContentModelFromCacheOrCreateNew(ByVal FolderID As Integer, ByVal FolderModifyDate As DateTime, ByVal FolderLevel As Integer, ByVal RequisitesForLoad As IEnumerable(Of String), ByVal GetDataObject As Func(Of API.BaseDataObject)) As Models.FolderContentItemViewModel
         Dim FolderModel As Models.FolderContentItemViewModel = Nothing
-        Dim CacheHitCount = WebServer.CacheHitCounter
+        Dim CacheHitCount = WebServer.LastUsedAndFavoriteHitCounter
         ' When NestingLevel is 0, FFolderModelCache may be Nothing, and AndAlso keeps it from
         ' being read. A hit requires the cached Modified to equal the folder date exactly.
         If WebServer.CacheSettings.UserScope.NestingLevel <> 0 AndAlso FFolderModelCache.TryGetValue(FolderID, FolderModel) Then

@@ -19,11 +19,11 @@ Friend Class StandardRoutesReferenceQuery
         If result Then
             If Not FQueryOptions.HasFlag(ReferenceQueryOption.ShowAllStandartRoute) Then
                 If Extension.AvailableObjectsSettings.StandardRoutes IsNot Nothing Then
-                    Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                    Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
                     Dim orConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.StandardRoutes.Values _
                         .Where(Function(Route) Not Route.IsVisible) _
                         .Select(Function(Route) New With {Route, .Code = Route.Name.PadLeft(reqCount, " "c)}) _
-                        .Select(Function(e) String.Format("[{0}]!=""{1}""", Constants.ReferenceRequisites.REQ_CODE, e.Code))
+                        .Select(Function(e) String.Format("[{0}]!=""{1}""", SBRSE.Constants.ReferenceRequisites.REQ_CODE, e.Code))
                     If orConditions.Count > 0 Then
                         If String.IsNullOrEmpty(Me.FExpression) Then
                             Me.FExpression = "(" & String.Join("&", orConditions.ToArray()) & ")"
@@ -41,9 +41,9 @@ Friend Class StandardRoutesReferenceQuery
             ' routes whose scheme-correct requisite equals YES_VALUE.
             If result Then
                 If String.IsNullOrEmpty(Me.FExpression) Then
-                    Me.FExpression = String.Format("[{0}]=""{1}""", Constants.StandardRoutesReference.REQ_IS_SCHEME_CORRECT, Constants.Miscellaneous.YES_VALUE)
+                    Me.FExpression = String.Format("[{0}]=""{1}""", SBRSE.Constants.StandardRoutesReference.REQ_IS_SCHEME_CORRECT, SBRSE.Constants.Miscellaneous.YES_VALUE)
                 Else
-                    Me.FExpression &= String.Format("&[{0}]=""{1}""", Constants.StandardRoutesReference.REQ_IS_SCHEME_CORRECT, Constants.Miscellaneous.YES_VALUE)
+                    Me.FExpression &= String.Format("&[{0}]=""{1}""", SBRSE.Constants.StandardRoutesReference.REQ_IS_SCHEME_CORRECT, SBRSE.Constants.Miscellaneous.YES_VALUE)
                 End If
             End If
             Return result

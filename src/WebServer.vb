@@ -527,7 +527,7 @@ Public Class WebServer
     Private Shared Sub LoadViewSettings(Server As HttpServerUtility)
         ' For any language other than CONTERRA or JALTAVEX, ColumnSettings is left
         ' uninitialized.
-        View.init(Server.MapPath("~/App_Data/ImageByExt.xml"))
+        Settings.View.init(Server.MapPath("~/App_Data/ImageByExt.xml"))
         Select Case Application.Language
             Case ApplicationLanguage.CONTERRA
                 ColumnSettings.Init(Server.MapPath("~/App_Data/ListViewSettings.Conterra.xml"))
@@ -603,7 +603,7 @@ Public Class WebServer
             ' directly in ~/users stay. A failure, including a missing folder, is logged and
             ' start continues.
             Dim dirs As String() = Directory.GetDirectories(HttpContext.Current.Server.MapPath("~/users"))
-            For Each DIR In dirs
+            For Each DIR As String In dirs
                 Directory.Delete(DIR, True)
             Next
         Catch ex As Exception

@@ -224,7 +224,7 @@ Public MustInherit Class BaseBundle
         resultContent.AppendLine("/* ")
         resultContent.AppendLine("An error occurred during minification, see errors below - returning concatenated content unminified.")
 
-        For Each err In minifier.ErrorList
+        For Each err As Object In minifier.ErrorList
             resultContent.AppendLine(err.ToString())
         Next
 
@@ -264,7 +264,7 @@ Public MustInherit Class BaseBundle
     End Function
 
     Protected MustOverride Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String
-    Protected MustOverride Function GetMinifiedContent(ByVal Minifier As Ajax.Utilities.Minifier, ByVal FileContent As String, ByVal Settings As Ajax.Utilities.CodeSettings) As String
+    Protected MustOverride Function GetMinifiedContent(ByVal Minifier As Microsoft.Ajax.Utilities.Minifier, ByVal FileContent As String, ByVal Settings As Microsoft.Ajax.Utilities.CodeSettings) As String
 
 End Class
 
@@ -303,7 +303,7 @@ Public Class CSSBundle
         Return resultContent.ToString()
     End Function
 
-    Protected Overloads Overrides Function GetMinifiedContent(Minifier As Ajax.Utilities.Minifier, FileContent As String, Settings As Ajax.Utilities.CodeSettings) As String
+    Protected Overloads Overrides Function GetMinifiedContent(Minifier As Microsoft.Ajax.Utilities.Minifier, FileContent As String, Settings As Microsoft.Ajax.Utilities.CodeSettings) As String
         ' Style sheets get no source map, so the shared settings must not pass one into
         ' MinifyStyleSheet.
         Settings.SymbolsMap = Nothing
@@ -338,7 +338,7 @@ Public Class JavaScriptBundle
             vbCrLf & ";///#SOURCE 1 1 " & MapPath(FileName)
     End Function
 
-    Protected Overloads Overrides Function GetMinifiedContent(Minifier As Ajax.Utilities.Minifier, FileContent As String, Settings As Ajax.Utilities.CodeSettings) As String
+    Protected Overloads Overrides Function GetMinifiedContent(Minifier As Microsoft.Ajax.Utilities.Minifier, FileContent As String, Settings As Microsoft.Ajax.Utilities.CodeSettings) As String
         Return Minifier.MinifyJavaScript(FileContent, Settings)
     End Function
 

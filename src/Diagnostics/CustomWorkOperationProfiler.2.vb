@@ -7,17 +7,7 @@ Namespace Diagnostics
     ''' Turns task and job web-service calls into custom-work profiling operations and writes their
     ''' parameters into the current trace entry.
     ''' </summary>
-    Public Class CustomWorkOperationProfiler
-        Inherits BaseOperationProfiler(Of CustomWorkOperationProfiler)
-
-        Protected Sub New(TraceEntry As RequestTraceEntry, Request As HttpRequest)
-            MyBase.New(TraceEntry, Request)
-        End Sub
-
-        Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
-            FTraceEntry.LastOperationParams(ProfilingOperationParam.problDocKindPassport) = "ctCustomWork"
-            MyBase.SetCommonOperationParams(Obj)
-        End Sub
+    Partial Public Class CustomWorkOperationProfiler
 
         Public Overridable Overloads Function SetOperation(Operation As ProfilingOperation, Obj As BaseDataObject, VersionNumber As String) As RequestTraceEntry
             MyBase.SetOperation(Operation, Obj)
@@ -29,7 +19,7 @@ Namespace Diagnostics
             Return FTraceEntry
         End Function
 
-        Public Shared Sub SetWebServiceOperation(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
+        Private Shared Sub SetCustomWorkServiceOperation(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
             Dim url = TraceEntry.RequestUrl.ToLower
             ' Matching is by substring on the lowercased URL, so comparisons ignore case. The
             ' first matching branch wins, and a prefix such as "/save" also matches longer method
@@ -38,11 +28,11 @@ Namespace Diagnostics
                url.Contains("/customwork.asmx/getversiondata") Then
 
                 TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskOpenVersion)
-                SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/customwork.asmx/importversion") Then
                 TraceEntry.NewOperation(ProfilingOperation.poOpenCustomWorkVersionSources)
-                SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/customwork.asmx/validate") AndAlso RequestParams.ContainsKey("operationName") Then
                 ' For "closeedit", no new operation is started, so the entry keeps its earlier
@@ -52,35 +42,35 @@ Namespace Diagnostics
                     Case "closeedit" : Return
                     Case "import"
                         TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskSaveVersion)
-                        SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                        SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
                     Case "editcard"
                         TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskShowCard)
-                        SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                        SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
                     Case "route"
                         TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskRoute)
-                        SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                        SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
                     Case "perform"
                         TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskMakePerform)
-                        SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                        SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
                     Case Else
                         TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskOperation)
-                        SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                        SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
                         TraceEntry.LastOperationParams(ProfilingOperationParam.problOperationParam45) = CType(RequestParams("operationName"), String)
                 End Select
 
             ElseIf url.Contains("/customwork.asmx/save") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskSaveCard)
-                SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
 
             ElseIf (url.Contains("/edocument.asmx/addsignature") OrElse
                     url.Contains("/document.asmx/addsignature")) Then
 
                 TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskSignVersion)
-                SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/customwork.asmx/changeversionstate") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskChangeVersionState)
-                SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+                SetCustomWorkServiceOperationParams(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/factories.asmx/createpreconfiguredcustomwork") AndAlso RequestParams.ContainsKey("tagName") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebCustTaskCreate)
@@ -102,7 +92,7 @@ Namespace Diagnostics
         ''' <summary>
         ''' Each missing key leaves the "" that NewOperation put in that position.
         ''' </summary>
-        Private Shared Sub SetCommonWebServiceOperationParams(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
+        Private Shared Sub SetCustomWorkServiceOperationParams(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
             TraceEntry.LastOperationParams(ProfilingOperationParam.problDocKindPassport) = "ctCustomWork"
             If RequestParams.ContainsKey("CustomWorkID") Then
                 TraceEntry.LastOperationParams(ProfilingOperationParam.problDocOID) = CType(RequestParams("CustomWorkID"), String)

@@ -2,7 +2,7 @@ Imports TelreLor.WebAccess.API
 
 Namespace Diagnostics
 
-  Public Class CustomWorkOperationProfiler : Inherits BaseOperationProfiler(Of CustomWorkOperationProfiler)
+  Partial Public Class CustomWorkOperationProfiler : Inherits BaseOperationProfiler(Of CustomWorkOperationProfiler)
 
 
     Protected Sub New(TraceEntry As RequestTraceEntry, Request As Web.HttpRequest)
@@ -53,6 +53,8 @@ Namespace Diagnostics
              RequestUrl.Contains("/job.asmx/getworktreehtml") Then
         TraceEntry.NewOperation(ProfilingOperation.poWebTaskTreeBuild)
         SetCommonWebServiceOperationParams(TraceEntry, Request, RequestParams)
+      Else
+        SetCustomWorkServiceOperation(TraceEntry, Request, RequestParams)
       End If
     End Sub
 

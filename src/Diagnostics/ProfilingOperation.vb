@@ -68,5 +68,27 @@ Public Enum ProfilingOperation
 
   poWebWorkStart
 
+  poWebCustTaskOpenVersion
+
+  poOpenCustomWorkVersionSources
+
+  poWebCustTaskSaveVersion
+
+  poWebCustTaskShowCard
+
+  poWebCustTaskRoute
+
+  poWebCustTaskMakePerform
+
+  poWebCustTaskOperation
+
+  poWebCustTaskSaveCard
+
+  poWebCustTaskSignVersion
+
+  poWebCustTaskChangeVersionState
+
+  poWebCustTaskCreate
+
 End Enum
 End Namespace

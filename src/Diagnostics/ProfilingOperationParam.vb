@@ -78,5 +78,12 @@ Public Enum ProfilingOperationParam
   ppRouteCode
 
   ppEDocVersionNumber
+
+  ' Names of the log columns for slots above: the object's kind, its ID, the version and the
+  ' operation.
+  problDocKindPassport = ppObjectType
+  problDocOID = ppObjectID
+  problOperationParam25 = ppEDocVersionNumber
+  problOperationParam45 = ppOperationType
 End Enum
 End Namespace

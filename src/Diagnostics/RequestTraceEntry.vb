@@ -21,10 +21,10 @@ Namespace Diagnostics
 
         Public Function NewOperation(Operation As ProfilingOperation) As List(Of String)
             Me.LastOperation = Operation
-            ' The list gets one "" per ProfilingOperationParam name. Indexed writes therefore stay
-            ' in range, and unset slots log as empty fields.
+            ' The list gets one "" per ProfilingOperationParam value (names sharing a value share a
+            ' slot). Indexed writes therefore stay in range, and unset slots log as empty fields.
             LastOperationParams = New List(Of String)
-            For Each ParamName In System.Enum.GetNames(GetType(ProfilingOperationParam))
+            For Each ParamName In System.Enum.GetValues(GetType(ProfilingOperationParam)).Cast(Of Integer).Distinct()
                 LastOperationParams.Add("")
             Next ParamName
             Return LastOperationParams

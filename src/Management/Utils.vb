@@ -552,7 +552,7 @@ Public Class Utils
     Private Shared Function GetObjectRequisite(ByVal Obj As BaseDataObject, ByVal ReqName As String, ByVal DefaultValue As String) As String
         Dim Result As String
         Try
-            Dim Req As Requisite = Obj.Requisites(ReqName)
+            Dim Req As API.Requisite = Obj.Requisites(ReqName)
             If Req.IsNull Then
                 Return ""
             End If
@@ -844,7 +844,7 @@ Public Class Utils
         Dim Count As Integer = 0
         Try
             Links = CType(WebSession.Context.Session("LinksIDBuffer"), List(Of API.Link))
-            Dim Record As ReferenceRecord = WebSession.Context.References.Reference(ReferenceName).GetRecordByID(RecordID, Nothing, DataObjectQueryFlags.None)
+            Dim Record As API.ReferenceRecord = WebSession.Context.References.Reference(ReferenceName).GetRecordByID(RecordID, Nothing, DataObjectQueryFlags.None)
             Count = BindLinksToRefRecord(Record, Links)
         Catch ex As Exception
             Log.LogException(ex)
@@ -852,7 +852,7 @@ Public Class Utils
         Return Count
     End Function
 
-    Public Shared Function BindLinksToRefRecord(ByVal Record As ReferenceRecord, ByVal Links As IEnumerable(Of API.Link)) As Integer
+    Public Shared Function BindLinksToRefRecord(ByVal Record As API.ReferenceRecord, ByVal Links As IEnumerable(Of API.Link)) As Integer
         Dim Count As Integer = 0
         If Record IsNot Nothing AndAlso Links IsNot Nothing Then
             For Each Link As API.Link In Links
@@ -868,7 +868,7 @@ Public Class Utils
         Dim Links As List(Of API.Link)
         Dim Count As Integer = 0
         Links = Nothing
-        Dim Record As ReferenceRecord = WebSession.Context.References.Reference(ReferenceName).GetRecordByID(RecordID, Nothing, DataObjectQueryFlags.None)
+        Dim Record As API.ReferenceRecord = WebSession.Context.References.Reference(ReferenceName).GetRecordByID(RecordID, Nothing, DataObjectQueryFlags.None)
         If Record IsNot Nothing Then
             If LinkModels.Count() = 1 AndAlso LinkModels.ElementAtOrDefault(0).Kind = "ALL" Then
                 Links = New List(Of API.Link)
@@ -911,7 +911,7 @@ Public Class Utils
                 Case ObjectType.Folder
                     Result = Ctx.Folders.GetFolderByID(Link.ID)
                 Case ObjectType.Reference
-                    Dim Ref As Reference = Ctx.References.GetReferenceByName(Link.ReferenceName)
+                    Dim Ref As API.Reference = Ctx.References.GetReferenceByName(Link.ReferenceName)
                     If Ref IsNot Nothing Then
                         Result = Ref.GetRecordByID(Link.ID, Nothing, DataObjectQueryFlags.None)
                     Else
@@ -1339,13 +1339,13 @@ Public Class Utils
             End If
             FileName = Path.Combine(TempDir, FileName)
             Body.ExportToFile(EDocument.ExportMode.View, FileName, False, EDocument.ExportedSignaturesType.None)
-            Using Zip As ZipFile = ZipFile.Read(FileName)
+            Using Zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(FileName)
                 ExtractZipEntries(Zip, ExtractPath)
             End Using
         Else
             Dim Buffer As Byte() = Nothing
             Dim Size As Integer = Body.ExportToBuffer(EDocument.ExportMode.View, FileName, Buffer, False)
-            Using Zip As ZipFile = ZipFile.Read(New MemoryStream(Buffer, 0, Size))
+            Using Zip As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(New MemoryStream(Buffer, 0, Size))
                 ExtractZipEntries(Zip, ExtractPath)
             End Using
         End If
@@ -1359,7 +1359,7 @@ Public Class Utils
         Return Nothing
     End Function
 
-    Private Shared Sub ExtractZipEntries(ByVal Zip As ZipFile, ByVal ExtractPath As String)
+    Private Shared Sub ExtractZipEntries(ByVal Zip As Ionic.Zip.ZipFile, ByVal ExtractPath As String)
         Dim BasePath As String = Path.GetFullPath(ExtractPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
         For Each Entry As ZipEntry In Zip
             Dim TargetPath As String = Path.GetFullPath(Path.Combine(BasePath, Entry.FileName))
@@ -1406,7 +1406,7 @@ Public Class Utils
     End Function
 
     Public Shared Function CheckOrgIsHidden(ByVal Name As String, Optional ByVal ThrowError As Boolean = True) As Boolean
-        If Name = UserGroupsReference.REFERENCE_NAME AndAlso WebSession.Context.References.Reference(Name).RequisiteRightMode(UserGroupsReference.REQ_PARENT_GROUP, RequisiteDescription.RequisiteSectionNumber.Main) = Requisite.RequisiteRightMode.Hidden Then
+        If Name = UserGroupsReference.REFERENCE_NAME AndAlso WebSession.Context.References.Reference(Name).RequisiteRightMode(UserGroupsReference.REQ_PARENT_GROUP, RequisiteDescription.RequisiteSectionNumber.Main) = API.Requisite.RequisiteRightMode.Hidden Then
             If ThrowError Then
                 Throw New NotSupportedException(WebSession.L("USER_GROUPS_CANNT_BE_SHOWN_ERROR"))
             End If
@@ -1428,7 +1428,7 @@ Public Class Utils
         For Each TooltipReq As TooltipRequisite In TooltipRequisites
             Dim Info As New AdditionalInformation.RequisiteInfo
             Dim Props As TooltipSettingsWrapper = TooltipReq.Properties
-            If TooltipReq.Requisite.Rights <> Requisite.RequisiteRightMode.Hidden Then
+            If TooltipReq.Requisite.Rights <> API.Requisite.RequisiteRightMode.Hidden Then
                 If TooltipReq.Requisite.Type <> RequisiteDescription.RequisiteType.Reference OrElse WebSession.Context.References.Reference(TooltipReq.Requisite.Description.ReferenceName).CanView Then
                     If String.IsNullOrEmpty(Props.InfoID) AndAlso Not Props.IsImage Then
                         Dim Caption As String = ""
@@ -1516,7 +1516,7 @@ Public Class Utils
         Return Nothing
     End Function
 
-    Private Shared Function GetImageHref(ByVal Requisite As Requisite, ByVal RefCode As String, ByVal RecID As Integer) As String
+    Private Shared Function GetImageHref(ByVal Requisite As API.Requisite, ByVal RefCode As String, ByVal RecID As Integer) As String
         Dim Bytes As Byte()
         Dim Output As FileStream
         Dim FileName, Result As String

@@ -115,7 +115,7 @@ Namespace Models
         Public Value As Object
         Public DisplayValue As String
 
-        Public Sub New(Req As Requisite)
+        Public Sub New(Req As API.Requisite)
             Name = Req.Name
             Type = Req.Type
             IsNull = Req.IsNull

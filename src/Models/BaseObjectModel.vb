@@ -46,7 +46,7 @@ Namespace Models
         ''' comes from the caller.
         ''' </summary>
         Sub New(ByVal Row As DataRow, Type As ObjectType)
-            Me.FID = Row(Constants.MainSectionRequisites.REQ_ID)
+            Me.FID = Row(SBRSE.Constants.MainSectionRequisites.REQ_ID)
             Me.IsNew = False
             Me.FType = Type
         End Sub

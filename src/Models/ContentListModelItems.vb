@@ -152,7 +152,7 @@ Namespace Models
     Public Class FolderContentItemViewModel
         Inherits BaseContentItemViewModel
 
-        Public FolderType As SpecFolderType
+        Public FolderType As Folder.SpecFolderType
         Public ContentType As String
         Public HasSubFolders As Boolean
         Public IsNeedShowUnreadJobCount As Boolean
@@ -195,11 +195,11 @@ Namespace Models
             Me.Name = Row(FolderRequisites.REQ_NAME)
             ' Inbox and outbox folders owned by another user are shown as the localized label plus
             ' the owner's full name. The current user's own folders keep their stored name.
-            If Me.FolderType = SpecFolderType.Inbox Then
+            If Me.FolderType = Folder.SpecFolderType.Inbox Then
                 If Me.Author <> WebSession.Context.CurrentUser.ID Then
                     Me.Name = WebSession.Context.L("INBOX") & " " & Me.AuthorFullName
                 End If
-            ElseIf Me.FolderType = SpecFolderType.Outbox Then
+            ElseIf Me.FolderType = Folder.SpecFolderType.Outbox Then
                 If Me.Author <> WebSession.Context.CurrentUser.ID Then
                     Me.Name = WebSession.Context.L("OUTBOX") & " " & Me.AuthorFullName
                 End If
@@ -293,7 +293,7 @@ Namespace Models
         Public Sub New(ByVal BaseObject As BaseDataObject, ByVal RequisitesForLoad As IEnumerable(Of String))
             MyBase.New(BaseObject, RequisitesForLoad)
 
-            Dim RecordObj As ReferenceRecord = DirectCast(BaseObject, ReferenceRecord)
+            Dim RecordObj As API.ReferenceRecord = DirectCast(BaseObject, API.ReferenceRecord)
             Me.ParentReference = New ReferenceModel(RecordObj.ParentReference)
         End Sub
 
@@ -304,7 +304,7 @@ Namespace Models
         Public Sub New(ByVal Row As DataRow, ByVal RequisitesForLoad As IEnumerable(Of String))
             MyBase.New(Row, RequisitesForLoad, WebSession.Context.References.GetReferenceByID(Row(MainSectionRequisites.REQ_VID)))
 
-            Dim ReferenceObject As Reference = WebSession.Context.References.GetReferenceByID(Row(MainSectionRequisites.REQ_VID))
+            Dim ReferenceObject As API.Reference = WebSession.Context.References.GetReferenceByID(Row(MainSectionRequisites.REQ_VID))
 
             If Row.IsNull(ReferenceRequisites.REQ_NAME) Then
                 Me.Name = ""
@@ -468,7 +468,7 @@ Namespace Models
         Public Name As String
         Public CaptionEd As String
 
-        Public Sub New(ByVal Reference As Reference)
+        Public Sub New(ByVal Reference As API.Reference)
             Me.Name = Reference.Name
             Me.CaptionEd = Reference.CaptionEd
         End Sub

@@ -61,14 +61,14 @@ Public Class EDocumentVersionViewModel
         Me.Editor = HTMLEncode(Ver.Editor.Name)
         Dim canEditVersion As Boolean
         Dim isEDocLock, CanEditDBLock, isSigned, isSeansLock As Boolean
-        isSigned = Ver.IsSigned()
+        isSigned = Ver.IsSigned
         ' This is false only when another user holds the version's database lock and the current
         ' user lacks full object access.
         CanEditDBLock = Not (Ver.DatabaseLock.IsLocked AndAlso Not WebSession.Context.HasObjectFullAccess AndAlso Not Ver.DatabaseLock.IsLockedByMe)
         isSeansLock = Ver.Lock.IsLocked
         ' This is a format template, and its placeholder is not filled in this class.
         Me.OpenForEdit_OnClick = "EditVersion(this,'{4}');"
-        isEDocLock = EDoc.DatabaseLock.IsLocked()
+        isEDocLock = EDoc.DatabaseLock.IsLocked
         ' Opening for edit is blocked by any database lock on the version, including one the user
         ' holds.
         canEditVersion = EDoc.CanChange AndAlso Not isEDocLock AndAlso Not isSigned AndAlso Not Ver.DatabaseLock.IsLocked AndAlso Not isSeansLock
@@ -80,7 +80,7 @@ Public Class EDocumentVersionViewModel
         canEditVersion = EDoc.CanChange AndAlso CanEditDBLock AndAlso Not isSigned AndAlso Not isSeansLock AndAlso Not isEDocLock
         Me.ReturnDoc_CanClick_Reason = GetCanClickReason(canEditVersion, EDoc.CanChange, CanEditDBLock, isEDocLock, isSigned, isSeansLock, EDoc, Ver)
         Me.ReturnDoc_CanClick = canEditVersion
-        Me.IsLocked = Ver.DatabaseLock.IsLocked()
+        Me.IsLocked = Ver.DatabaseLock.IsLocked
         ' IIf evaluates both resource lookups. The text offers the opposite of the current lock
         ' state.
         Me.LockUnlock_Text = IIf(Ver.DatabaseLock.IsLocked, Localization.GetResourceString("UNLOCK_EDOCUMENT_VERSION"), Localization.GetResourceString("LOCK_EDOCUMENT_VERSION"))
@@ -104,7 +104,7 @@ Public Class EDocumentVersionViewModel
         Dim Title = IIf(Utils.IsMobile(), extension.ToUpper(), EVer.Editor.Name)
 
         Return String.Format("<img class=""VerIcon"" src=""{0}"" alt=""{1}"" {2} />",
-                View.ImgByExtension(extension.ToLower()),
+                Settings.View.ImgByExtension(extension.ToLower()),
                 Title, IIf(Utils.IsMobile(), "class=""ico""", ""))
 
     End Function

@@ -51,7 +51,7 @@ Namespace Models
             Me.ID = Obj.ID
             ' Reference records keep the reference name so that GetObject can find the record
             ' again.
-            If Obj.Type = ObjectType.ReferenceRecord Then Me.ReferenceName = DirectCast(Obj, ReferenceRecord).ParentReference.Name
+            If Obj.Type = ObjectType.ReferenceRecord Then Me.ReferenceName = DirectCast(Obj, API.ReferenceRecord).ParentReference.Name
             Me.Description = Obj.Name
         End Sub
 

@@ -48,7 +48,7 @@ Namespace Models
         ''' "", and surrounding spaces are trimmed, so "  R1 " gives "R1".
         ''' </summary>
         Private Function GetLeadTaskStandardRouteCode(ByVal Job As Job) As String
-            Dim code As String = Job.Requisites(Constants.CustomWorkRequisites.REQ_STANDARD_ROUTE).ReferenceRecordCode
+            Dim code As String = Job.Requisites(SBRSE.Constants.CustomWorkRequisites.REQ_STANDARD_ROUTE).ReferenceRecordCode
             Return If(code, "").Trim()
         End Function
 

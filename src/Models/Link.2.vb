@@ -8,15 +8,8 @@ Namespace Models
     ''' REF links.
     ''' </summary>
     <Serializable()>
-    Public Class Link
+    Partial Public Class Link
         Implements IEquatable(Of Link)
-        Public ID As Integer
-        Public Kind As String
-        Public CompCode As String
-
-        Public Sub New()
-
-        End Sub
 
         ''' <summary>
         ''' Maps object types to string codes. Any type without a case here throws

@@ -3,7 +3,7 @@ Imports System.Web.Script.Serialization
 Imports System.Web
 
 Namespace Models
-Public Class Link
+Partial Public Class Link
 
     ''' <summary>
     ''' Идентификатор обьекта
@@ -26,12 +26,6 @@ Public Class Link
 
     Sub New()
 
-    End Sub
-
-    Sub New(ByVal ID As Integer, ByVal Kind As String, ByVal CompCode As String)
-        Me.ID = ID
-        Me.CompCode = CompCode
-        Me.Kind = Kind
     End Sub
 
 End Class

@@ -13,7 +13,7 @@ Namespace Models
         ''' ReferenceCode holds the parent reference's Name and ReferenceCaption its CaptionEd. The
         ''' record's own Name is stored separately.
         ''' </summary>
-        Sub New(Record As ReferenceRecord)
+        Sub New(Record As API.ReferenceRecord)
             MyBase.New(DirectCast(Record, BaseDataObject))
             With Record
                 ReferenceCode = .ParentReference.Name

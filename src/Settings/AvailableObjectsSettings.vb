@@ -162,7 +162,7 @@ Public Class AvailableObjectsSettings
         If List Is Nothing Then Return
         If List.FReferences IsNot Nothing AndAlso List.FReferences.Values.Count > 0 Then
             For Each Item As AvailableReference In DirectCast(List.FReferences.Values, IEnumerable(Of AvailableReference))
-                Dim FindItem As AvailableReference = FReferences.Item(Item.Name)
+                Dim FindItem As AvailableReference = FReferences(Item.Name)
                 If FindItem IsNot Nothing Then
                     ' An unset incoming HandleEvents never changes the existing one.
                     If Item.IsHandleEventsSet Then
@@ -187,7 +187,7 @@ Public Class AvailableObjectsSettings
         FReferences.RemainsAccessMode = CType(Math.Max(CType(FReferences.RemainsAccessMode, Integer), CType(List.FReferences.RemainsAccessMode, Integer)), ItemAccessMode)
         If List.FEDocTypes IsNot Nothing AndAlso List.FEDocTypes.Values.Count > 0 Then
             For Each Item As AvailableEDocType In DirectCast(List.FEDocTypes.Values, IEnumerable(Of AvailableEDocType))
-                Dim FindItem As AvailableEDocType = FEDocTypes.Item(Item.Name)
+                Dim FindItem As AvailableEDocType = FEDocTypes(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
                     FEDocTypes.Add(Item)
@@ -196,7 +196,7 @@ Public Class AvailableObjectsSettings
         End If
         If List.FEDocKinds IsNot Nothing AndAlso List.FEDocKinds.Values.Count > 0 Then
             For Each Item As AvailableObject In DirectCast(List.FEDocKinds.Values, IEnumerable(Of AvailableObject))
-                Dim FindItem As SettingsItem = FEDocKinds.Item(Item.Name)
+                Dim FindItem As SettingsItem = FEDocKinds(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
                     FEDocKinds.Add(Item)
@@ -205,7 +205,7 @@ Public Class AvailableObjectsSettings
         End If
         If List.FStandardRoutes IsNot Nothing AndAlso List.FStandardRoutes.Values.Count > 0 Then
             For Each Item As AvailableObject In DirectCast(List.FStandardRoutes.Values, IEnumerable(Of AvailableObject))
-                Dim FindItem As SettingsItem = FStandardRoutes.Item(Item.Name)
+                Dim FindItem As SettingsItem = FStandardRoutes(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
                     FStandardRoutes.Add(Item)
@@ -214,7 +214,7 @@ Public Class AvailableObjectsSettings
         End If
         If List.FWizards IsNot Nothing AndAlso List.FWizards.Values.Count > 0 Then
             For Each Item As AvailableObject In DirectCast(List.FWizards.Values, IEnumerable(Of AvailableObject))
-                Dim FindItem As SettingsItem = FWizards.Item(Item.Name)
+                Dim FindItem As SettingsItem = FWizards(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
                     FWizards.Add(Item)
@@ -223,7 +223,7 @@ Public Class AvailableObjectsSettings
         End If
         If List.FReports IsNot Nothing AndAlso List.FReports.Values.Count > 0 Then
             For Each Item As AvailableReport In DirectCast(List.FReports.Values, IEnumerable(Of AvailableReport))
-                Dim FindItem As SettingsItem = FReports.Item(Item.Name)
+                Dim FindItem As SettingsItem = FReports(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
                     FReports.Add(Item)

@@ -246,7 +246,7 @@ Namespace Settings
             End Select
 
             ' The current extension's name earns the +1 tie-breaker in Match.
-            Key.ExtensionName = Extension.Current.Name
+            Key.ExtensionName = WebAccess.Extension.Current.Name
             Return Key
 
         End Function
@@ -404,7 +404,7 @@ Namespace Settings
 
             If String.IsNullOrEmpty(FCustomWorkCardClass) Then Return Nothing
             ' Lookup is case-insensitive and does not throw. An unknown type name yields Nothing.
-            Return Type.GetType(FCustomWorkCardClass, False, True)
+            Return System.Type.GetType(FCustomWorkCardClass, False, True)
 
         End Function
 

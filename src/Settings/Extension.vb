@@ -553,7 +553,7 @@ Namespace Settings
             Return FCommonCardsSettings.Get(Key)
         End Function
 
-        Public Function GetLocalizationString(Key As String, Optional Culture As Globalization.CultureInfo = Nothing) As String
+        Public Function GetLocalizationString(Key As String, Optional Culture As System.Globalization.CultureInfo = Nothing) As String
             Return FLocalization.GetLocalizationString(Name, Key, Culture)
         End Function
     End Class

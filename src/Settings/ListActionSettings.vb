@@ -129,7 +129,7 @@ Namespace Settings
         Private Sub RenderJS()
             ' The bundle defines the global variable listActionsSettings holding the dictionary
             ' keyed by action name.
-            Dim Str = String.Format("var listActionsSettings = {0};", ToJSON(Serialize))
+            Dim Str = String.Format("var listActionsSettings = {0};", Utils.ToJSON(Serialize))
             Bundle.BaseBundle.CreateInstanse(Bundle.BundleType.JavaScript).AddString(Str).ForceRelease.Render(FJSFile)
             ' Set only after Render returns, so a failed render is attempted again on the next
             ' read.

@@ -37,7 +37,7 @@ Namespace Settings
             ' Nothing. A name without assembly qualification resolves only in the calling assembly
             ' or mscorlib.
             If String.IsNullOrEmpty(FCustomBusinessLogicClass) Then Return Nothing
-            Return Type.GetType(FCustomBusinessLogicClass, False, True)
+            Return System.Type.GetType(FCustomBusinessLogicClass, False, True)
         End Function
 
         Friend Sub New(ByVal Node As XElement)

@@ -1,2 +1,0 @@
-Namespace SBRSE
-End Namespace
