@@ -8,7 +8,12 @@ Public Class Global_asax
     Inherits HttpApplication
 
     Sub Application_Start(sender As Object, e As EventArgs)
-        WebServer.Start(Server)
+        Try
+            WebServer.Start(Server)
+        Catch ex As Exception
+            Log.LogException(ex)
+            Throw
+        End Try
     End Sub
 
     Sub Application_End(sender As Object, e As EventArgs)

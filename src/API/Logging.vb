@@ -39,7 +39,9 @@ Namespace API
             End SyncLock
         End Function
 
+        ''' <summary>A file target; its folder is created when missing.</summary>
         Public Shared Function CreateTarget(FileName As String, FormatterID As Integer) As Integer
+            Directory.CreateDirectory(Path.GetDirectoryName(FileName))
             SyncLock FLock
                 FTargets.Add(New KeyValuePair(Of String, Integer)(FileName, FormatterID))
                 Return FTargets.Count - 1
