@@ -39,11 +39,13 @@ Namespace API
             End SyncLock
         End Function
 
-        ''' <summary>A file target; its folder is created when missing.</summary>
+        ''' <summary>A file target; its folder is created when missing, and the same file and format make one target.</summary>
         Public Shared Function CreateTarget(FileName As String, FormatterID As Integer) As Integer
             Directory.CreateDirectory(Path.GetDirectoryName(FileName))
             SyncLock FLock
-                FTargets.Add(New KeyValuePair(Of String, Integer)(FileName, FormatterID))
+                Dim Target As New KeyValuePair(Of String, Integer)(FileName, FormatterID)
+                If FTargets.Contains(Target) Then Return FTargets.IndexOf(Target)
+                FTargets.Add(Target)
                 Return FTargets.Count - 1
             End SyncLock
         End Function
