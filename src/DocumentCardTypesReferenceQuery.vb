@@ -9,7 +9,7 @@ Friend Class DocumentCardTypesReferenceQuery
 
     ''' <summary>
     ''' Card types that the settings mark invisible each yield a [name]!="x" condition. These
-    ''' are joined with | and appended to any existing expression with &amp;. With no hidden
+    ''' are joined with &amp; and appended to any existing expression with &amp;. With no hidden
     ''' types the expression is unchanged. Without EDocTypes settings the query returns no
     ''' records.
     ''' </summary>
@@ -23,9 +23,9 @@ Friend Class DocumentCardTypesReferenceQuery
                     .Select(Function(CardType) String.Format("[{0}]!=""{1}""", SBRSE.Constants.DocumentCardTypesReference.REQ_NAME, CardType.Name))
                 If orConditions.Count > 0 Then
                     If String.IsNullOrEmpty(Me.FExpression) Then
-                        Me.FExpression = "(" & String.Join("|", orConditions.ToArray()) & ")"
+                        Me.FExpression = "(" & String.Join("&", orConditions.ToArray()) & ")"
                     Else
-                        Me.FExpression &= " & (" & String.Join("|", orConditions.ToArray()) & ")"
+                        Me.FExpression &= " & (" & String.Join("&", orConditions.ToArray()) & ")"
                     End If
                 Else
                     result = True
