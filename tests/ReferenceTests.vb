@@ -128,6 +128,12 @@ Public Class ReferenceTests
                 Assert.Throws(Of NotSupportedException)(Function() Utils.CheckOrgIsHidden("UserGroups"))
                 Assert.False(Utils.CheckOrgIsHidden("Departments"))
             End Sub, Cookies:=TestUser.SessionCookie("admin"))
+        ' A user without a photo gets no image.
+        Site.Run(
+            Sub()
+                TestUser.SignIn("jdoe", "secret")
+                Assert.Equal("", Utils.GetCurrentUserImage())
+            End Sub, Cookies:=TestUser.SessionCookie("jdoe"))
     End Sub
 
     <Fact>
