@@ -100,7 +100,7 @@ Namespace SBRSE.Server
         Public Caption As String
         Public CaptionEd As String
         Public IsShared As Boolean
-        ''' <summary>The names of users who may not view it; "*" for everybody but administrators.</summary>
+        ''' <summary>The logins of the users who may not view it; "*" for everybody.</summary>
         Public Restricted As New List(Of String)
         Public ReadOnlyFor As New List(Of String)
         Public Requisites As New List(Of RequisiteData)
