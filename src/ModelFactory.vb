@@ -405,7 +405,7 @@ Public Class ModelFactory
     ''' <returns>Имя файла кэша моделей в папках</returns>
     Private Function GetUserScopeFileName(ByVal UserID As Integer) As String
         ' HttpContext.Current is Nothing outside a request, so this must run inside one.
-        Dim UserDir As String = HttpContext.Current.Request.MapPath("~\users\")
+        Dim UserDir As String = HttpContext.Current.Request.MapPath("~/users/")
         Dim DirName As String = Path.Combine(UserDir, "UsersScopes")
         If Not Directory.Exists(DirName) Then
             Directory.CreateDirectory(DirName)
@@ -432,18 +432,18 @@ Public Class ModelFactory
                 Return FolderModel
             End If
         End If
-        ' A stale entry gives up its Contents to the rebuilt model, so GetFolderContents can
-        ' apply incremental changes instead of reloading everything.
+        ' A stale entry gives up its Contents and Slice to the rebuilt model, so GetFolderContents
+        ' can apply incremental changes instead of reloading everything.
         Dim NewFolderModel As Models.FolderContentItemViewModel = New Models.FolderContentItemViewModel(GetDataObject.Invoke, RequisitesForLoad)
         If FolderModel IsNot Nothing Then
             NewFolderModel.Contents = FolderModel.Contents
+            NewFolderModel.Slice = FolderModel.Slice
         End If
         FolderModel = NewFolderModel
         ' FolderLevel Integer.MaxValue never passes this check, so models requested outside
-        ' the folder tree are not added. TryAdd never replaces an entry already stored under
-        ' this ID.
+        ' the folder tree are not added. A stale entry stored under this ID is replaced.
         If FFolderModelCache IsNot Nothing AndAlso FolderLevel <= WebServer.CacheSettings.UserScope.NestingLevel Then
-            FFolderModelCache.TryAdd(FolderModel.ID, FolderModel)
+            FFolderModelCache(FolderModel.ID) = FolderModel
         End If
         Return FolderModel
     End Function
