@@ -19,13 +19,14 @@ Public Class FolderTests
             Sub()
                 Dim Ctx = TestUser.SignIn("admin", "admin")
                 ' Level 2 lies below the user scope's nesting level: no cache.
-                Dim Items = WebSession.ModelFactory.GetFolderContents(Ctx.Folders.GetFolderByID(1301), 2, {"Name", "Author", "Name"}, False).
+                Dim Items = WebSession.ModelFactory.GetFolderContents(Ctx.Folders.GetFolderByID(1301), 2, {"Name", "Author"}, False).
                     ToDictionary(Function(M) M.ID)
-                Assert.Equal({802, 1011, 1302, 1311, 3002, 3102}, Items.Keys.OrderBy(Function(K) K))
+                Assert.Equal({803, 1011, 1302, 1311, 3002, 3102}, Items.Keys.OrderBy(Function(K) K))
                 Assert.IsType(Of Models.JobContentItemViewModel)(Items(3002))
                 Assert.IsType(Of Models.TaskContentItemViewModel)(Items(3102))
-                Dim Rec = DirectCast(Items(802), Models.ReferenceRecordContentItemViewModel)
-                Assert.Equal({"Accounting", "Departments"}, {Rec.Name, Rec.ParentReference.Name})
+                ' Records are coloured by the style rules of their reference's view.
+                Dim Rec = DirectCast(Items(803), Models.ReferenceRecordContentItemViewModel)
+                Assert.Equal({"Archive office", "Departments", "#808080"}, {Rec.Name, Rec.ParentReference.Name, Rec.Styles.Color})
                 Dim Doc = DirectCast(Items(1311), Models.EDocumentContentItemViewModel)
                 Assert.Equal({"Sample memo", "Administrator", "Memo"}, {Doc.Name, Doc.Requisites("Author").DisplayValue, Doc.KindName})
                 Dim Sub1 = DirectCast(Items(1302), Models.FolderContentItemViewModel)
@@ -89,6 +90,7 @@ Public Class FolderTests
                 Dim Query = Tasks.ContentQuery(API.ObjectType.Task).Where("[Subject]=""Review the memo"" | ([Subject]!=""x"" & [Subject]=""check the contract prices"")", False)
                 Assert.Equal("3102,3103", String.Join(",", Factory.GetContent(Query, {"Subject"}).Select(Function(M) M.ID)))
                 Assert.Empty(Factory.GetContent(Tasks.ContentQuery(API.ObjectType.Job), {"Subject"}))
+                Assert.Throws(Of FormatException)(Function() Factory.GetContent(Tasks.ContentQuery(API.ObjectType.Task).Where("[Subject]=memo", False), {"Subject"}).ToList())
             End Sub, Cookies:=Admin)
     End Sub
 
