@@ -124,6 +124,12 @@ Public Class TestRequest
         Return FHeaders.Where(Function(H) GetKnownRequestHeaderIndex(H.Key) < 0).Select(Function(H) {H.Key, H.Value}).ToArray()
     End Function
 
+    ''' <summary>The path and the query as a real request gives them (Mono's puts a second slash before the path info).</summary>
+    Public Overrides Function GetRawUrl() As String
+        Dim Query = GetQueryString()
+        Return GetUriPath() & If(String.IsNullOrEmpty(Query), "", "?" & Query)
+    End Function
+
     Public Overrides Function GetRemoteAddress() As String
         Return "127.0.0.1"
     End Function

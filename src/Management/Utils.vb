@@ -960,6 +960,10 @@ Public Class Utils
             End If
         Catch ex As Exception
             Log.LogException(ex)
+        Finally
+            If TargetJob IsNot Nothing AndAlso Not IsLockedByThis Then
+                TargetJob.GlobalLock.TryUnlock()
+            End If
         End Try
         Return Count
     End Function
