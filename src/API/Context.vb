@@ -273,8 +273,16 @@ Namespace API
             End Get
         End Property
 
-        ''' <summary>Who holds the global lock of the object (for a version, its ID is the version's number within the document's ID).</summary>
+        ''' <summary>Who holds the global lock of the object, or of the document version with this ID.</summary>
         Public Function GetGlobalLockInfo(ID As Integer, Type As LockObjectType) As LockInfo
+            If Type = LockObjectType.EDocumentVersion Then
+                Dim Version As VersionData
+                SyncLock Store
+                    Version = Store.Objects.SelectMany(Function(O) O.Versions).FirstOrDefault(Function(V) V.ID = ID)
+                End SyncLock
+                If Version Is Nothing Then Throw New Exceptions.NotFoundException("Version not found: " & ID)
+                Return New LockInfo(New ObjectLock(Me, Function() Version.GlobalLock, Sub(L) Version.GlobalLock = L))
+            End If
             Dim Data = Store.FindAny(ID)
             If Data Is Nothing Then Throw New Exceptions.NotFoundException("Object not found: " & ID)
             Return New LockInfo(New ObjectLock(Me, Function() Data.GlobalLock, Sub(L) Data.GlobalLock = L))

@@ -241,10 +241,10 @@ Namespace API
             End Get
         End Property
 
-        ''' <summary>The version's number; versions are known by it within their document.</summary>
+        ''' <summary>The version's own ID, unique among all versions (Context.GetGlobalLockInfo finds it by that).</summary>
         Public ReadOnly Property ID As Integer
             Get
-                Return FData.Number
+                Return FData.ID
             End Get
         End Property
 
@@ -358,11 +358,15 @@ Namespace API
             Return NativeExportTarget.File
         End Function
 
-        ''' <summary>Writes the version's file; in Edit mode the version is locked for this context first.</summary>
+        ''' <summary>
+        ''' Writes the version's file, over an earlier one even if that was left read-only; in Edit
+        ''' mode the version is locked for this context first.
+        ''' </summary>
         Public Function ExportToFile(Mode As EDocument.ExportMode, FileName As String, Locked As Boolean,
                                      Signatures As EDocument.ExportedSignaturesType) As Boolean
             EDocument.OnExport(True, FVersion, FileName, Mode)
             If Mode = EDocument.ExportMode.Edit AndAlso Not FVersion.GlobalLock.TryLock() Then Return False
+            If File.Exists(FileName) Then File.SetAttributes(FileName, File.GetAttributes(FileName) And Not FileAttributes.ReadOnly)
             File.WriteAllBytes(FileName, FVersion.Contents)
             EDocument.OnExport(False, FVersion, FileName, Mode)
             Return True

@@ -169,6 +169,8 @@ Namespace SBRSE.Server
     End Class
 
     Public Class VersionData
+        ''' <summary>The version's own ID, unique among all versions.</summary>
+        Public ID As Integer
         Public Number As Integer
         Public Note As String = ""
         ''' <summary>1 draft, 2 actual, 3 obsolete.</summary>
