@@ -140,10 +140,14 @@ Namespace API
             End Get
         End Property
 
-        ''' <summary>The lock of the document taken out of the database for editing.</summary>
+        ''' <summary>The lock of the document taken out of the database for editing; taking or leaving it changes the document.</summary>
         Public ReadOnly Property DatabaseLock As ILock
             Get
-                Return New ObjectLock(OwnerContext, Function() FData.DatabaseLock, Sub(L) FData.DatabaseLock = L)
+                Return New ObjectLock(OwnerContext, Function() FData.DatabaseLock,
+                                      Sub(L)
+                                          FData.DatabaseLock = L
+                                          Touch()
+                                      End Sub)
             End Get
         End Property
 
@@ -320,9 +324,14 @@ Namespace API
             End Get
         End Property
 
+        ''' <summary>The lock of the version in the database; taking or leaving it changes the document.</summary>
         Public ReadOnly Property DatabaseLock As ILock
             Get
-                Return New ObjectLock(FDocument.OwnerContext, Function() FData.DatabaseLock, Sub(L) FData.DatabaseLock = L)
+                Return New ObjectLock(FDocument.OwnerContext, Function() FData.DatabaseLock,
+                                      Sub(L)
+                                          FData.DatabaseLock = L
+                                          FDocument.Touch()
+                                      End Sub)
             End Get
         End Property
 
