@@ -55,7 +55,7 @@ Public Class DocumentTests
         Site.Run(
             Sub()
                 TestUser.SignIn("admin", "admin")
-                Utils.CopyLinks({New Models.Link(2114, "EDOC", "")})
+                Utils.CopyLinks({New Models.Link(2117, "EDOC", "")})
                 Assert.Equal(1, Utils.PasteLinksToDoc(2110))
             End Sub, Cookies:=Admin)
         ' jdoe may only read: the list rebuilt for him lacks the hidden version, and then serves him.
@@ -96,7 +96,7 @@ Public Class DocumentTests
                 Assert.Equal(Before + 1, Hits())
                 Assert.Equal({True, False}, {Lock.IsLocked, Lock.IsLockedByMe})
                 Assert.Equal("JDoe", Lock.LockedByUser)
-                Assert.Equal(1, Utils.DeleteLinksFromDoc(2110, {New Models.Link(2114, "EDOC", "")}))
+                Assert.Equal(1, Utils.DeleteLinksFromDoc(2110, {New Models.Link(2117, "EDOC", "")}))
             End Sub, Cookies:=Admin)
         Site.Run(
             Sub()
