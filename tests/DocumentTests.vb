@@ -263,9 +263,13 @@ Public Class DocumentTests
                     Assert.True(Body.ExportToFile(API.EDocument.ExportMode.Edit, FileName, False, API.EDocument.ExportedSignaturesType.None))
                     Assert.False(File.GetAttributes(FileName).HasFlag(FileAttributes.ReadOnly))
                     Assert.Equal("Trial text", File.ReadAllText(FileName))
+                    ' A file that Office does not open is left as it is.
+                    Assert.True(Body.ExportToFile(API.EDocument.ExportMode.View, FileName & ".txt", False, API.EDocument.ExportedSignaturesType.None))
+                    Assert.False(File.GetAttributes(FileName & ".txt").HasFlag(FileAttributes.ReadOnly))
                 Finally
                     Assert.True(Version(2110, 1).GlobalLock.TryUnlock())
                     File.Delete(FileName)
+                    File.Delete(FileName & ".txt")
                 End Try
             End Sub, Cookies:=Admin)
     End Sub

@@ -13,8 +13,8 @@ Namespace MsOfficeIntegrationLibrary
             "ppt", "pptx", "pptm", "pps", "ppsx", "pot", "potx", "vsd", "vsdx"}
 
         ''' <summary>
-        ''' An Office file of the version opens the way it was exported: read-only for viewing,
-        ''' writable for editing. Serves both the Before and the After event.
+        ''' An Office file opens the way it was exported: read-only for viewing, writable for
+        ''' editing. Serves both the Before and the After event.
         ''' </summary>
         Public Sub DocumentExportHandler(Sender As Object, Args As API.EDocumentEventArgs)
             ApplyMode(Args)
@@ -25,10 +25,9 @@ Namespace MsOfficeIntegrationLibrary
             ApplyMode(Args)
         End Sub
 
-        ''' <summary>Sets the read-only attribute of an existing Office file from the mode.</summary>
+        ''' <summary>Sets the read-only attribute of an existing Office file (known by its name) from the mode.</summary>
         Private Shared Sub ApplyMode(Args As API.EDocumentEventArgs)
-            Dim Editor = Args.Version.Editor
-            If Editor Is Nothing OrElse Not FOfficeExtensions.Contains(Editor.Extension) OrElse Not File.Exists(Args.FileName) Then Return
+            If Not FOfficeExtensions.Contains(Path.GetExtension(Args.FileName).TrimStart("."c)) OrElse Not File.Exists(Args.FileName) Then Return
             Dim Attributes = File.GetAttributes(Args.FileName)
             If Args.Mode = API.EDocument.ExportMode.View Then
                 File.SetAttributes(Args.FileName, Attributes Or FileAttributes.ReadOnly)
