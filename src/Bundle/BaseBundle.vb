@@ -333,9 +333,10 @@ Public Class JavaScriptBundle
     Protected Overrides Function PrepareFileContent(ByVal FileName As String, ByVal FileContent As String) As String
         ' Directives are stripped because, after concatenation, a leading "use strict" would apply
         ' to every later file. The semicolon closes a last statement left open, so the next file
-        ' starts a new statement.
-        Return FileContent.Replace("""use strict"";", "").Replace("'use strict';", "") & _
-            vbCrLf & ";///#SOURCE 1 1 " & MapPath(FileName)
+        ' starts a new statement. The source marker goes before the file's text, so the source
+        ' map credits that text to this file.
+        Return "///#SOURCE 1 1 " & MapPath(FileName) & vbCrLf & _
+            FileContent.Replace("""use strict"";", "").Replace("'use strict';", "") & vbCrLf & ";"
     End Function
 
     Protected Overloads Overrides Function GetMinifiedContent(Minifier As Microsoft.Ajax.Utilities.Minifier, FileContent As String, Settings As Microsoft.Ajax.Utilities.CodeSettings) As String
