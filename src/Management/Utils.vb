@@ -161,7 +161,7 @@ Public Class Utils
                     SrvTime = DateTime.FromBinary(Long.Parse(SrvTimeStr))
                 End If
             Catch ex As Exception
-                Log.LogError("Unable to decrypt/parse param 'auth' in URL")
+                Log.LogError("!Unable to decrypt/parse param 'auth' in URL")
             End Try
             Return SrvTime
         End Get
