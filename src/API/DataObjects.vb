@@ -244,6 +244,13 @@ Namespace API
             End Get
         End Property
 
+        ''' <summary>The object of the factory's kind with the ID; Nothing when the server has none.</summary>
+        Friend Function FindObject(ID As Integer) As BaseDataObject
+            Dim Data = FContext.Store.FindObject(ID)
+            If Data Is Nothing OrElse Data.Type <> BaseDataObject.TypeCode(FContentType) Then Return Nothing
+            Return BaseDataObject.Create(Data, FContext)
+        End Function
+
         ''' <summary>The description of the requisite in the section; Nothing for an unknown one.</summary>
         Public ReadOnly Property RequisitesDescriptions(Name As String, Optional Section As RequisiteDescription.RequisiteSectionNumber = RequisiteDescription.RequisiteSectionNumber.Header) As RequisiteDescription
             Get

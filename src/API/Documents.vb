@@ -558,9 +558,7 @@ Namespace API
         End Function
 
         Public Function GetDocumentByID(ID As Integer) As EDocument
-            Dim Data = FactoryContext.Store.FindObject(ID)
-            If Data Is Nothing OrElse Data.Type <> "EDOC" Then Return Nothing
-            Return New EDocument(Data, FactoryContext)
+            Return DirectCast(FindObject(ID), EDocument)
         End Function
 
         Public Function GetDocumentByID(ID As Integer, Usage As DataObjectUsage) As EDocument

@@ -259,9 +259,7 @@ Namespace API
         End Sub
 
         Public Function GetFolderByID(ID As Integer) As Folder
-            Dim Data = FactoryContext.Store.FindObject(ID)
-            If Data Is Nothing OrElse Data.Type <> "FOL" Then Return Nothing
-            Return New Folder(Data, FactoryContext)
+            Return DirectCast(FindObject(ID), Folder)
         End Function
 
         Public Function GetFolderByID(ID As Integer, Requisites As IEnumerable(Of String), Flags As DataObjectQueryFlags) As Folder

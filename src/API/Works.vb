@@ -383,9 +383,7 @@ Namespace API
         End Sub
 
         Public Function GetJobByID(ID As Integer) As Job
-            Dim Data = FactoryContext.Store.FindObject(ID)
-            If Data Is Nothing OrElse Data.Type <> "JOB" Then Return Nothing
-            Return New Job(Data, FactoryContext)
+            Return DirectCast(FindObject(ID), Job)
         End Function
 
         Public Function GetJobByID(ID As Integer, Usage As DataObjectUsage) As Job
@@ -405,9 +403,7 @@ Namespace API
         End Sub
 
         Public Function GetTaskByID(ID As Integer) As Task
-            Dim Data = FactoryContext.Store.FindObject(ID)
-            If Data Is Nothing OrElse Data.Type <> "TASK" Then Return Nothing
-            Return New Task(Data, FactoryContext)
+            Return DirectCast(FindObject(ID), Task)
         End Function
 
         Public Function GetTaskByID(ID As Integer, Usage As DataObjectUsage) As Task
