@@ -405,7 +405,7 @@ Public Class ModelFactory
     ''' <returns>Имя файла кэша моделей в папках</returns>
     Private Function GetUserScopeFileName(ByVal UserID As Integer) As String
         ' HttpContext.Current is Nothing outside a request, so this must run inside one.
-        Dim UserDir As String = HttpContext.Current.Request.MapPath("~\users\")
+        Dim UserDir As String = HttpContext.Current.Request.MapPath("~/users/")
         Dim DirName As String = Path.Combine(UserDir, "UsersScopes")
         If Not Directory.Exists(DirName) Then
             Directory.CreateDirectory(DirName)

@@ -765,10 +765,11 @@ Public Class UserProfile
 
     ''' <summary>
     ''' Empty subkeys are dropped, so ("Reference_Filter", "Docs", "", "3") gives
-    ''' "Reference_Filter_Docs_3", the same key GetKey tries first for those arguments.
+    ''' "Reference_Filter_Docs_3", the same key GetKey tries first for those arguments; with no
+    ''' subkeys it is the bare ParamName, as in GetKey.
     ''' </summary>
     Private Function JoinKey(ByVal ParamName As String, ByVal ParamArray SubKeys() As String)
-        Return ParamName & "_" & String.Join("_", SubKeys.Where(Function(SK) Not String.IsNullOrEmpty(SK)))
+        Return String.Join("_", {ParamName}.Concat(SubKeys.Where(Function(SK) Not String.IsNullOrEmpty(SK))))
     End Function
 
     Public Function GetLastObjects(ObjType As ObjectType) As List(Of BaseDataObject)

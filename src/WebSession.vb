@@ -358,10 +358,6 @@ Public Class WebSession
         ' Nothing.
         If Context Is Nothing Then Throw New LoginException
 
-        ' Subscribing to this context's logout lets the same handler decrement the user
-        ' counter when the user signs out.
-        AddHandler Context.UserLogout, AddressOf LoginAuditHandler
-
         Return Context
 
     End Function
@@ -434,6 +430,9 @@ Public Class WebSession
         ' This can return Nothing, in which case nothing below runs and Nothing is returned.
         Dim Context = API.Context.Login(SessionHelper.SessionID, AuthenticationCredentials, UserCulture, API.ContextUsage.Desktop)
         If Not Context Is Nothing Then
+            ' The audit handler counted the sign-in (UserLogin); subscribing to this context's
+            ' logout lets it take the count back when the user signs out.
+            AddHandler Context.UserLogout, AddressOf LoginAuditHandler
             ' The new context is logged out before throwing, so a failed start leaves no
             ' session signed in.
             If Extension.Extensions.Count = 0 Then
@@ -467,7 +466,6 @@ Public Class WebSession
             If userProfile.DocumentCurrentPeriodFilteringEnabled Then Context.CurrentPeriod.Application = Context.CurrentPeriod.Application Or CurrentPeriodApplication.Document
             If userProfile.FolderCurrentPeriodFilteringEnabled Then Context.CurrentPeriod.Application = Context.CurrentPeriod.Application Or CurrentPeriodApplication.Folder
             Call ModelFactory.LoadFolderModelCache(Context.CurrentUser.ID)
-            WebServer.UserCountCounter.Increment()
             ' The password kept in the session is dropped once login has succeeded.
             SessionHelper.Session("Password") = Nothing
             'создаем папку для загрузки файлов
@@ -488,7 +486,6 @@ Public Class WebSession
             Call ModelFactory.SaveFolderModelCache(CurrentContext.CurrentUser.ID)
             Profile.SyncLastObjectsToDB()
             CurrentContext.Logout()
-            WebServer.UserCountCounter.Decrement()
             API.Application.SessionStorage.Clear(SessionHelper.SessionID)
             SessionHelper.EndSessionAndRemoveCookie()
         End If

@@ -193,20 +193,20 @@ Namespace API
             End SyncLock
         End Sub
 
-        ''' <summary>The language of the user's interface; the application's default until he chooses one.</summary>
+        ''' <summary>The language of the user's interface: the one he chose (NewLanguage), else the application's default.</summary>
         Public ReadOnly Property Language As String
             Get
-                Return If(Settings("Language", True), Application.Settings.DefaultLanguage)
+                Return If(NewLanguage, Application.Settings.DefaultLanguage)
             End Get
         End Property
 
-        ''' <summary>The language the user chose, which applies from his next sign-in.</summary>
+        ''' <summary>The language the user chooses for his interface; Nothing until he chooses one.</summary>
         Public Property NewLanguage As String
             Get
-                Return Settings("NewLanguage", True)
+                Return Settings("Language", True)
             End Get
             Set(value As String)
-                Settings("NewLanguage", True) = value
+                Settings("Language", True) = value
             End Set
         End Property
     End Class
