@@ -8,15 +8,28 @@ Imports Op = TelreLor.WebAccess.UserOperationToken.OperationCode
 
 ''' <summary>Further requests inside a test body, each with a context of its own.</summary>
 Public Module Requests
-    Public Sub InRequest(Cookies As String, Body As Action, Optional Query As String = "", Optional Headers As String = "")
+    Public Sub InRequest(Cookies As String, Body As Action, Optional Query As String = "", Optional Headers As String = "",
+                         Optional Address As String = "127.0.0.1")
         Dim Outer = HttpContext.Current
         Try
-            HttpContext.Current = New HttpContext(New TestRequest("default.aspx", Query, New StringWriter(), Cookies, Headers))
+            HttpContext.Current = New HttpContext(New AddressedRequest(Query, Cookies, Headers, Address))
             Body()
         Finally
             HttpContext.Current = Outer
         End Try
     End Sub
+
+    Private Class AddressedRequest
+        Inherits TestRequest
+        Private ReadOnly FAddress As String
+        Public Sub New(Query As String, Cookies As String, Headers As String, Address As String)
+            MyBase.New("default.aspx", Query, New StringWriter(), Cookies, Headers)
+            FAddress = Address
+        End Sub
+        Public Overrides Function GetRemoteAddress() As String
+            Return FAddress
+        End Function
+    End Class
 End Module
 
 ''' <summary>The web-service base, with its protected members opened for the tests.</summary>
@@ -113,7 +126,7 @@ Public Class SessionTests
     Public Sub PrepareServiceAcceptsOnlyTheTokensOperationAndParameters()
         Site.Run(
             Sub()
-                InRequest("WAUID=prepare-session", Sub() Token = SessionHelper.AcquireToken(Op.UploadDocumentBody Or Op.LockVersion, 2002, "v1"))
+                InRequest("WAUID=prepare-session", Sub() Token = SessionHelper.AcquireToken(Op.UploadDocumentBody Or Op.LockVersion, 2002, "v1"), Address:="::1")
                 InRequest("WAOPTOKEN=" & Token,
                           Sub()
                               Dim Service As New TestService
@@ -123,6 +136,8 @@ Public Class SessionTests
                               Assert.Throws(Of InvalidTokenException)(Sub() Service.Prepare(Op.DownloadDocumentBody, 2002, "v1"))
                               Assert.Throws(Of InvalidTokenException)(Sub() Service.Prepare(Op.UploadDocumentBody, 2002))
                           End Sub)
+                InRequest("WAOPTOKEN=" & Token, Sub() Assert.Throws(Of InvalidTokenException)(Sub() Call New TestService().Prepare(Op.UploadDocumentBody, 2002, "v1")),
+                          Address:="10.0.0.9")
             End Sub)
     End Sub
 

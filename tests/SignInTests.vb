@@ -25,9 +25,11 @@ Public Class SignInTests
                 Dim Upload = Path.Combine(HttpContext.Current.Server.MapPath(Context.TempDirectory), "upload.txt")
                 File.WriteAllText(Upload, "x")
                 WebSession.Profile.AddLastObject(Context.EDocuments.GetDocumentByID(2003))
+                SessionHelper.Session("Basket") = "apples"
 
                 WebSession.Logout()
                 Assert.Null(WebSession.Context)
+                Assert.Null(SessionHelper.Session("Basket"))
                 Assert.Equal(Count, WebServer.UserCountCounter.Value)
                 Assert.False(File.Exists(Upload))
                 Assert.True(HttpContext.Current.Response.Cookies("WAUID").Expires < Date.Now)
