@@ -113,8 +113,12 @@ Namespace API
             End Get
         End Property
 
+        ''' <summary>Registers the counter; one registered again under its category and name replaces the earlier one.</summary>
         Public Shared Sub RegisterCounter(Counter As Diagnostics.Counter)
             SyncLock FCounters
+                Dim Index = FCounters.FindIndex(Function(C) String.Equals(C.Category, Counter.Category, StringComparison.OrdinalIgnoreCase) AndAlso
+                                                           String.Equals(C.Name, Counter.Name, StringComparison.OrdinalIgnoreCase))
+                If Index >= 0 Then FCounters(Index) = Counter : Return
                 FCounters.Add(Counter)
             End SyncLock
         End Sub

@@ -32,8 +32,10 @@ Namespace API
             End SyncLock
         End Sub
 
+        ''' <summary>A formatter of the format; the same format makes one formatter, so a start run again writes each line once.</summary>
         Public Shared Function CreateFormatter(Format As String) As Integer
             SyncLock FLock
+                If FFormatters.Contains(Format) Then Return FFormatters.IndexOf(Format)
                 FFormatters.Add(Format)
                 Return FFormatters.Count - 1
             End SyncLock
