@@ -45,4 +45,37 @@ Public Class StartTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub StopDisposesTheTracerAndTheSamplersAndClosesThePool()
+        Site.Run(
+            Sub()
+                Dim Server = HttpContext.Current.Server
+                Dim Id = Guid.NewGuid().ToString("N")
+                Try
+                    ' As a start with counters enabled leaves them.
+                    For Each Sampler In WebServer.CounterSampler
+                        Sampler.Start()
+                        Sampler.IsEnabled = True
+                    Next
+                    Dim Tracer = WebServer.RequestTracer, Samplers = WebServer.CounterSampler.ToList()
+                    Tracer.Log.LogString("before " & Id)
+                    WebServer.Stop()
+                    Tracer.Log.LogString("after " & Id)
+                    Assert.False(API.Reports.SBApplicationPool.IsOpen)
+                    Assert.All(Samplers, Sub(S) Assert.False(S.IsEnabled))
+                    Assert.Single(DiagnosticsTests.LinesWith(Server.MapPath("~/Logs/Trace"), "*.prf", "before " & Id))
+                    Threading.Thread.Sleep(2500)
+                    Assert.Empty(Directory.GetFiles(Server.MapPath("~/Logs/Trace"), "*.prf").SelectMany(AddressOf DiagnosticsTests.ReadLines).Where(Function(L) L.Contains("after " & Id)))
+                    ' The samplers' headers, flushed by their logs' disposal.
+                    Assert.Equal(2, Directory.GetFiles(Server.MapPath("~/Logs/Counters"), "*.csv").
+                                 Count(Function(F) DiagnosticsTests.ReadLines(F).Any(Function(L) L.Contains("Date;Time;"))))
+                Finally
+                    ' What later tests need: the diagnostics objects and the pool, as the start makes them.
+                    GetType(WebServer).GetMethod("InitializeDiagnosticRoutiness", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Server})
+                    API.Reports.SBApplicationPool.Initialize()
+                End Try
+                Assert.Equal(6, API.Application.DiagnosticCounters("Cache").Count())
+            End Sub)
+    End Sub
+
 End Class
