@@ -10,11 +10,16 @@ Public Class StartTests
     Public Sub StartEndsAtTheLicenceRefusalAndLogsIt()
         Site.Run(
             Sub()
-                Assert.Throws(Of API.Exceptions.NoLicenseAvailable)(Sub() WebServer.Start(HttpContext.Current.Server))
+                ' Global's Application_Start, handed its request as the host's pipeline does.
+                Dim App As New Global_asax
+                GetType(HttpApplication).GetMethod("SetContext", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(App, {HttpContext.Current})
+                Assert.Throws(Of API.Exceptions.NoLicenseAvailable)(Sub() App.Application_Start(App, EventArgs.Empty))
                 Assert.False(WebServer.IsInitialized)
-                Dim Log = File.ReadAllText(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs"), "*.WebAccess.log").Single())
-                Assert.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting...", Log)
-                Assert.DoesNotContain("WebAccess start complete.", Log)
+                Dim Log = File.ReadAllLines(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs"), "*.WebAccess.log").Single())
+                ' Once, though the logs were set up again by this start.
+                Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting..."))
+                Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Error" & vbTab & "TelreLor.WebAccess.API.Exceptions.NoLicenseAvailable: No licence is available: WEB_ACCESS"))
+                Assert.DoesNotContain(Log, Function(L) L.Contains("WebAccess start complete."))
             End Sub)
     End Sub
 
