@@ -36,7 +36,9 @@ Public Class DiagnosticsTests
         Dim TheFactory = Factory.GetField("theFactory", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing)
         Dim StartNeeded = Factory.GetField("app_start_needed", BindingFlags.NonPublic Or BindingFlags.Instance)
         Dim Previous = HttpContext.Current
+        Dim WasNeeded = StartNeeded.GetValue(TheFactory)
         HttpContext.Current = New HttpContext(New PostRequest(Page, Query, Body))
+        ' Without it, Mono's HttpApplication gives no Request.
         StartNeeded.SetValue(TheFactory, False)
         Try
             Dim App As New Global_asax
@@ -46,7 +48,7 @@ Public Class DiagnosticsTests
             Thread.Sleep(Wait)
             App.Application_EndRequest(App, EventArgs.Empty)
         Finally
-            StartNeeded.SetValue(TheFactory, True)
+            StartNeeded.SetValue(TheFactory, WasNeeded)
             HttpContext.Current = Previous
         End Try
     End Sub
@@ -89,6 +91,13 @@ Public Class DiagnosticsTests
                        Sub() FolderOperationProfiler.Current.SetOperation(ProfilingOperation.poWebFolderOpenCard, WebSession.Context.Folders.GetFolderByID(1001)))
                 ' Requests of 10 ms or less are not written.
                 Traced("reference.asmx/GetRecords", "r=" & Id, "{""RefCode"": ""DEPTS""}", Wait:=0)
+                ' While tracing is off, Global begins no entry.
+                WebServer.RequestTracer.IsEnabled = False
+                Try
+                    Traced("folder.asmx/ContentAsLinks", "off=" & Id, "{""FolderID"": 1001}")
+                Finally
+                    WebServer.RequestTracer.IsEnabled = True
+                End Try
                 Traced("reference.asmx/OpenRecord", "o=" & Id, "{""RefCode"": ""DEPTS"", ""RecID"": ""7""}")
 
                 Dim Card = TraceLine("POST /cardform.asmx/Save?c=" & Id)
@@ -101,9 +110,9 @@ Public Class DiagnosticsTests
                 Assert.Equal({"poWebFolderOpenCard", "1001", "ctFolder", "ftInbox"}, {Page(8), Page(10), Page(11), Page(26)})
                 Dim Open = TraceLine("POST /reference.asmx/OpenRecord?o=" & Id)
                 Assert.Equal({"poWebReferenceOpen", "7", "ctReference", "DEPTS"}, {Open(8), Open(10), Open(11), Open(15)})
-                ' Its line would be there by now, written before the later one.
+                ' Their lines would be there by now, written before the later one.
                 Assert.DoesNotContain(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs/Trace"), "*.prf").SelectMany(AddressOf ReadLines),
-                                      Function(L) L.Contains("?r=" & Id))
+                                      Function(L) L.Contains("?r=" & Id) OrElse L.Contains("?off=" & Id))
             End Sub, Cookies:=TestUser.SessionCookie("admin"))
     End Sub
 
