@@ -10,11 +10,16 @@ Public Class StartTests
     Public Sub StartEndsAtTheLicenceRefusalAndLogsIt()
         Site.Run(
             Sub()
-                Assert.Throws(Of API.Exceptions.NoLicenseAvailable)(Sub() WebServer.Start(HttpContext.Current.Server))
+                ' Global's Application_Start, handed its request as the host's pipeline does.
+                Dim App As New Global_asax
+                GetType(HttpApplication).GetMethod("SetContext", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(App, {HttpContext.Current})
+                Assert.Throws(Of API.Exceptions.NoLicenseAvailable)(Sub() App.Application_Start(App, EventArgs.Empty))
                 Assert.False(WebServer.IsInitialized)
-                Dim Log = File.ReadAllText(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs"), "*.WebAccess.log").Single())
-                Assert.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting...", Log)
-                Assert.DoesNotContain("WebAccess start complete.", Log)
+                Dim Log = File.ReadAllLines(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs"), "*.WebAccess.log").Single())
+                ' Once, though the logs were set up again by this start.
+                Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting..."))
+                Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Error" & vbTab & "TelreLor.WebAccess.API.Exceptions.NoLicenseAvailable: No licence is available: WEB_ACCESS"))
+                Assert.DoesNotContain(Log, Function(L) L.Contains("WebAccess start complete."))
             End Sub)
     End Sub
 
@@ -42,6 +47,39 @@ Public Class StartTests
                 Assert.NotNull(ModelFactory.DocumentVersionsCache)
                 Assert.True(API.Reports.SBApplicationPool.IsOpen)
                 Assert.True(WebServer.RequestTracer.IsEnabled)
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub StopDisposesTheTracerAndTheSamplersAndClosesThePool()
+        Site.Run(
+            Sub()
+                Dim Server = HttpContext.Current.Server
+                Dim Id = Guid.NewGuid().ToString("N")
+                Try
+                    ' As a start with counters enabled leaves them.
+                    For Each Sampler In WebServer.CounterSampler
+                        Sampler.Start()
+                        Sampler.IsEnabled = True
+                    Next
+                    Dim Tracer = WebServer.RequestTracer, Samplers = WebServer.CounterSampler.ToList()
+                    Tracer.Log.LogString("before " & Id)
+                    WebServer.Stop()
+                    Tracer.Log.LogString("after " & Id)
+                    Assert.False(API.Reports.SBApplicationPool.IsOpen)
+                    Assert.All(Samplers, Sub(S) Assert.False(S.IsEnabled))
+                    Assert.Single(DiagnosticsTests.LinesWith(Server.MapPath("~/Logs/Trace"), "*.prf", "before " & Id))
+                    Threading.Thread.Sleep(2500)
+                    Assert.Empty(Directory.GetFiles(Server.MapPath("~/Logs/Trace"), "*.prf").SelectMany(AddressOf DiagnosticsTests.ReadLines).Where(Function(L) L.Contains("after " & Id)))
+                    ' The samplers' headers, flushed by their logs' disposal.
+                    Assert.Equal(2, Directory.GetFiles(Server.MapPath("~/Logs/Counters"), "*.csv").
+                                 Count(Function(F) DiagnosticsTests.ReadLines(F).Any(Function(L) L.Contains("Date;Time;"))))
+                Finally
+                    ' What later tests need: the diagnostics objects and the pool, as the start makes them.
+                    GetType(WebServer).GetMethod("InitializeDiagnosticRoutiness", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {Server})
+                    API.Reports.SBApplicationPool.Initialize()
+                End Try
+                Assert.Equal(6, API.Application.DiagnosticCounters("Cache").Count())
             End Sub)
     End Sub
 
