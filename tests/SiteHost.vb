@@ -25,20 +25,23 @@ Public Class Site
     End Property
 
     Private Shared Function Host() As Runner
-        If FHost Is Nothing Then
-            Dim Repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-            Dim Root = Path.Combine(Path.GetTempPath(), "webaccess-tests-" & Guid.NewGuid().ToString("N"))
-            FFolder = Path.Combine(Root, "src")
-            CopyFolder(Path.Combine(Repo, "src"), FFolder)
-            Directory.CreateDirectory(Path.Combine(Root, "stubs"))
-            File.Copy(Path.Combine(Repo, "stubs", "ServerData.json"), Path.Combine(Root, "stubs", "ServerData.json"))
-            For Each Dll In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
-                Dim Target = Path.Combine(FFolder, "bin", Path.GetFileName(Dll))
-                If Not File.Exists(Target) Then File.Copy(Dll, Target)
-            Next
-            FHost = DirectCast(ApplicationHost.CreateApplicationHost(GetType(Runner), "/", FFolder), Runner)
-        End If
+        If FHost Is Nothing Then FHost = CreateHost(FFolder)
         Return FHost
+    End Function
+
+    ''' <summary>A new copy of the site in an application domain of its own.</summary>
+    Private Shared Function CreateHost(ByRef SiteFolder As String) As Runner
+        Dim Repo = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        Dim Root = Path.Combine(Path.GetTempPath(), "webaccess-tests-" & Guid.NewGuid().ToString("N"))
+        SiteFolder = Path.Combine(Root, "src")
+        CopyFolder(Path.Combine(Repo, "src"), SiteFolder)
+        Directory.CreateDirectory(Path.Combine(Root, "stubs"))
+        File.Copy(Path.Combine(Repo, "stubs", "ServerData.json"), Path.Combine(Root, "stubs", "ServerData.json"))
+        For Each Dll In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory, "*.dll")
+            Dim Target = Path.Combine(SiteFolder, "bin", Path.GetFileName(Dll))
+            If Not File.Exists(Target) Then File.Copy(Dll, Target)
+        Next
+        Return DirectCast(ApplicationHost.CreateApplicationHost(GetType(Runner), "/", SiteFolder), Runner)
     End Function
 
     Private Shared Sub CopyFolder(Source As String, Target As String)
@@ -55,10 +58,11 @@ Public Class Site
     ''' <summary>
     ''' Runs the body in a request for the page, with the query and the cookies
     ''' ("name=value;..."); the server has been started up to its licence check and past it.
+    ''' With OwnSite, in a copy of the site of its own, which the shared one never sees.
     ''' </summary>
     Public Shared Sub Run(Body As Action, Optional Page As String = "default.aspx", Optional Query As String = "",
-                          Optional Cookies As String = "", Optional Headers As String = "")
-        Dim Failure = Host().Run(Body, Page, Query, Cookies, Headers)
+                          Optional Cookies As String = "", Optional Headers As String = "", Optional OwnSite As Boolean = False)
+        Dim Failure = If(OwnSite, CreateHost(Nothing), Host()).Run(Body, Page, Query, Cookies, Headers)
         If Failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(Failure)
     End Sub
 

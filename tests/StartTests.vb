@@ -20,7 +20,7 @@ Public Class StartTests
                 Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting..."))
                 Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Error" & vbTab & "TelreLor.WebAccess.API.Exceptions.NoLicenseAvailable: No licence is available: WEB_ACCESS"))
                 Assert.DoesNotContain(Log, Function(L) L.Contains("WebAccess start complete."))
-            End Sub)
+            End Sub, OwnSite:=True)
     End Sub
 
     <Fact>
