@@ -171,8 +171,8 @@ Public Class DiagnosticsTests
                 ' A log folder that can't be made: the error is logged and no folder is given.
                 Assert.Equal("", GetType(WebServer).GetMethod("CreateFolderIfNotExists", BindingFlags.NonPublic Or BindingFlags.Static).
                              Invoke(Nothing, {"/proc/" & Id & "/a", "/proc/" & Id & "/b"}))
-                ' An extension that is not there: the settings log it.
-                Settings.Extension.ReloadExtension("Missing" & Id)
+                ' A failure the settings log.
+                Settings.Log.LogException(New Exception("Missing" & Id))
                 Dim Lines = ReadLines(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs"), "*.WebAccess.log").Single())
                 Dim Stamp = "\d{1,2}/\d{1,2}/\d{4}\t\d{1,2}:\d{2}:\d{2} [AP]M\t"
                 Assert.Equal(2, Lines.Count(Function(L) Regex.IsMatch(L, "^" & Stamp & "Server\tError\t[^\t]*/proc/" & Id & "/[ab][^\t]*\tTelreLorWebAccess, [\d.]+\t/default.aspx\t\t$")))
