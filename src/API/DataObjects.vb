@@ -44,9 +44,14 @@ Namespace API
             End Get
         End Property
 
+        ''' <summary>The requisite's value as text; "" when it is not set.</summary>
+        Protected Function Text(Name As String) As String
+            Return CStr(If(FData.Value(Name), ""))
+        End Function
+
         Public Overridable ReadOnly Property Name As String
             Get
-                Return CStr(If(FData.Value("Name"), ""))
+                Return Text("Name")
             End Get
         End Property
 
@@ -211,6 +216,39 @@ Namespace API
             End Get
         End Property
 
+    End Class
+
+    ''' <summary>A data object whose contents may be encrypted: a document or a work.</summary>
+    Public MustInherit Class EncryptedDataObject
+        Inherits BaseDataObject
+
+        Friend Sub New(Data As ObjectData, OwnerContext As Context)
+            MyBase.New(Data, OwnerContext)
+        End Sub
+
+        Public ReadOnly Property EncryptionType As EncryptionType
+            Get
+                Return CType(SBRSE.Data.EncodeTypeConv.FromString(FData.Value("EncodeType")), EncryptionType)
+            End Get
+        End Property
+
+        Public ReadOnly Property IsEncrypted As Boolean
+            Get
+                Return EncryptionType <> EncryptionType.None
+            End Get
+        End Property
+
+        Public ReadOnly Property EncryptionPluginName As String
+            Get
+                Return Text("PluginName")
+            End Get
+        End Property
+
+        Public ReadOnly Property EncryptionPluginVersion As String
+            Get
+                Return Text("PluginVersion")
+            End Get
+        End Property
     End Class
 
     ''' <summary>The base of the factories: the kind of their objects and its requisite descriptions.</summary>

@@ -21,7 +21,7 @@ Namespace API
 
     ''' <summary>An electronic document: its card, its versions and their files.</summary>
     Public Class EDocument
-        Inherits BaseDataObject
+        Inherits EncryptedDataObject
 
         Public Enum ExportMode
             View = 0
@@ -61,10 +61,6 @@ Namespace API
             End Get
         End Property
 
-        Private Function Text(Name As String) As String
-            Return CStr(If(FData.Value(Name), ""))
-        End Function
-
         Public ReadOnly Property Code As String
             Get
                 Return Text("Code")
@@ -101,30 +97,6 @@ Namespace API
                 Dim StageName = Text("LifeStageName")
                 If DocKind Is Nothing OrElse Not DocKind.LifeCycleStages.ContainsKey(StageName) Then Return Nothing
                 Return DocKind.LifeCycleStages(StageName)
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionType As EncryptionType
-            Get
-                Return CType(SBRSE.Data.EncodeTypeConv.FromString(FData.Value("EncodeType")), EncryptionType)
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEncrypted As Boolean
-            Get
-                Return EncryptionType <> EncryptionType.None
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionPluginName As String
-            Get
-                Return Text("PluginName")
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionPluginVersion As String
-            Get
-                Return Text("PluginVersion")
             End Get
         End Property
 

@@ -56,10 +56,6 @@ Namespace API
             End Get
         End Property
 
-        Private Function Text(Name As String) As String
-            Return CStr(If(FData.Value(Name), ""))
-        End Function
-
         Public ReadOnly Property ContentType As FolderContentType
             Get
                 Return CType(SBRSE.Data.ContentKindConv.FromString(FData.Value(SBRSE.Constants.FolderRequisites.REQ_KIND)), FolderContentType)

@@ -8,7 +8,7 @@ Namespace API
     ''' and their jobs) share one work tree.
     ''' </summary>
     Public MustInherit Class CustomWork
-        Inherits BaseDataObject
+        Inherits EncryptedDataObject
 
         Public Enum WorkState
             Init = 0
@@ -36,10 +36,6 @@ Namespace API
         Friend Sub New(Data As ObjectData, Context As Context)
             MyBase.New(Data, Context)
         End Sub
-
-        Protected Function Text(Name As String) As String
-            Return CStr(If(FData.Value(Name), ""))
-        End Function
 
         Protected Function Number(Name As String) As Integer
             Dim Result As Integer
@@ -101,30 +97,6 @@ Namespace API
         Public ReadOnly Property MainTaskID As Integer
             Get
                 Return Number("MainTask")
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionType As EncryptionType
-            Get
-                Return CType(SBRSE.Data.EncodeTypeConv.FromString(FData.Value("EncodeType")), EncryptionType)
-            End Get
-        End Property
-
-        Public ReadOnly Property IsEncrypted As Boolean
-            Get
-                Return EncryptionType <> EncryptionType.None
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionPluginName As String
-            Get
-                Return Text("PluginName")
-            End Get
-        End Property
-
-        Public ReadOnly Property EncryptionPluginVersion As String
-            Get
-                Return Text("PluginVersion")
             End Get
         End Property
 
