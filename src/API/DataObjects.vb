@@ -282,6 +282,14 @@ Namespace API
             End Get
         End Property
 
+        ''' <summary>The record of the reference with the ID (an Integer, or its text); Nothing for none.</summary>
+        Friend Function Record(ReferenceName As String, ID As Object) As ObjectData
+            Dim Key As Integer
+            If ID Is Nothing OrElse IsDBNull(ID) OrElse Not Integer.TryParse(CStr(ID), Key) Then Return Nothing
+            Dim Ref = FContext.Store.FindReference(ReferenceName)
+            Return If(Ref Is Nothing, Nothing, Ref.Records.FirstOrDefault(Function(R) R.ID = Key))
+        End Function
+
         ''' <summary>The object of the factory's kind with the ID; Nothing when the server has none.</summary>
         Friend Function FindObject(ID As Integer) As BaseDataObject
             Dim Data = FContext.Store.FindObject(ID)

@@ -522,13 +522,6 @@ Namespace API
             MyBase.New(Context, ObjectType.EDocument)
         End Sub
 
-        Private Function Record(ReferenceName As String, ID As Object) As ObjectData
-            Dim Key As Integer
-            If ID Is Nothing OrElse IsDBNull(ID) OrElse Not Integer.TryParse(CStr(ID), Key) Then Return Nothing
-            Dim Ref = FactoryContext.Store.FindReference(ReferenceName)
-            Return If(Ref Is Nothing, Nothing, Ref.Records.FirstOrDefault(Function(R) R.ID = Key))
-        End Function
-
         Public Function GetDocumentByID(ID As Integer) As EDocument
             Return DirectCast(FindObject(ID), EDocument)
         End Function

@@ -388,10 +388,7 @@ Namespace API
 
         ''' <summary>The standard route with the ID; Nothing for none.</summary>
         Public Function StandardRoute(ID As Object) As StandardRoute
-            Dim Key As Integer
-            If ID Is Nothing OrElse IsDBNull(ID) OrElse Not Integer.TryParse(CStr(ID), Key) Then Return Nothing
-            Dim Ref = FactoryContext.Store.FindReference(SBRSE.Constants.StandardRoutesReference.REFERENCE_NAME)
-            Dim Data = If(Ref Is Nothing, Nothing, Ref.Records.FirstOrDefault(Function(R) R.ID = Key))
+            Dim Data = Record(SBRSE.Constants.StandardRoutesReference.REFERENCE_NAME, ID)
             Return If(Data Is Nothing, Nothing, New StandardRoute(Data))
         End Function
     End Class
