@@ -7,7 +7,7 @@ PORT=${1:-8080}
 FCGI_PORT=$((PORT + 1000))
 SITE=$(pwd)/src
 RUN=$(pwd)/host/run
-mkdir -p "$RUN"
+mkdir -p "$RUN" src/users
 [ -f src/bin/TelreLorWebAccess.dll ] || dotnet build src/TelreLorWebAccess.vbproj
 sed -e "s#@SITE@#$SITE#g" -e "s#@RUN@#$RUN#g" -e "s#@PORT@#$PORT#g" -e "s#@FCGI_PORT@#$FCGI_PORT#g" \
     host/nginx.conf > "$RUN/nginx.conf"

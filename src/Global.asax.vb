@@ -8,6 +8,7 @@ Public Class Global_asax
     Inherits HttpApplication
 
     Sub Application_Start(sender As Object, e As EventArgs)
+        AddHandler SessionHelper.OnSessionEnd, AddressOf SessionHelper_OnSessionEnd
         Try
             WebServer.Start(Server)
         Catch ex As Exception
@@ -19,6 +20,16 @@ Public Class Global_asax
     Sub Application_End(sender As Object, e As EventArgs)
         SessionHelper.EndAllSessions()
         WebServer.Stop()
+    End Sub
+
+    ''' <summary>
+    ''' An ended session (idle sweep, sign-out, application end) signs its user out and loses its
+    ''' values. The timer gives no HttpContext, so only the SessionID is used.
+    ''' </summary>
+    Shared Sub SessionHelper_OnSessionEnd(HttpContext As HttpContext, SessionID As String)
+        Dim SessionContext = WebSession.Context(SessionID)
+        If SessionContext IsNot Nothing Then SessionContext.Logout()
+        API.Application.SessionStorage.Clear(SessionID)
     End Sub
 
     Sub Application_BeginRequest(sender As Object, e As EventArgs)

@@ -171,6 +171,8 @@ Public Class SessionHelper
         Dim id_cookie As New HttpCookie("WAUID", Id)
         id_cookie.HttpOnly = True
         HttpContext.Current.Response.Cookies.Add(id_cookie)
+        ' The issuing request reads its own new ID too (Mono does not copy response cookies to the request).
+        HttpContext.Current.Request.Cookies.Set(id_cookie)
     End Sub
 
     Public Shared Sub EndSessionAndRemoveCookie()

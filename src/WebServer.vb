@@ -660,14 +660,14 @@ Public Class WebServer
     End Sub
 
     ''' <summary>
-    ''' Expects Start to have created the tracer and the sampler list; before that both fields
-    ''' are Nothing. Each sampler is stopped before it is disposed.
+    ''' Stops only what a start set going: the tracer and the sampler list are Nothing before
+    ''' Start creates them. Each sampler is stopped before it is disposed.
     ''' </summary>
     Public Shared Sub [Stop]()
         ' Останавливаем трассировщик запросов
-        FRequestTracer.Dispose()
+        If FRequestTracer IsNot Nothing Then FRequestTracer.Dispose()
         ' Останавливаем все семплеры счетчиков
-        For Each s In FCounterSamplers
+        For Each s In If(FCounterSamplers, New List(Of CounterSampler))
             s.Stop()
             s.Dispose()
         Next

@@ -99,6 +99,10 @@ Public Class DiagnosticsTests
                     WebServer.RequestTracer.IsEnabled = True
                 End Try
                 Traced("reference.asmx/OpenRecord", "o=" & Id, "{""RefCode"": ""DEPTS"", ""RecID"": ""7""}")
+                ' A document page and a custom-work service request.
+                Traced("edocument.aspx", "id=2001&e=" & Id, "",
+                       Sub() DocumentOperationProfiler.Current.SetOperation(ProfilingOperation.poWebEDocumentOpenCard, WebSession.Context.EDocuments.GetDocumentByID(2001)))
+                Traced("customwork.asmx/Save", "w=" & Id, "{""CustomWorkID"": ""9100""}")
 
                 Dim Card = TraceLine("POST /cardform.asmx/Save?c=" & Id)
                 Assert.Equal({"poWebReferenceSave", "", "7", "ctReference", "", "", "", "DEPTS"}, Card.Skip(8).Take(8))
@@ -110,6 +114,10 @@ Public Class DiagnosticsTests
                 Assert.Equal({"poWebFolderOpenCard", "1001", "ctFolder", "ftInbox"}, {Page(8), Page(10), Page(11), Page(26)})
                 Dim Open = TraceLine("POST /reference.asmx/OpenRecord?o=" & Id)
                 Assert.Equal({"poWebReferenceOpen", "7", "ctReference", "DEPTS"}, {Open(8), Open(10), Open(11), Open(15)})
+                Dim DocPage = TraceLine("POST /edocument.aspx?id=2001&e=" & Id)
+                Assert.Equal({"poWebEDocumentOpenCard", "2001", "ctEDocument"}, {DocPage(8), DocPage(10), DocPage(11)})
+                Dim Work = TraceLine("POST /customwork.asmx/Save?w=" & Id)
+                Assert.Equal({"poWebCustTaskSaveCard", "9100", "ctCustomWork"}, {Work(8), Work(10), Work(11)})
                 ' Their lines would be there by now, written before the later one.
                 Assert.DoesNotContain(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs/Trace"), "*.prf").SelectMany(AddressOf ReadLines),
                                       Function(L) L.Contains("?r=" & Id) OrElse L.Contains("?off=" & Id))

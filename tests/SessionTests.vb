@@ -131,6 +131,41 @@ Public Class SessionTests
         End Sub)
     End Sub
 
+    <Fact>
+    Public Sub TheFirstRequestsSessionKeepsItsSignInUntilTheSessionEnds()
+        Site.Run(Sub()
+            Dim Users = WebServer.UserCountCounter, Count = Users.Value, First As String = Nothing
+            InRequest("", Sub()
+                SH.AssignSessionId()
+                WebSession.Login("jdoe", "secret", API.AuthenticationMethod.Custom)
+                First = HttpContext.Current.Response.Cookies("WAUID").Value
+            End Sub)
+            InRequest("", Sub()
+                SH.AssignSessionId()
+                Assert.Null(WebSession.Context)
+            End Sub)
+            InRequest("WAUID=" & First, Sub()
+                Assert.Equal(102, WebSession.Context.CurrentUser.ID)
+                SH.Session("Basket") = "apples"
+            End Sub)
+            Assert.Equal(Count + 1, Users.Value)
+            ' Ended as the idle sweep ends it, with no HttpContext.
+            Dim Outer = HttpContext.Current
+            HttpContext.Current = Nothing
+            Try
+                GetType(SessionHelper).GetMethod("EndSession", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {First, Nothing, True})
+            Finally
+                HttpContext.Current = Outer
+            End Try
+            InRequest("WAUID=" & First, Sub()
+                SH.AssignSessionId()
+                Assert.Null(WebSession.Context)
+                Assert.Null(SH.Session("Basket"))
+            End Sub)
+            Assert.Equal(Count, Users.Value)
+        End Sub)
+    End Sub
+
     Private Shared ReadOnly Ended As New List(Of String)
 
     Private Shared Sub OnEnd(Context As HttpContext, SessionID As String)

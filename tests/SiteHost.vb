@@ -58,11 +58,12 @@ Public Class Site
     ''' <summary>
     ''' Runs the body in a request for the page, with the query and the cookies
     ''' ("name=value;..."); the server has been started up to its licence check and past it.
-    ''' With OwnSite, in a copy of the site of its own, which the shared one never sees.
+    ''' With OwnSite, in a copy of the site of its own, which the shared one never sees and which
+    ''' nothing has started.
     ''' </summary>
     Public Shared Sub Run(Body As Action, Optional Page As String = "default.aspx", Optional Query As String = "",
                           Optional Cookies As String = "", Optional Headers As String = "", Optional OwnSite As Boolean = False)
-        Dim Failure = If(OwnSite, CreateHost(Nothing), Host()).Run(Body, Page, Query, Cookies, Headers)
+        Dim Failure = If(OwnSite, CreateHost(Nothing), Host()).Run(Body, Page, Query, Cookies, Headers, Not OwnSite)
         If Failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(Failure)
     End Sub
 
@@ -78,11 +79,11 @@ Public Class Runner
         Return Nothing
     End Function
 
-    Public Function Run(Body As Action, Page As String, Query As String, Cookies As String, Headers As String) As String
+    Public Function Run(Body As Action, Page As String, Query As String, Cookies As String, Headers As String, Start As Boolean) As String
         Try
             Using Writer As New StringWriter()
                 HttpContext.Current = New HttpContext(New TestRequest(Page, Query, Writer, Cookies, Headers))
-                If Not FStarted Then
+                If Start AndAlso Not FStarted Then
                     Startup.StartBehindLicence()
                     FStarted = True
                 End If

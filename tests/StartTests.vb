@@ -20,6 +20,13 @@ Public Class StartTests
                 Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Information" & vbTab & "WebAccess starting..."))
                 Assert.Single(Log, Function(L) L.Contains(vbTab & "Server" & vbTab & "Error" & vbTab & "TelreLor.WebAccess.API.Exceptions.NoLicenseAvailable: No licence is available: WEB_ACCESS"))
                 Assert.DoesNotContain(Log, Function(L) L.Contains("WebAccess start complete."))
+                ' Application_End after the refusal: the sessions end (their values go) and Stop stops what there is.
+                InRequest("WAUID=ended-with-the-application", Sub()
+                    SessionHelper.AssignSessionId()
+                    SessionHelper.Session("Basket") = "apples"
+                End Sub)
+                App.Application_End(App, EventArgs.Empty)
+                Assert.Null(SessionHelper.Session("Basket", "ended-with-the-application"))
             End Sub, OwnSite:=True)
     End Sub
 

@@ -5,7 +5,7 @@ Imports TelreLor.WebAccess
 Imports Xunit
 
 ''' <summary>
-''' What WebServer.Start does before the server licence check, then the steps after it, which
+''' What Global's Application_Start and WebServer.Start do before the server licence check, then the steps after it, which
 ''' the refused licence keeps Start from reaching (the private steps through reflection).
 ''' </summary>
 Public Class Startup
@@ -19,6 +19,7 @@ Public Class Startup
     End Function
 
     Public Shared Sub StartBehindLicence()
+        AddHandler SessionHelper.OnSessionEnd, AddressOf Global_asax.SessionHelper_OnSessionEnd
         Dim Server = HttpContext.Current.Server
         Invoke("LoadSettings", Server)
         SessionHelper.RunTimer(CInt(WebServer.SessionStateSettings.Timeout.TotalMinutes), 30)

@@ -16,8 +16,8 @@ Namespace Diagnostics
         End Sub
 
         Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
-            FTraceEntry.LastOperationParams(1) = "ctEDocument"
             MyBase.SetCommonOperationParams(Obj)
+            FTraceEntry.LastOperationParams(1) = "ctEDocument"
             If Obj IsNot Nothing Then
                 ' Obj must be an EDocument when it is not Nothing. The codes are written only when
                 ' Kind or CardType is set.

@@ -43,7 +43,8 @@ Namespace Diagnostics
             If RequestParams Is Nothing Then RequestParams = New Dictionary(Of String, Object)
 
             If url.Contains("/job.asmx") OrElse
-               url.Contains("/task.asmx") Then
+               url.Contains("/task.asmx") OrElse
+               url.Contains("/customwork.asmx") Then
                 CustomWorkOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/document.asmx") OrElse
