@@ -295,9 +295,11 @@ Public Class ModelFactory
                 CacheHitCount.Increment()
 
                 ' Cached version models sit in a cache shared by all users, so on every cache
-                ' hit the lock state is rewritten from the global lock info into those same
-                ' objects. Freshly built lists skip this loop.
+                ' hit the lock state is rewritten from the global lock info, and whether the
+                ' database lock is the current user's, into those same objects. Freshly built
+                ' lists skip this loop.
                 For Each Ver In Versions
+                    Ver.DatabaseLock.IsLockedByMe = Ver.DatabaseLock.IsLocked AndAlso Ver.DatabaseLock.LockedByUser.ToUpper = WebSession.Context.CurrentUser.Name.ToUpper
                     Dim lockInfo As API.LockInfo = WebSession.Context.GetGlobalLockInfo(Ver.ID, API.LockObjectType.EDocumentVersion)
                     Ver.Lock.IsLocked = lockInfo.IsLocked
                     If lockInfo.IsLocked Then

@@ -106,6 +106,23 @@ Public Class DocumentTests
     End Sub
 
     <Fact>
+    Public Sub ACachedVersionTellsEachUserWhetherItsDatabaseLockIsHis()
+        Site.Run(
+            Sub()
+                TestUser.SignIn("admin", "admin")
+                Assert.True(Version(2110, 1).DatabaseLock.TryLock())
+                Try
+                    Assert.True(Card(2110).Versions.First().DatabaseLock.IsLockedByMe)
+                    Dim Before = Hits()
+                    AsUser("jdoe", "secret", Sub() Assert.False(Card(2110).Versions.First().DatabaseLock.IsLockedByMe))
+                    Assert.Equal(Before + 1, Hits())
+                Finally
+                    Assert.True(Version(2110, 1).DatabaseLock.TryUnlock())
+                End Try
+            End Sub, Cookies:=Admin)
+    End Sub
+
+    <Fact>
     Public Sub VersionLockedByAnotherByMeOrInTheDatabaseCannotBeExported()
         Site.Run(
             Sub()
