@@ -62,6 +62,15 @@ Public Class WorkTests
     End Sub
 
     <Fact>
+    Public Sub AWorksGlobalLockGoesWithItsContextWhenTheUserSignsInAgain()
+        Site.Run(
+            Sub()
+                Assert.True(TestUser.SignIn("jdoe", "secret").Tasks.GetTaskByID(3210).GlobalLock.TryLock())
+                Assert.False(WebSession.Login("jdoe", "secret", API.AuthenticationMethod.Custom).Tasks.GetTaskByID(3210).GlobalLock.IsLocked)
+            End Sub, Cookies:=TestUser.SessionCookie("jdoe"))
+    End Sub
+
+    <Fact>
     Public Sub ClipboardLinksAreAttachedUnderTheWorksLockAndDetached()
         Dim Jdoe = TestUser.SessionCookie("jdoe")
         Site.Run(Sub() Assert.True(TestUser.SignIn("jdoe", "secret").Jobs.GetJobByID(3211).GlobalLock.TryLock()), Cookies:=Jdoe)

@@ -100,6 +100,13 @@ Namespace API
         Public Sub Logout()
             Dim Removed As Context = Nothing
             If FContexts.TryGetValue(FSessionID, Removed) AndAlso Removed Is Me Then FContexts.TryRemove(FSessionID, Removed)
+            ' The global locks of the context go with it, as the server releases a connection's locks.
+            SyncLock Store
+                For Each Item In Store.Objects.Concat(Store.References.SelectMany(Function(R) R.Records))
+                    If Item.GlobalLock IsNot Nothing AndAlso Item.GlobalLock.Owner = FID.ToString() Then Item.GlobalLock = Nothing
+                    Item.Versions.Where(Function(V) V.GlobalLock IsNot Nothing AndAlso V.GlobalLock.Owner = FID.ToString()).ToList().ForEach(Sub(V) V.GlobalLock = Nothing)
+                Next
+            End SyncLock
             RaiseEvent UserLogout(New AuthenticationTriggerArgs(False, Me))
         End Sub
 
