@@ -7,8 +7,8 @@ Imports Xunit
 ''' <summary>
 ''' Jobs and tasks: their cards with the work tree, attachments through the link clipboard,
 ''' report parameters with the wizard and dialog models, and the profiling of work requests. The
-''' seed's family of task 3201 (job 3202, its subtask 3203) and the works 3210 and 3211 are these
-''' tests' own. The bodies run in the site's domain and capture nothing.
+''' seed's family of task 3201 (job 3202, its subtask 3203) and the works 3210, 3211 and 3212 are
+''' these tests' own. The bodies run in the site's domain and capture nothing.
 ''' </summary>
 Public Class WorkTests
 
@@ -58,6 +58,18 @@ Public Class WorkTests
 
                 Dim Notification As New Models.JobNotification(WebSession.Context.Jobs.GetJobByID(3202))
                 Assert.Equal({"C", "L", "Administrator", "John Doe"}, {Notification.JobKind, Notification.Importance, Notification.Initiator, Notification.Performer})
+            End Sub, Cookies:=Admin)
+    End Sub
+
+    <Fact>
+    Public Sub ASubtaskOfTheTaskItselfIsItsChildInTheTreeOfTheFamilysCards()
+        Site.Run(
+            Sub()
+                TestUser.SignIn("admin", "admin")
+                Dim Tree = Function(ID As Integer) DirectCast(WebSession.ModelFactory.GetObjectModel(ID, API.ObjectType.Task), Models.CustomWorkModel).WorkTree
+                Const Subtree = "<Task ID=""3210"" Subject=""Gather the signed copies"" State=""I""><Task ID=""3212"" Subject=""Sort the signed copies"" State=""I"" />"
+                Assert.Contains(Subtree, Tree(3210))
+                Assert.Contains(Subtree, Tree(3212))
             End Sub, Cookies:=Admin)
     End Sub
 

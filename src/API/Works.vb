@@ -156,7 +156,8 @@ Namespace API
             If Work.Type = "JOB" Then Node.SetAttribute("Performer", CStr(If(Work.Value("Performer"), "")))
             Dim WorkID = CStr(Work.ID)
             For Each Child In Works.Where(Function(W) (W.Type = "JOB" AndAlso Work.Type = "TASK" AndAlso CStr(W.Value("Task")) = WorkID) OrElse
-                                                    (W.Type = "TASK" AndAlso CStr(W.Value("LeaderJob")) = WorkID))
+                                                    (W.Type = "TASK" AndAlso CStr(W.Value("LeaderJob")) = WorkID) OrElse
+                                                    (W.Type = "TASK" AndAlso CStr(W.Value("LeaderTask")) = WorkID AndAlso Val(W.Value("LeaderJob")) = 0))
                 AddWorks(Doc, Node, Works, Child)
             Next
         End Sub
