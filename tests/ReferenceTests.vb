@@ -190,6 +190,9 @@ Public Class ReferenceTests
                     Assert.True(HelpSystemHelper.IsAvailable)
                     Assert.Equal("https://help.example.invalid/en/contract.html", Urls("2001"))
                     Assert.Equal("https://help.example.invalid/en/index.html", Urls("9999"))
+                    ' A caption requisite the reference lacks gives the empty caption.
+                    Config("", "HelpLinks#ObjectID#Title")
+                    Assert.Equal("(no caption)", HelpSystemHelper.GetLinks("2001")("https://help.example.invalid/en/contract.html"))
 
                     Config("", "")
                     Assert.False(HelpSystemHelper.IsAvailable)

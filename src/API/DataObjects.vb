@@ -91,11 +91,20 @@ Namespace API
             End Get
         End Property
 
-        ''' <summary>The requisite; throws RequisiteNotFoundException for one the object lacks.</summary>
+        ''' <summary>The requisites the object was read with (Nothing when read whole).</summary>
+        Friend FListed As IEnumerable(Of String)
+
+        ''' <summary>
+        ''' The requisite; throws RequisiteNotFoundException for one the object lacks, or gives
+        ''' Nothing when the object was read with a list that names it.
+        ''' </summary>
         Public ReadOnly Property Requisites(Name As String) As Requisite
             Get
                 Dim Description = Factory.RequisitesDescriptions(Name)
-                If Description Is Nothing AndAlso Not FData.Requisites.ContainsKey(Name) Then Throw New RequisiteNotFoundException(Name)
+                If Description Is Nothing AndAlso Not FData.Requisites.ContainsKey(Name) Then
+                    If FListed IsNot Nothing AndAlso FListed.Contains(Name, StringComparer.OrdinalIgnoreCase) Then Return Nothing
+                    Throw New RequisiteNotFoundException(Name)
+                End If
                 Return New Requisite(Me, Name, Description)
             End Get
         End Property

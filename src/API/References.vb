@@ -109,7 +109,7 @@ Namespace API
             End If
             Found = Found.Skip(Math.Max(Skip, 0))
             If Take >= 0 Then Found = Found.Take(Take)
-            Return Found.Select(Function(R) New ReferenceRecord(R, FactoryContext, Me)).ToList()
+            Return Found.Select(Function(R) New ReferenceRecord(R, FactoryContext, Me) With {.FListed = Requisites}).ToList()
         End Function
 
         Public Function GetAllRecords(Requisites As String(), Expression As String, Direction As SortDirection, Skip As Integer, Take As Integer,
