@@ -43,6 +43,21 @@ Public Class ExtensionTests
     End Sub
 
     <Fact>
+    Public Sub OneUsersMergeLeavesTheExtensionsOwnSettingsAlone()
+        Site.Run(Sub()
+            ' Auditing, for admins and visitors, hides Currencies and opens Users, which Standard has read-only.
+            IO.File.WriteAllText(IO.Path.Combine(Settings.Extension.ExtensionDir, "Auditing.xml"),
+                "<Extension name=""Auditing""><Authorization><Allow groups=""Admins;Visitors"" /></Authorization><AvailableObjects><References>" &
+                "<Reference name=""Currencies"" access=""NONE"" /><Reference name=""Users"" access=""FULL"" /></References></AvailableObjects></Extension>")
+            Settings.Extension.ReloadExtensions()
+            AsUser("admin", "admin", Sub() Assert.Equal(ItemAccessMode.ReadOnly, Ext.AvailableObjectsSettings.References("Currencies").AccessMode))
+            Dim Own = Function(Name As String, Ref As String) Settings.Extension.Extensions(Name).AvailableObjectsSettings.References(Ref).AccessMode
+            Assert.Equal({ItemAccessMode.None, ItemAccessMode.ReadOnly}, {Own("Auditing", "Currencies"), Own("Standard", "Users")})
+            AsUser("guest", "guest", Sub() Assert.False(Ext.IsReferenceAvailableForRead("Currencies")))
+        End Sub, OwnSite:=True)
+    End Sub
+
+    <Fact>
     Public Sub CurrentExtensionCardsAndLocalization()
         Site.Run(Sub()
             AsUser("jdoe", "secret", Sub()

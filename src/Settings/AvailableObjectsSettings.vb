@@ -178,7 +178,8 @@ Public Class AvailableObjectsSettings
 
                     End If
                 Else
-                    FReferences.Add(Item)
+                    ' A copy, so raising it later changes this list only, not the extension's own item.
+                    FReferences.Add(Item.Copy())
                 End If
             Next
         End If
@@ -288,6 +289,10 @@ Public Class AvailableReference
         End Get
     End Property
 
+
+    Friend Function Copy() As AvailableReference
+        Return DirectCast(MemberwiseClone(), AvailableReference)
+    End Function
 
     Friend Sub New(ByVal Node As XElement)
         MyBase.New(Node)
