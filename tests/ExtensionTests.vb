@@ -58,6 +58,23 @@ Public Class ExtensionTests
     End Sub
 
     <Fact>
+    Public Sub ARussianServerSpeaksRussian()
+        Site.Run(Sub()
+            Dim Store = GetType(API.Application).GetProperty("Store", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+            DirectCast(Store, SBRSE.Server.ServerStore).System.Language = "ru"
+            Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
+            Try
+                Settings.Extension.ReloadExtensions()
+                Assert.Equal("Не удалось войти в систему. Проверьте имя пользователя и пароль.", WebSession.L("ERR_LOGIN_FAILED"))
+                Assert.Equal("Стандартное", Settings.Extension.Extensions("Standard").GetLocalizationString("STANDARD_TITLE"))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = Culture
+            End Try
+        End Sub, OwnSite:=True)
+    End Sub
+
+    <Fact>
     Public Sub CurrentExtensionCardsAndLocalization()
         Site.Run(Sub()
             AsUser("jdoe", "secret", Sub()
