@@ -43,6 +43,38 @@ Public Class ExtensionTests
     End Sub
 
     <Fact>
+    Public Sub OneUsersMergeLeavesTheExtensionsOwnSettingsAlone()
+        Site.Run(Sub()
+            ' Auditing, for admins and visitors, hides Currencies and opens Users, which Standard has read-only.
+            IO.File.WriteAllText(IO.Path.Combine(Settings.Extension.ExtensionDir, "Auditing.xml"),
+                "<Extension name=""Auditing""><Authorization><Allow groups=""Admins;Visitors"" /></Authorization><AvailableObjects><References>" &
+                "<Reference name=""Currencies"" access=""NONE"" /><Reference name=""Users"" access=""FULL"" /></References></AvailableObjects></Extension>")
+            Settings.Extension.ReloadExtensions()
+            AsUser("admin", "admin", Sub() Assert.Equal(ItemAccessMode.ReadOnly, Ext.AvailableObjectsSettings.References("Currencies").AccessMode))
+            Dim Own = Function(Name As String, Ref As String) Settings.Extension.Extensions(Name).AvailableObjectsSettings.References(Ref).AccessMode
+            Assert.Equal({ItemAccessMode.None, ItemAccessMode.ReadOnly}, {Own("Auditing", "Currencies"), Own("Standard", "Users")})
+            AsUser("guest", "guest", Sub() Assert.False(Ext.IsReferenceAvailableForRead("Currencies")))
+        End Sub, OwnSite:=True)
+    End Sub
+
+    <Fact>
+    Public Sub ARussianServerSpeaksRussian()
+        Site.Run(Sub()
+            Dim Store = GetType(API.Application).GetProperty("Store", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+            DirectCast(Store, SBRSE.Server.ServerStore).System.Language = "ru"
+            Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
+            Try
+                Settings.Extension.ReloadExtensions()
+                Assert.Equal("Не удалось войти в систему. Проверьте имя пользователя и пароль.", WebSession.L("ERR_LOGIN_FAILED"))
+                Assert.Equal("Стандартное", Settings.Extension.Extensions("Standard").GetLocalizationString("STANDARD_TITLE"))
+            Finally
+                Threading.Thread.CurrentThread.CurrentCulture = Culture
+            End Try
+        End Sub, OwnSite:=True)
+    End Sub
+
+    <Fact>
     Public Sub CurrentExtensionCardsAndLocalization()
         Site.Run(Sub()
             AsUser("jdoe", "secret", Sub()
