@@ -58,12 +58,13 @@ Public Class Site
     ''' <summary>
     ''' Runs the body in a request for the page, with the query and the cookies
     ''' ("name=value;..."); the server has been started up to its licence check and past it.
-    ''' With OwnSite, in a copy of the site of its own, which the shared one never sees and which
-    ''' nothing has started.
+    ''' With OwnSite, in a copy of the site of its own, which the shared one never sees; with
+    ''' Started False, one that nothing has started.
     ''' </summary>
     Public Shared Sub Run(Body As Action, Optional Page As String = "default.aspx", Optional Query As String = "",
-                          Optional Cookies As String = "", Optional Headers As String = "", Optional OwnSite As Boolean = False)
-        Dim Failure = If(OwnSite, CreateHost(Nothing), Host()).Run(Body, Page, Query, Cookies, Headers, Not OwnSite)
+                          Optional Cookies As String = "", Optional Headers As String = "", Optional OwnSite As Boolean = False,
+                          Optional Started As Boolean = True)
+        Dim Failure = If(OwnSite, CreateHost(Nothing), Host()).Run(Body, Page, Query, Cookies, Headers, Started)
         If Failure IsNot Nothing Then Throw New Xunit.Sdk.XunitException(Failure)
     End Sub
 

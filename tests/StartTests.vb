@@ -27,7 +27,7 @@ Public Class StartTests
                 End Sub)
                 App.Application_End(App, EventArgs.Empty)
                 Assert.Null(SessionHelper.Session("Basket", "ended-with-the-application"))
-            End Sub, OwnSite:=True)
+            End Sub, OwnSite:=True, Started:=False)
     End Sub
 
     <Fact>
