@@ -92,7 +92,7 @@ Namespace API
         End Property
 
         ''' <summary>The requisites the object was read with (Nothing when read whole).</summary>
-        Friend FListed As IEnumerable(Of String)
+        Friend FListed As HashSet(Of String)
 
         ''' <summary>
         ''' The requisite; throws RequisiteNotFoundException for one the object lacks, or gives
@@ -102,7 +102,7 @@ Namespace API
             Get
                 Dim Description = Factory.RequisitesDescriptions(Name)
                 If Description Is Nothing AndAlso Not FData.Requisites.ContainsKey(Name) Then
-                    If FListed IsNot Nothing AndAlso FListed.Contains(Name, StringComparer.OrdinalIgnoreCase) Then Return Nothing
+                    If FListed IsNot Nothing AndAlso FListed.Contains(Name) Then Return Nothing
                     Throw New RequisiteNotFoundException(Name)
                 End If
                 Return New Requisite(Me, Name, Description)

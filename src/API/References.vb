@@ -109,7 +109,8 @@ Namespace API
             End If
             Found = Found.Skip(Math.Max(Skip, 0))
             If Take >= 0 Then Found = Found.Take(Take)
-            Return Found.Select(Function(R) New ReferenceRecord(R, FactoryContext, Me) With {.FListed = Requisites}).ToList()
+            Dim Listed = If(Requisites Is Nothing, Nothing, New HashSet(Of String)(Requisites, StringComparer.OrdinalIgnoreCase))
+            Return Found.Select(Function(R) New ReferenceRecord(R, FactoryContext, Me) With {.FListed = Listed}).ToList()
         End Function
 
         Public Function GetAllRecords(Requisites As String(), Expression As String, Direction As SortDirection, Skip As Integer, Take As Integer,
