@@ -58,6 +58,20 @@ Public Class ExtensionTests
     End Sub
 
     <Fact>
+    Public Sub ReloadingEveryExtensionServesTheChangedCard()
+        Site.Run(Sub()
+            Dim Audit = Function(Text As String) "<Extension name=""Auditing""><Cards><Card type=""EDocument"" edoctype=""AUDIT""><Tabs>" &
+                "<Tab id=""Main"" text=""" & Text & """ /></Tabs></Card></Cards></Extension>"
+            Dim FileName = IO.Path.Combine(Settings.Extension.ExtensionDir, "Auditing.xml")
+            IO.File.WriteAllText(FileName, Audit("Audit card v3"))
+            Settings.Extension.ReloadExtensions()
+            IO.File.WriteAllText(FileName, Audit("Audit card v4"))
+            Settings.Extension.ReloadExtensions()
+            AsUser("jdoe", "secret", Sub() Assert.Equal("Audit card v4", Ext.CardSettings("EDocument", "AUDIT").Tabs("Main").Text))
+        End Sub, OwnSite:=True)
+    End Sub
+
+    <Fact>
     Public Sub ARussianServerSpeaksRussian()
         Site.Run(Sub()
             Dim Store = GetType(API.Application).GetProperty("Store", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)

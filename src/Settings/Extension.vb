@@ -124,6 +124,9 @@ Namespace Settings
         End Property
 
         Public Shared Sub ReloadExtensions()
+            ' Every load adds its cards to the shared container again, so a reload of all of them
+            ' starts from an empty one.
+            FCommonCardsSettings = New CardContainer
             ' Keep this order, because InitExtensionList builds extensions over the default
             ' settings that this step has just replaced.
             InitDefaultExtension()
