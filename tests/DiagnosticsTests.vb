@@ -103,6 +103,7 @@ Public Class DiagnosticsTests
                 Traced("edocument.aspx", "id=2001&e=" & Id, "",
                        Sub() DocumentOperationProfiler.Current.SetOperation(ProfilingOperation.poWebEDocumentOpenCard, WebSession.Context.EDocuments.GetDocumentByID(2001)))
                 Traced("customwork.asmx/Save", "w=" & Id, "{""CustomWorkID"": ""9100""}")
+                Traced("factories.asmx/CreatePreconfiguredRecord", "n=" & Id, "{""RefCode"": ""DEPTS""}")
 
                 Dim Card = TraceLine("POST /cardform.asmx/Save?c=" & Id)
                 Assert.Equal({"poWebReferenceSave", "", "7", "ctReference", "", "", "", "DEPTS"}, Card.Skip(8).Take(8))
@@ -118,6 +119,8 @@ Public Class DiagnosticsTests
                 Assert.Equal({"poWebEDocumentOpenCard", "2001", "ctEDocument"}, {DocPage(8), DocPage(10), DocPage(11)})
                 Dim Work = TraceLine("POST /customwork.asmx/Save?w=" & Id)
                 Assert.Equal({"poWebCustTaskSaveCard", "9100", "ctCustomWork"}, {Work(8), Work(10), Work(11)})
+                Dim Created = TraceLine("POST /factories.asmx/CreatePreconfiguredRecord?n=" & Id)
+                Assert.Equal({"poWebReferenceCreate", "ctReference", "DEPTS"}, {Created(8), Created(11), Created(15)})
                 ' Their lines would be there by now, written before the later one.
                 Assert.DoesNotContain(Directory.GetFiles(HttpContext.Current.Server.MapPath("~/Logs/Trace"), "*.prf").SelectMany(AddressOf ReadLines),
                                       Function(L) L.Contains("?r=" & Id) OrElse L.Contains("?off=" & Id))

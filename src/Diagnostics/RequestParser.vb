@@ -57,6 +57,7 @@ Namespace Diagnostics
                 CustomWorkOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
                 DocumentOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
                 FolderOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
+                ReferenceOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
 
             ElseIf url.Contains("/cardform.asmx") Then
                 DocumentOperationProfiler.SetWebServiceOperation(TraceEntry, Request, RequestParams)
