@@ -109,9 +109,9 @@ Public Class WorkTests
                 Assert.False(WebSession.Context.Jobs.GetJobByID(3211).GlobalLock.IsLocked)
                 Assert.False(WebSession.Context.Tasks.GetTaskByID(3210).GlobalLock.IsLocked)
 
-                Utils.DeleteLinksFromJob(3211, Utils.MakeLinksList(Links), Message)
+                Assert.Equal(2, Utils.DeleteLinksFromJob(3211, Utils.MakeLinksList(Links), Message))
                 Assert.Equal("Not attached: 2999", Message)
-                Utils.DeleteLinksFromTask(3210, Utils.MakeLinksList(Links.Take(2)), Message)
+                Assert.Equal(2, Utils.DeleteLinksFromTask(3210, Utils.MakeLinksList(Links.Take(2)), Message))
                 Assert.Equal("", Message)
                 Utils.DeleteLinksFromTask(3210, Utils.MakeLinksList(Links.Take(1)), Message)
                 Assert.Equal("Not attached: 2002", Message)

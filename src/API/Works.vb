@@ -170,8 +170,8 @@ Namespace API
             End SyncLock
         End Sub
 
-        ''' <summary>Detaches the objects; the error names those that were not attached.</summary>
-        Public Sub DetachAll(Links As List(Of Link), ByRef ErrorMessage As String)
+        ''' <summary>Detaches the objects and counts them; the error names those that were not attached.</summary>
+        Public Function DetachAll(Links As List(Of Link), ByRef ErrorMessage As String) As Integer
             Dim Missing As New List(Of String)
             SyncLock OwnerContext.Store
                 For Each Item In Links
@@ -180,7 +180,8 @@ Namespace API
             End SyncLock
             ErrorMessage = If(Missing.Any(), "Not attached: " & String.Join(", ", Missing), "")
             Save()
-        End Sub
+            Return Links.Count - Missing.Count
+        End Function
 
         Friend ReadOnly Property Attachments As IEnumerable(Of Link)
             Get

@@ -1028,7 +1028,7 @@ Public Class Utils
             TargetJob = WebSession.Context.Jobs.GetJobByID(JobID)
             If TargetJob IsNot Nothing Then
                 SyncLock TargetJob
-                    TargetJob.DetachAll(CType(Links, List(Of API.Link)), ErrorMessage)
+                    Count = TargetJob.DetachAll(CType(Links, List(Of API.Link)), ErrorMessage)
                 End SyncLock
             End If
         Catch ex As Exception
@@ -1049,7 +1049,7 @@ Public Class Utils
             TargetTask = WebSession.Context.Tasks.GetTaskByID(TaskID)
             If TargetTask IsNot Nothing Then
                 SyncLock TargetTask
-                    TargetTask.DetachAll(CType(Links, List(Of API.Link)), ErrorMessage)
+                    Count = TargetTask.DetachAll(CType(Links, List(Of API.Link)), ErrorMessage)
                 End SyncLock
             End If
         Catch ex As Exception
