@@ -1380,7 +1380,7 @@ Public Class Utils
         Body.ExportToFile(EDocument.ExportMode.View, FileName, False, EDocument.ExportedSignaturesType.None)
         Body = Nothing
         Content = File.ReadAllText(FileName)
-        If Content.Contains("<html>") Then
+        If Regex.IsMatch(Content, "<html[\s>]", RegexOptions.IgnoreCase) Then
             Return "index.html"
         End If
         File.Delete(FileName)
