@@ -123,10 +123,13 @@ Namespace Management
     ''' letter, a digit or "-", so "a b.txt" becomes "a_b.txt" and "%" vanishes.
     ''' </summary>
     Public Shared Function ConvertToTranslit(ByVal Str As String) As String
-      ' The table is built lazily, because it is empty until the first call.
-      If charFilter.Count = 0 Then
-        InitConverterToTranslit()
-      End If
+      ' The table is built lazily, because it is empty until the first call. Callers wait for a
+      ' build under way, so none reads a partly filled table.
+      SyncLock charFilter
+        If charFilter.Count = 0 Then
+          InitConverterToTranslit()
+        End If
+      End SyncLock
 
       If String.IsNullOrEmpty(Str) Then
         Return ""
