@@ -24,9 +24,9 @@ Namespace Management
 Public Class Utils
 
     Public Const EndRenderControlBlock As String = "<!-- End RENDERCONTROL BLOCK -->"
-    Private Shared InputStr As String
+    <ThreadStatic> Private Shared InputStr As String
     Private Shared FResourceManager As ResourceManager
-    Private Shared FolderCoverCreatedDate As New Dictionary(Of Integer, DateTime)
+    Private Shared FolderCoverCreatedDate As New Concurrent.ConcurrentDictionary(Of Integer, DateTime)
 
     Public Shared ReadOnly Property ProductName() As Object
         Get
