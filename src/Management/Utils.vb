@@ -1454,7 +1454,7 @@ Public Class Utils
                                 Info.Href = String.Format("/reference.aspx?id={0}&compcode={1}", IDReq.Requisite.Value, If(String.IsNullOrEmpty(Props.RealReferenceName), Props.ReferenceNameAsAlias, Props.RealReferenceName))
                             End If
                         End If
-                        If Not Props.IgnoreIfDuplicate OrElse Not Result.Requisites.Any(Function(R) R.Text = HttpUtility.HtmlEncode(Info.Text)) Then
+                        If Not Props.IgnoreIfDuplicate OrElse Not Result.Requisites.Any(Function(R) R.Text = Info.Text) Then
                             Result.Requisites.Add(Info)
                         End If
                     ElseIf Props.IsImage Then
