@@ -100,10 +100,12 @@ Namespace Diagnostics
         If FInstancesLock.TryEnterReadLock(THREAD_LOOP_TRY_ENTER_LOCK_TIMEOUT_MS) Then
           Try
             For Each LogInstance As DiagnosticLog In FInstances
-              WriteLogLines(LogInstance)
+              Try
+                WriteLogLines(LogInstance)
+              Catch ex As Exception
+                ' Do not crash thread, nor hold up the other logs!
+              End Try
             Next
-          Catch ex As Exception
-            ' Do not crash thread!
           Finally
             FInstancesLock.ExitReadLock()
           End Try
@@ -128,10 +130,11 @@ Namespace Diagnostics
             If FEntriesQueue.Count() > 0 Then
               WriteLogLines(Me)
             End If
-            FLogFileWriter.Close() : FLogFileWriter = Nothing
-            FLogFileStream.Close() : FLogFileStream = Nothing
           Catch ex As Exception
 
+          Finally
+            If FLogFileWriter IsNot Nothing Then FLogFileWriter.Close() : FLogFileWriter = Nothing
+            If FLogFileStream IsNot Nothing Then FLogFileStream.Close() : FLogFileStream = Nothing
           End Try
         End If
       End If

@@ -81,10 +81,10 @@ Namespace Diagnostics
                 Dim Obj = Utils.FromJSON(Of Dictionary(Of String, Object))(CType(RequestParams("Obj"), String))
                 ' Only Kind "edoc" (any case) is claimed. Other kinds are left for the other
                 ' profilers.
-                If Obj("Kind") IsNot Nothing AndAlso CType(Obj("Kind"), String).ToLower = "edoc" Then
+                If Obj.ContainsKey("Kind") AndAlso Obj("Kind") IsNot Nothing AndAlso CType(Obj("Kind"), String).ToLower = "edoc" Then
                     TraceEntry.NewOperation(ProfilingOperation.poWebEDocumentSaveCard)
                     TraceEntry.LastOperationParams(1) = "ctEDocument"
-                    TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
+                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
                 End If
             End If
         End Sub

@@ -62,11 +62,11 @@ Namespace Diagnostics
             ElseIf url.Contains("/cardform.asmx/save") AndAlso RequestParams.ContainsKey("Obj") Then
                 Dim Obj = Utils.FromJSON(Of Dictionary(Of String, Object))(CType(RequestParams("Obj"), String))
                 ' The ID and reference code come from the card JSON, not from the request keys.
-                If CType(Obj("Kind"), String).ToLower = "ref" Then
+                If Obj.ContainsKey("Kind") AndAlso CType(Obj("Kind"), String).ToLower = "ref" Then
                     TraceEntry.NewOperation(ProfilingOperation.poWebReferenceSave)
                     TraceEntry.LastOperationParams(1) = "ctReference"
-                    TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
-                    TraceEntry.LastOperationParams(5) = CType(Obj("CompCode"), String)
+                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
+                    If Obj.ContainsKey("CompCode") Then TraceEntry.LastOperationParams(5) = CType(Obj("CompCode"), String)
                 End If
             End If
         End Sub
