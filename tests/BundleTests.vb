@@ -46,9 +46,10 @@ Public Class BundleTests
             Sub()
                 Dim Dir = Sources("bt-dbg", "a.js", "var a = 1;", "b.js", "var b = 2;")
                 Dim Tags = BaseBundle.CreateInstanse(BundleType.JavaScript).Add("~/bt-dbg/a.js").Add("~/bt-dbg/none.js").Add("~/bt-dbg/b.js").
-                    ForceDebug.Render("~/bt-dbg/all.js")
+                    AddString("var c = 3;").ForceDebug.Render("~/bt-dbg/all.js")
                 Assert.Equal("<script src=""/bt-dbg/a.js?h=" & Utils.MD5(File.ReadAllBytes(Path.Combine(Dir, "a.js"))) & """></script>" & Environment.NewLine &
-                             "<script src=""/bt-dbg/b.js?h=" & Utils.MD5(File.ReadAllBytes(Path.Combine(Dir, "b.js"))) & """></script>" & Environment.NewLine, Tags)
+                             "<script src=""/bt-dbg/b.js?h=" & Utils.MD5(File.ReadAllBytes(Path.Combine(Dir, "b.js"))) & """></script>" & Environment.NewLine &
+                             "<script>var c = 3;</script>" & Environment.NewLine, Tags)
                 Assert.False(File.Exists(Path.Combine(Dir, "all.js")))
             End Sub)
     End Sub

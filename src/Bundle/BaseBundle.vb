@@ -109,8 +109,8 @@ Public MustInherit Class BaseBundle
         For Each FileName As String In FFileNames
             Try
                 ' Debug emits one tag per source file, each hashed on its own bytes, so the files
-                ' are served separately and unminified.
-                StringBuilder.AppendLine(RenderTag(FileName, Management.Utils.MD5(TryReadAllBytes(MapPath(FileName)))))
+                ' are served separately and unminified. Inline content has no file: its tag holds it.
+                StringBuilder.AppendLine(RenderTag(FileName, If(FileName.StartsWith("!"), Nothing, Management.Utils.MD5(TryReadAllBytes(MapPath(FileName))))))
             Catch ioEx As System.IO.IOException
                 Log.LogException(ioEx)
                 Continue For
@@ -316,6 +316,8 @@ Public Class CSSBundle
     End Function
 
     Protected Overrides Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String
+        ' Inline content ("!" prefix) is written into a style element.
+        If FileName.StartsWith("!") Then Return "<style type=""text/css"">" & FileName.Substring(1) & "</style>"
         ' Drops the first character of the virtual path, e.g. "~/a.css" becomes "/a.css".
         Dim File As String = FileName.Substring(1)
         Return String.Format("<link rel=""stylesheet"" type=""text/css"" href=""{0}?h={1}"" />", File, Hash)
@@ -344,6 +346,7 @@ Public Class JavaScriptBundle
     End Function
 
     Protected Overrides Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String
+        If FileName.StartsWith("!") Then Return "<script>" & FileName.Substring(1) & "</script>"
         Dim File As String = FileName.Substring(1)
         Return String.Format("<script src=""{0}?h={1}""></script>", File, Hash)
     End Function
