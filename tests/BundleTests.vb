@@ -82,6 +82,10 @@ Public Class BundleTests
                 Assert.DoesNotContain(Path.Combine(Dir, "good.js") & "(", Result)
                 Assert.Contains("var good = 1;" & vbCrLf & ";", Result)
                 Assert.EndsWith("function broken( {" & vbCrLf & ";" & Environment.NewLine & Environment.NewLine, Result)
+                ' A minifier that throws (here its map can't be written) leaves the bundle unminified, not empty.
+                Directory.CreateDirectory(Path.Combine(Dir, "one.js.map"))
+                BaseBundle.CreateInstanse(BundleType.JavaScript).Add("~/bt-err/good.js").ForceRelease.Render("~/bt-err/one.js")
+                Assert.Contains("var good = 1;", File.ReadAllText(Path.Combine(Dir, "one.js")))
             End Sub)
     End Sub
 

@@ -166,6 +166,8 @@ Public MustInherit Class BaseBundle
         Catch ex As Exception
             Log.LogWarning("!Minify {0}: error. See next message.", FType.ToString())
             Log.LogException(ex)
+            ' The bundle is written unminified, so the page still gets the code.
+            Minified = Content.ToString()
         End Try
 
 
