@@ -93,11 +93,13 @@ Public MustInherit Class BaseBundle
         Dim renderedContent As String = ""
         ' Only the first Render for a given FileName builds output. Later calls, from any
         ' instance, get the cached tag even if their file list or settings differ, for the life of
-        ' the process.
-        If (Not FRendered.TryGetValue(FileName, renderedContent)) Then
-            renderedContent = If(FIsDebug, RenderDebug(FileName), RenderRelease(FileName))
-            FRendered(FileName) = renderedContent
-        End If
+        ' the process. The lock keeps two requests from building and writing the same file at once.
+        SyncLock FMificationSyncObject
+            If (Not FRendered.TryGetValue(FileName, renderedContent)) Then
+                renderedContent = If(FIsDebug, RenderDebug(FileName), RenderRelease(FileName))
+                FRendered(FileName) = renderedContent
+            End If
+        End SyncLock
         Return renderedContent
     End Function
 
