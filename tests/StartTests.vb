@@ -55,6 +55,14 @@ Public Class StartTests
                 Assert.True(API.Reports.SBApplicationPool.IsOpen)
                 Assert.True(WebServer.RequestTracer.IsEnabled)
             End Sub)
+        ' Here, outside the site: a ";" list of folder columns gives clones that keep the column's sort settings.
+        Dim FileName = Path.GetTempFileName()
+        File.WriteAllText(FileName, File.ReadAllText(Path.Combine(Site.Folder, "App_Data", "ListViewSettings.Conterra.xml")).
+            Replace("<Column Name=""Modified""", "<Column Name=""Modified;Changed"""))
+        Settings.ColumnSettings.Init(FileName)
+        File.Delete(FileName)
+        Dim Changed = DirectCast(Settings.ColumnSettings.FolderColumns("Changed"), Settings.ColumnDescribe)
+        Assert.Equal({"Modified", "2", "False"}, {Changed.SortHeader, Changed.SortPriority, CStr(Changed.SortAscendingByDefault)})
     End Sub
 
     <Fact>

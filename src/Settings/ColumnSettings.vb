@@ -219,6 +219,9 @@ Namespace Settings
 				.Visible = Visible
 				.Head = Head
 				.InNewWindow = InNewWindow
+				.SortHeader = SortHeader
+				.SortPriority = SortPriority
+				.SortAscendingByDefault = SortAscendingByDefault
 				.[Property] = Me.[Property]
 			End With
 			Return NewColumn
