@@ -102,12 +102,11 @@ Namespace Settings
 		'в декларациях столбцов с отмеченным изменяемым параметрам (ParamName) через "?", в обработчике JavaScript - без изменеий
 		'при загрузке настроек добавляем "?", если он не был предусмотрен
 		Private Shared Function GetColumns(nodes As System.Xml.XmlNodeList) As Hashtable
-			Dim result As Hashtable = Nothing
+			Dim result As New Hashtable()
 			Dim c As ColumnDescribe
 			Dim xs As New System.Xml.Serialization.XmlSerializer(GetType(ColumnDescribe))
-			' Returns Nothing when no nodes match.
+			' Returns an empty table when no nodes match.
 			If (nodes IsNot Nothing) AndAlso (nodes.Count > 0) Then
-				result = New Hashtable()
 				For Each node As System.Xml.XmlNode In nodes
 					c = DirectCast(xs.Deserialize(New IO.StringReader(node.OuterXml)), ColumnDescribe)
 
@@ -149,8 +148,7 @@ Namespace Settings
 
 			End If
 
-			' Every section needs at least one Column, because the empty column is added to each
-			' table below.
+			' A section with no Column gives an empty table, to which the empty column is added below.
 			FEDocumentColumns = GetColumns(doc.SelectNodes("//EDocuments/Column"))
 			FTaskColumns = GetColumns(doc.SelectNodes("//Tasks/Column"))
 			FJobColumns = GetColumns(doc.SelectNodes("//Jobs/Column"))
