@@ -15,4 +15,12 @@ Public Class SettingsFilesTests
         Assert.Equal("/App_Sprites/Doc/unknown_32.png", View.ImgByExtension("xyz"))
     End Sub
 
+    <Fact>
+    Public Sub AnOrderedDictionaryOfSettingsFindsAPairAndCopiesItsPairs()
+        Dim Cover As New FolderCoverSettings("/covers/a.html")
+        Dim Dict As New OrderedDictionary(Of String, FolderCoverSettings) From {{"a", Cover}, {"b", New FolderCoverSettings("/covers/b.html")}}
+        Assert.True(Dict.Contains(New KeyValuePair(Of String, FolderCoverSettings)("A", Cover)))
+        Assert.Equal({"a", "b"}, Dict.ToList().Select(Function(Pair) Pair.Key))
+    End Sub
+
 End Class

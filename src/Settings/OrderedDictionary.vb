@@ -34,11 +34,15 @@ Namespace Settings
         Public Function Contains(item As System.Collections.Generic.KeyValuePair(Of TKey, TValue)) As Boolean Implements System.Collections.Generic.ICollection(Of System.Collections.Generic.KeyValuePair(Of TKey, TValue)).Contains
             ' True only when the key is present and its stored value equals item.Value.
             If Not FDict.Contains(item.Key) Then Return False
-            Return (FDict.Item(item.Key) = item.Value)
+            Return Object.Equals(FDict.Item(item.Key), item.Value)
         End Function
 
         Public Sub CopyTo(array() As System.Collections.Generic.KeyValuePair(Of TKey, TValue), arrayIndex As Integer) Implements System.Collections.Generic.ICollection(Of System.Collections.Generic.KeyValuePair(Of TKey, TValue)).CopyTo
-            FDict.CopyTo(array, arrayIndex)
+            ' The inner dictionary holds DictionaryEntry items, so each is copied as a pair.
+            For Each Item As KeyValuePair(Of TKey, TValue) In Me
+                array(arrayIndex) = Item
+                arrayIndex += 1
+            Next
         End Sub
 
         Public ReadOnly Property Count As Integer Implements System.Collections.Generic.ICollection(Of System.Collections.Generic.KeyValuePair(Of TKey, TValue)).Count
