@@ -67,6 +67,9 @@ Public Class ExtensionTests
             Settings.Extension.ReloadExtensions()
             IO.File.WriteAllText(FileName, Audit("Audit card v4"))
             Settings.Extension.ReloadExtensions()
+            ' Reloading one extension keeps the folder covers of the others (Standard's 1006).
+            Ext.ReloadExtension("Auditing")
+            Assert.True(Settings.Extension.CommonFolderCoverSettings.Contains("1006"))
             AsUser("jdoe", "secret", Sub() Assert.Equal("Audit card v4", Ext.CardSettings("EDocument", "AUDIT").Tabs("Main").Text))
         End Sub, OwnSite:=True)
     End Sub

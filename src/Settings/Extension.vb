@@ -136,9 +136,9 @@ Namespace Settings
         Public Shared Sub ReloadExtension(ExtensionName As String)
             Dim ext As Extension
             Try
-                ' Defaults are reloaded first, so the rebuilt extension merges over the current
-                ' defaults.
-                InitDefaultExtension()
+                ' The defaults are not loaded again: that would replace the shared folder covers and
+                ' layer the defaults' reports, references, dialogs and folders over every other
+                ' extension's. The rebuilt extension merges over the defaults loaded with the list.
                 SyncLock (FExtensionListSync)
                     ' Remove this extension's cards before rebuilding it. CreateFromFile adds its
                     ' Card and ToolPanel nodes to the shared container again under the same name.
