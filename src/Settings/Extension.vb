@@ -67,8 +67,9 @@ Namespace Settings
             Dim ext As Extension
             SyncLock (FExtensionListSync)
                 ' The list is rebuilt from scratch, so extensions whose files were removed
-                ' disappear on reload.
-                FExtensions = New Dictionary(Of String, Extension)
+                ' disappear on reload. It is published only when complete, so a reader never
+                ' sees it empty or partly filled.
+                Dim ExtensionList As New Dictionary(Of String, Extension)
                 ' The language folder is scanned before its parent. If both hold the same
                 ' extension name, the second Add fails and the first one stays.
                 Dim Directories() As String = {ExtensionDir, ParentDirectory(ExtensionDir)}
@@ -85,7 +86,7 @@ Namespace Settings
                                         ext = CreateFromFile(FileName)
                                         ' A duplicate name throws here. It is caught below, so one
                                         ' bad file doesn't stop the rest from loading.
-                                        FExtensions.Add(ext.Name, ext)
+                                        ExtensionList.Add(ext.Name, ext)
                                         Log.LogInfo("INIT_EXTENSION_SUCCESS", FileName)
                                     Catch ex As Exception
                                         Log.LogException(New Exception(L("ERROR_INIT_EXTENSION", FileName, ex.Message)))
@@ -95,6 +96,7 @@ Namespace Settings
                         Next
                     End If
                 Next
+                FExtensions = ExtensionList
             End SyncLock
         End Sub
 
@@ -147,10 +149,13 @@ Namespace Settings
                     ' list is left unchanged.
                     ext = Extensions(ExtensionName)
                     ext = CreateFromFile(ext.FileName, True)
-                    ' The old entry is removed only after the file has parsed, so a failed parse
-                    ' keeps the previous Extension in the list.
-                    Extensions.Remove(ExtensionName)
-                    Extensions.Add(ExtensionName, ext)
+                    ' The old entry is replaced only after the file has parsed, so a failed parse
+                    ' keeps the previous Extension in the list. The change is made on a copy that is
+                    ' then published, so a reader never sees the list while it changes.
+                    Dim ExtensionList As New Dictionary(Of String, Extension)(Extensions)
+                    ExtensionList.Remove(ExtensionName)
+                    ExtensionList.Add(ExtensionName, ext)
+                    FExtensions = ExtensionList
                 End SyncLock
             Catch ex As Exception
                 Log.LogException(New Exception(L("ERROR_INIT_EXTENSION", ExtensionName, ex.Message)))
