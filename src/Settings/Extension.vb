@@ -142,11 +142,13 @@ Namespace Settings
                 ' layer the defaults' reports, references, dialogs and folders over every other
                 ' extension's. The rebuilt extension merges over the defaults loaded with the list.
                 SyncLock (FExtensionListSync)
+                    ' An unknown name, a missing file or one that no longer parses throws here,
+                    ' before any card is removed. The error is caught below and logged, and the list
+                    ' and the cards are left unchanged.
+                    XDocument.Load(Extensions(ExtensionName).FileName)
                     ' Remove this extension's cards before rebuilding it. CreateFromFile adds its
                     ' Card and ToolPanel nodes to the shared container again under the same name.
                     FCommonCardsSettings.RemoveAllByExtensionName(ExtensionName)
-                    ' An unknown name throws here. The error is caught below and logged, and the
-                    ' list is left unchanged.
                     ext = Extensions(ExtensionName)
                     ext = CreateFromFile(ext.FileName, True)
                     ' The old entry is replaced only after the file has parsed, so a failed parse
