@@ -576,11 +576,11 @@ Namespace Settings
     End Class
 
     Private FLocalization As Dictionary(Of String, LocalizationDictionary)
-    Private FLocalizationJSFileNames As Dictionary(Of String, String)
+    Private FLocalizationJSFileNames As System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
 
     Public Sub New()
       FLocalization = New Dictionary(Of String, LocalizationDictionary)()
-      FLocalizationJSFileNames = New Dictionary(Of String, String)
+      FLocalizationJSFileNames = New System.Collections.Concurrent.ConcurrentDictionary(Of String, String)
     End Sub
 
     Public Sub Add(ByVal Name As String, ByVal Path As String, ByVal ExtensionName As String)
@@ -626,12 +626,14 @@ Namespace Settings
       End If
 
       ' Checked outside the lock so cached cultures skip locking; a thread that waited on the lock
-      ' writes the file again.
-      If Not FLocalizationJSFileNames.ContainsKey(CultureName) Then
+      ' writes the file again. The name is returned as read or written here, so a cache that Add
+      ' clears meanwhile can't make it fail.
+      Dim JSFileName As String = Nothing
+      If Not FLocalizationJSFileNames.TryGetValue(CultureName, JSFileName) Then
         SyncLock FLocalizationJSFileNames
           ' "" gives /js/localization/localization.js; "DE" gives
           ' /js/localization/localization.de.js.
-          Dim JSFileName As String = "/js/localization/localization" & If(CultureName <> "", ".", "") & CultureName.ToLower & ".js"
+          JSFileName = "/js/localization/localization" & If(CultureName <> "", ".", "") & CultureName.ToLower & ".js"
           If Not CreateLocalizationJSFile(JSFileName, FLocalization(CultureName)) Then
             ' A failed write is cached as Nothing, so it is not retried until Add clears the
             ' cache.
@@ -640,7 +642,7 @@ Namespace Settings
           FLocalizationJSFileNames(CultureName) = JSFileName
         End SyncLock
       End If
-      Return FLocalizationJSFileNames(CultureName)
+      Return JSFileName
     End Function
 
     Private Function CreateLocalizationJSFile(ByVal FileName As String, ByVal LocalizationDict As LocalizationDictionary) As Boolean
