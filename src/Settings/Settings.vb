@@ -140,8 +140,8 @@ Namespace Settings
                 ' Tabs with no base and no default tab take consecutive priorities from a
                 ' process-wide counter. For example, the first such tab gets 1000000000 and the
                 ' next gets 1000000001, so creation order is kept.
-                FPriority = CInt(If(ExtensionXMLNode.@priority, FPriorityDefault))
                 SyncLock FSyncLockObj
+                    FPriority = CInt(If(ExtensionXMLNode.@priority, FPriorityDefault))
                     ' The counter advances even when an explicit priority attribute was given.
                     FPriorityDefault += 1
                 End SyncLock
