@@ -103,7 +103,7 @@ Namespace Settings
         Private Shared Sub InitDefaultExtension()
             If API.Application.Language = ApplicationLanguage.en Then
                 ' The default document is built without a base. It also fills the default tool
-                ' panel settings and custom tabs, and it replaces the shared folder cover
+                ' panel settings and custom tabs, and it rebuilds the shared folder cover
                 ' collection.
                 FDefaultSettings = CreateFromString(My.Resources.DefaultSettings_en, False)
             ElseIf API.Application.Language = ApplicationLanguage.ru Then
@@ -126,9 +126,10 @@ Namespace Settings
         End Property
 
         Public Shared Sub ReloadExtensions()
-            ' Every load adds its cards to the shared container again, so a reload of all of them
-            ' starts from an empty one.
+            ' Every load adds its cards and folder covers to the shared collections again, so a
+            ' reload of all of them starts from empty ones.
             FCommonCardsSettings = New CardContainer
+            FCommonFolderCoverSettings = Nothing
             ' Keep this order, because InitExtensionList builds extensions over the default
             ' settings that this step has just replaced.
             InitDefaultExtension()
@@ -138,9 +139,9 @@ Namespace Settings
         Public Shared Sub ReloadExtension(ExtensionName As String)
             Dim ext As Extension
             Try
-                ' The defaults are not loaded again: that would replace the shared folder covers and
-                ' layer the defaults' reports, references, dialogs and folders over every other
-                ' extension's. The rebuilt extension merges over the defaults loaded with the list.
+                ' Defaults are reloaded first, so the rebuilt extension merges over the current
+                ' defaults.
+                InitDefaultExtension()
                 SyncLock (FExtensionListSync)
                     ' An unknown name, a missing file or one that no longer parses throws here,
                     ' before any card is removed. The error is caught below and logged, and the list
@@ -503,10 +504,11 @@ Namespace Settings
                 FAvailableObjectsSettings = New AvailableObjectsSettings(Nothing, Document.Root.<AvailableObjects>.FirstOrDefault)
                 FContextMenusSettings = New ContextMenusSettings(Nothing, Document.Root.<ContextMenus>.FirstOrDefault)
                 FListActionsSettings = New ListActionsSettings(Nothing, Document.Root.<ListActions>.FirstOrDefault)
-                ' The default document owns the shared folder cover collection. Its own
-                ' FolderCoverSettings is the same object, so covers added by extensions also
+                ' The default document owns the shared folder cover collection, built over the
+                ' covers already loaded, so reloading the defaults keeps the extensions' covers. Its
+                ' own FolderCoverSettings is the same object, so covers added by extensions also
                 ' appear there.
-                FCommonFolderCoverSettings = New FolderCoverSettingsCollection(Nothing, Document.Root.<FolderCovers>.FirstOrDefault)
+                FCommonFolderCoverSettings = New FolderCoverSettingsCollection(FCommonFolderCoverSettings, Document.Root.<FolderCovers>.FirstOrDefault)
                 FFolderCoverSettings = FCommonFolderCoverSettings
             End If
 
