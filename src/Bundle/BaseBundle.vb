@@ -93,11 +93,13 @@ Public MustInherit Class BaseBundle
         Dim renderedContent As String = ""
         ' Only the first Render for a given FileName builds output. Later calls, from any
         ' instance, get the cached tag even if their file list or settings differ, for the life of
-        ' the process.
-        If (Not FRendered.TryGetValue(FileName, renderedContent)) Then
-            renderedContent = If(FIsDebug, RenderDebug(FileName), RenderRelease(FileName))
-            FRendered(FileName) = renderedContent
-        End If
+        ' the process. The lock keeps two requests from building and writing the same file at once.
+        SyncLock FMificationSyncObject
+            If (Not FRendered.TryGetValue(FileName, renderedContent)) Then
+                renderedContent = If(FIsDebug, RenderDebug(FileName), RenderRelease(FileName))
+                FRendered(FileName) = renderedContent
+            End If
+        End SyncLock
         Return renderedContent
     End Function
 
@@ -109,8 +111,8 @@ Public MustInherit Class BaseBundle
         For Each FileName As String In FFileNames
             Try
                 ' Debug emits one tag per source file, each hashed on its own bytes, so the files
-                ' are served separately and unminified.
-                StringBuilder.AppendLine(RenderTag(FileName, Management.Utils.MD5(TryReadAllBytes(MapPath(FileName)))))
+                ' are served separately and unminified. Inline content has no file: its tag holds it.
+                StringBuilder.AppendLine(RenderTag(FileName, If(FileName.StartsWith("!"), Nothing, Management.Utils.MD5(TryReadAllBytes(MapPath(FileName))))))
             Catch ioEx As System.IO.IOException
                 Log.LogException(ioEx)
                 Continue For
@@ -166,6 +168,8 @@ Public MustInherit Class BaseBundle
         Catch ex As Exception
             Log.LogWarning("!Minify {0}: error. See next message.", FType.ToString())
             Log.LogException(ex)
+            ' The bundle is written unminified, so the page still gets the code.
+            Minified = Content.ToString()
         End Try
 
 
@@ -316,6 +320,8 @@ Public Class CSSBundle
     End Function
 
     Protected Overrides Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String
+        ' Inline content ("!" prefix) is written into a style element.
+        If FileName.StartsWith("!") Then Return "<style type=""text/css"">" & FileName.Substring(1) & "</style>"
         ' Drops the first character of the virtual path, e.g. "~/a.css" becomes "/a.css".
         Dim File As String = FileName.Substring(1)
         Return String.Format("<link rel=""stylesheet"" type=""text/css"" href=""{0}?h={1}"" />", File, Hash)
@@ -344,6 +350,7 @@ Public Class JavaScriptBundle
     End Function
 
     Protected Overrides Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String
+        If FileName.StartsWith("!") Then Return "<script>" & FileName.Substring(1) & "</script>"
         Dim File As String = FileName.Substring(1)
         Return String.Format("<script src=""{0}?h={1}""></script>", File, Hash)
     End Function

@@ -67,8 +67,9 @@ Namespace Settings
             Dim ext As Extension
             SyncLock (FExtensionListSync)
                 ' The list is rebuilt from scratch, so extensions whose files were removed
-                ' disappear on reload.
-                FExtensions = New Dictionary(Of String, Extension)
+                ' disappear on reload. It is published only when complete, so a reader never
+                ' sees it empty or partly filled.
+                Dim ExtensionList As New Dictionary(Of String, Extension)
                 ' The language folder is scanned before its parent. If both hold the same
                 ' extension name, the second Add fails and the first one stays.
                 Dim Directories() As String = {ExtensionDir, ParentDirectory(ExtensionDir)}
@@ -85,7 +86,7 @@ Namespace Settings
                                         ext = CreateFromFile(FileName)
                                         ' A duplicate name throws here. It is caught below, so one
                                         ' bad file doesn't stop the rest from loading.
-                                        FExtensions.Add(ext.Name, ext)
+                                        ExtensionList.Add(ext.Name, ext)
                                         Log.LogInfo("INIT_EXTENSION_SUCCESS", FileName)
                                     Catch ex As Exception
                                         Log.LogException(New Exception(L("ERROR_INIT_EXTENSION", FileName, ex.Message)))
@@ -95,13 +96,14 @@ Namespace Settings
                         Next
                     End If
                 Next
+                FExtensions = ExtensionList
             End SyncLock
         End Sub
 
         Private Shared Sub InitDefaultExtension()
             If API.Application.Language = ApplicationLanguage.en Then
                 ' The default document is built without a base. It also fills the default tool
-                ' panel settings and custom tabs, and it replaces the shared folder cover
+                ' panel settings and custom tabs, and it rebuilds the shared folder cover
                 ' collection.
                 FDefaultSettings = CreateFromString(My.Resources.DefaultSettings_en, False)
             ElseIf API.Application.Language = ApplicationLanguage.ru Then
@@ -124,9 +126,10 @@ Namespace Settings
         End Property
 
         Public Shared Sub ReloadExtensions()
-            ' Every load adds its cards to the shared container again, so a reload of all of them
-            ' starts from an empty one.
+            ' Every load adds its cards and folder covers to the shared collections again, so a
+            ' reload of all of them starts from empty ones.
             FCommonCardsSettings = New CardContainer
+            FCommonFolderCoverSettings = Nothing
             ' Keep this order, because InitExtensionList builds extensions over the default
             ' settings that this step has just replaced.
             InitDefaultExtension()
@@ -140,17 +143,22 @@ Namespace Settings
                 ' defaults.
                 InitDefaultExtension()
                 SyncLock (FExtensionListSync)
+                    ' An unknown name, a missing file or one that no longer parses throws here,
+                    ' before any card is removed. The error is caught below and logged, and the list
+                    ' and the cards are left unchanged.
+                    XDocument.Load(Extensions(ExtensionName).FileName)
                     ' Remove this extension's cards before rebuilding it. CreateFromFile adds its
                     ' Card and ToolPanel nodes to the shared container again under the same name.
                     FCommonCardsSettings.RemoveAllByExtensionName(ExtensionName)
-                    ' An unknown name throws here. The error is caught below and logged, and the
-                    ' list is left unchanged.
                     ext = Extensions(ExtensionName)
                     ext = CreateFromFile(ext.FileName, True)
-                    ' The old entry is removed only after the file has parsed, so a failed parse
-                    ' keeps the previous Extension in the list.
-                    Extensions.Remove(ExtensionName)
-                    Extensions.Add(ExtensionName, ext)
+                    ' The old entry is replaced only after the file has parsed, so a failed parse
+                    ' keeps the previous Extension in the list. The change is made on a copy that is
+                    ' then published, so a reader never sees the list while it changes.
+                    Dim ExtensionList As New Dictionary(Of String, Extension)(Extensions)
+                    ExtensionList.Remove(ExtensionName)
+                    ExtensionList.Add(ExtensionName, ext)
+                    FExtensions = ExtensionList
                 End SyncLock
             Catch ex As Exception
                 Log.LogException(New Exception(L("ERROR_INIT_EXTENSION", ExtensionName, ex.Message)))
@@ -496,10 +504,11 @@ Namespace Settings
                 FAvailableObjectsSettings = New AvailableObjectsSettings(Nothing, Document.Root.<AvailableObjects>.FirstOrDefault)
                 FContextMenusSettings = New ContextMenusSettings(Nothing, Document.Root.<ContextMenus>.FirstOrDefault)
                 FListActionsSettings = New ListActionsSettings(Nothing, Document.Root.<ListActions>.FirstOrDefault)
-                ' The default document owns the shared folder cover collection. Its own
-                ' FolderCoverSettings is the same object, so covers added by extensions also
+                ' The default document owns the shared folder cover collection, built over the
+                ' covers already loaded, so reloading the defaults keeps the extensions' covers. Its
+                ' own FolderCoverSettings is the same object, so covers added by extensions also
                 ' appear there.
-                FCommonFolderCoverSettings = New FolderCoverSettingsCollection(Nothing, Document.Root.<FolderCovers>.FirstOrDefault)
+                FCommonFolderCoverSettings = New FolderCoverSettingsCollection(FCommonFolderCoverSettings, Document.Root.<FolderCovers>.FirstOrDefault)
                 FFolderCoverSettings = FCommonFolderCoverSettings
             End If
 
