@@ -24,8 +24,8 @@ Public Class Extension
 
        Private Shared ReadOnly Property UserExtensionsCache(ByVal UserID As Integer) As Dictionary(Of String, Settings.Extension)
            Get
-               ' The fill adds the entry with TryAdd, so after it runs the key is always present
-               ' for the lookup below.
+               ' The fill stores the entry, so after it runs the key is always present for the
+               ' lookup below.
                If Not FUserExtensionsCache.ContainsKey(UserID) Then
                    FillUserExtensionsCache(UserID)
                End If
@@ -46,9 +46,9 @@ Public Class Extension
        Private Shared Sub FillUserExtensionsCache(ByVal UserID As Integer)
            Dim UserExtensions As New Dictionary(Of String, Settings.Extension)
 
-           ' Only the caller whose TryAdd succeeds fills the list. A caller that loses keeps the
-           ' entry another caller already added.
-           If FUserExtensionsCache.TryAdd(UserID, UserExtensions) Then
+           ' The list is filled first and stored after, so no caller sees it half filled. It
+           ' replaces what a nested fill (from the extensions' first load) stored meanwhile.
+           If Not FUserExtensionsCache.ContainsKey(UserID) Then
 
                For Each extensionItem As KeyValuePair(Of String, Settings.Extension) In Settings.Extension.Extensions
                    ' User 0 gets every extension, with no group or license checks.
@@ -66,19 +66,22 @@ Public Class Extension
                        End If
                    End If
                Next
+               FUserExtensionsCache(UserID) = UserExtensions
            End If
        End Sub
 
        Private Shared Sub FillUserAvailableObjectsCache(ByVal UserID As Integer)
            Dim UserAvailableObjects As New Settings.AvailableObjectsSettings(Nothing, Nothing)
 
-           If FUserAvailableObjectsCache.TryAdd(UserID, UserAvailableObjects) Then
+           ' As the extensions list, the settings are stored only once they are complete.
+           If Not FUserAvailableObjectsCache.ContainsKey(UserID) Then
                ' Default settings are added first, then each extension's settings in the order of
                ' the current user's extension list.
                UserAvailableObjects.AddRange(Settings.Extension.DefaultSettings.AvailableObjectsSettings)
                For Each ExtensionItem As KeyValuePair(Of String, Settings.Extension) In Extensions
                    UserAvailableObjects.AddRange(ExtensionItem.Value.AvailableObjectsSettings)
                Next
+               FUserAvailableObjectsCache(UserID) = UserAvailableObjects
            End If
        End Sub
 
@@ -245,9 +248,9 @@ Public Class Extension
                    End If
                End With
 
-               ' CanChange is asked only when the settings allow writing and the reference
-               ' exists. It then has the last word.
-               If CheckBkResult AndAlso Context.References.IsReferenceExist(ReferenceName) Then
+               ' CanChange is asked only when the settings allow writing, there is a Context and
+               ' the reference exists. It then has the last word.
+               If CheckBkResult AndAlso Context IsNot Nothing AndAlso Context.References.IsReferenceExist(ReferenceName) Then
                    Return Context.References(ReferenceName).CanChange
                Else
                    Return CheckBkResult

@@ -39,6 +39,8 @@ Public Class ExtensionTests
                 Assert.True(Ext.IsReferenceVisibile("Departments"))
                 Assert.False(Ext.AvailableObjectsSettings.EDocKinds("MEMO").IsVisible)
             End Sub)
+            ' With no Context the settings alone decide.
+            InRequest("WAUID=ext-nobody", Sub() Assert.True(Ext.IsReferenceAvailableForWrite("Departments")))
         End Sub)
     End Sub
 
