@@ -17,6 +17,7 @@ Public Class ExternalHelpSystem : Inherits BaseHelpSystem(Of ExternalHelpSystem)
 #Region "Statics"
 
     Private FSyncLockObject As New Object
+    Private FLinksLoaded As Boolean = False
 
     Private FSettings As String = Nothing
     Private FSettingsSplitted As String() = Nothing
@@ -108,15 +109,16 @@ Public Class ExternalHelpSystem : Inherits BaseHelpSystem(Of ExternalHelpSystem)
 
     ''' <summary>
     ''' The cache is built once for all configured languages under a double-checked lock and is
-    ''' never rebuilt.
+    ''' never rebuilt. FLinksLoaded is set only once it is complete, so no reader sees it half
+    ''' built.
     ''' </summary>
     Private Sub LoadLinks()
-        If FLinksCache IsNot Nothing Then
+        If Threading.Volatile.Read(FLinksLoaded) Then
             Return
         End If
 
         SyncLock FSyncLockObject
-            If FLinksCache IsNot Nothing Then
+            If FLinksLoaded Then
                 Return
             End If
 
@@ -129,6 +131,7 @@ Public Class ExternalHelpSystem : Inherits BaseHelpSystem(Of ExternalHelpSystem)
                 FLinksCache(langName) = New Dictionary(Of String, Dictionary(Of String, String))
                 FillLinksCache(langName)
             Next
+            Threading.Volatile.Write(FLinksLoaded, True)
         End SyncLock
     End Sub
 

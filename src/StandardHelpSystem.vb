@@ -13,15 +13,18 @@ Public Class StandardHelpSystem : Inherits BaseHelpSystem(Of StandardHelpSystem)
     Protected ReadOnly Property WebHelpServer() As String
         Get
             If FWebHelpServer Is Nothing Then
-                FWebHelpServer = Context.SBConfiguration("HelpServerName", "", True)
+                ' Worked out in a local and stored once complete, so a concurrent first caller
+                ' never reads it half done.
+                Dim Server As String = Context.SBConfiguration("HelpServerName", "", True)
 
-                If Not String.IsNullOrEmpty(FWebHelpServer) Then
-                    FWebHelpServer = FWebHelpServer.TrimEnd("/"c)
+                If Not String.IsNullOrEmpty(Server) Then
+                    Server = Server.TrimEnd("/"c)
 
-                    If Not FWebHelpServer.Contains("://") Then
-                        FWebHelpServer = String.Format("http://{0}", FWebHelpServer)
+                    If Not Server.Contains("://") Then
+                        Server = String.Format("http://{0}", Server)
                     End If
                 End If
+                FWebHelpServer = Server
             End If
 
             Return FWebHelpServer
@@ -31,14 +34,15 @@ Public Class StandardHelpSystem : Inherits BaseHelpSystem(Of StandardHelpSystem)
     Protected ReadOnly Property SystemVersion() As String
         Get
             If FSystemVersion Is Nothing Then
-                FSystemVersion = Context.SBConfiguration("SystemVersion", "", True)
+                Dim Version As String = Context.SBConfiguration("SystemVersion", "", True)
 
                 ' Only a three-part version is cut to major.minor, so "5.1.7" gives "5.1". Any
                 ' other form is used unchanged.
-                Dim Items As String() = FSystemVersion.Split("."c)
+                Dim Items As String() = Version.Split("."c)
                 If Items.Length = 3 Then
-                    FSystemVersion = String.Format("{0}.{1}", Items(0), Items(1))
+                    Version = String.Format("{0}.{1}", Items(0), Items(1))
                 End If
+                FSystemVersion = Version
             End If
 
             Return FSystemVersion
