@@ -38,6 +38,14 @@ Public Class FolderTests
                 Assert.Equal("1311:Sample memo,1312:Sample price list",
                              Names(WebSession.ModelFactory.GetFolderContents(Ctx.Folders.GetFolderByID(1303), 1, {"Name"}, False).OrderBy(Function(M) M.ID)))
             End Sub, Cookies:=Admin)
+        ' jdoe may edit 2001 and only view 2002; he performs job 3001, which admin initiated.
+        Site.Run(
+            Sub()
+                Dim Ctx = TestUser.SignIn("jdoe", "secret")
+                Dim Items = WebSession.ModelFactory.GetFolderContents(Ctx.Folders.GetFolderByID(1006), 2, {"Name"}, False).ToDictionary(Function(M) M.ID)
+                Assert.Equal({False, True}, {DirectCast(Items(2001), Models.EDocumentContentItemViewModel).IsReadOnlyRights, DirectCast(Items(2002), Models.EDocumentContentItemViewModel).IsReadOnlyRights})
+                Assert.True(DirectCast(Items(3001), Models.JobContentItemViewModel).HasUserPerformerRights)
+            End Sub, Cookies:=TestUser.SessionCookie("jdoe"))
     End Sub
 
     <Fact>

@@ -92,7 +92,8 @@ Namespace API
                         Values("SBRSE_" & CustomWorkRequisites.Jobs.REQ_JOB_STATE) = CStr(If(Data.Value("State"), ""))
                         Values("SBRSE_" & CustomWorkRequisites.Jobs.REQ_JOB_KIND) = CStr(If(Data.Value("Kind"), ""))
                         Values(CustomWorkRequisites.REQ_JOB_READED) = YesNo(Job.IsRead)
-                        Values(CustomWorkRequisites.REQ_HAS_INITIATOR_RIGHTS) = YesNo(Job.HasUserPerformerRights)
+                        Values(CustomWorkRequisites.REQ_HAS_INITIATOR_RIGHTS) = YesNo(Job.Initiator IsNot Nothing AndAlso Job.Initiator.ID = Obj.OwnerContext.CurrentUser.ID)
+                        Values(CustomWorkRequisites.REQ_HAS_PERFORMER_RIGHTS) = YesNo(Job.HasUserPerformerRights)
                         Values(CustomWorkRequisites.REQ_JOB_HAS_ACTIVE_SUBTASKS) = YesNo(Job.HasActiveSubtasks)
                     End If
             End Select

@@ -101,7 +101,7 @@ Namespace Models
                 If (EdFactory.FactoryContext.HasObjectViewAccess) AndAlso (Me.EncryptionType = EncryptionType.None) Then Me.CurrentUserRights = AccessRights.Modify
                 If (EdFactory.FactoryContext.HasObjectFullAccess) AndAlso (Me.EncryptionType = EncryptionType.None) Then Me.CurrentUserRights = AccessRights.Administrate
             End If
-            Me.IsReadOnlyRights = Me.CurrentUserRights = AccessRights.Modify
+            Me.IsReadOnlyRights = Me.CurrentUserRights <= AccessRights.Read
 
             Me.HasBoundDocuments = Row(EDocumentRequisites.REQ_HAS_BOUND_DOCUMENTS)
 
@@ -423,7 +423,7 @@ Namespace Models
             Me.Subject = Row(CustomWorkRequisites.REQ_JOB_SUBJECT)
             ' Only an exact "Y" counts as read, and the same applies to the subtask flag below.
             Me.IsRead = (Row(CustomWorkRequisites.REQ_JOB_READED) = "Y")
-            Me.HasUserPerformerRights = (Row(CustomWorkRequisites.REQ_HAS_INITIATOR_RIGHTS) = Miscellaneous.YES_VALUE)
+            Me.HasUserPerformerRights = (Row(CustomWorkRequisites.REQ_HAS_PERFORMER_RIGHTS) = Miscellaneous.YES_VALUE)
             Me.HasActiveSubtasks = (Row(CustomWorkRequisites.REQ_JOB_HAS_ACTIVE_SUBTASKS) = "Y")
         End Sub
 

@@ -62,6 +62,7 @@ Namespace SBRSE.Constants
         Public Const REQ_AUTHOR As String = "Author"
         Public Const REQ_TASK_STATE As String = "State"
         Public Const REQ_HAS_INITIATOR_RIGHTS As String = "HasInitiatorRights"
+        Public Const REQ_HAS_PERFORMER_RIGHTS As String = "HasPerformerRights"
         Public Const REQ_JOB_SUBJECT As String = "JobSubject"
         Public Const REQ_JOB_READED As String = "Readed"
         Public Const REQ_JOB_HAS_ACTIVE_SUBTASKS As String = "HasActiveSubtasks"
