@@ -43,6 +43,7 @@ Namespace Models
                 MainTaskID = .MainTaskID
                 [Modified] = .Modified
                 State = .State
+                Subject = .Subject
                 Encoding = .EncryptionType
                 ' The plug-in name is sent Base64-encoded, and only for encrypted works with a
                 ' non-empty name. Otherwise it is an empty string.

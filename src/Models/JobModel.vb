@@ -15,7 +15,7 @@ Namespace Models
 
         ''' <summary>
         ''' The base constructor already copies the shared work fields, and they are assigned again
-        ''' here from the job. Subject is set only here.
+        ''' here from the job.
         ''' </summary>
         Sub New(Job As Job)
             MyBase.New(Job)
