@@ -21,10 +21,10 @@ Public Class SessionHelper
     Private Shared FSessionIDs As ConcurrentDictionary(Of String, DateTime) = New ConcurrentDictionary(Of String, DateTime)
     Private Shared FTokensByID As ConcurrentDictionary(Of String, UserOperationToken) = New ConcurrentDictionary(Of String, UserOperationToken)
     ''' <summary>
-    ''' Keyed by Identity.GetHashCode(). A later request finds its entry only if its identity object
-    ''' yields the same hash, and identities with equal hashes share one entry.
+    ''' Keyed by the authenticated identity's name, so a later request of the same user finds its
+    ''' entry whatever identity object it carries, and no two users share one.
     ''' </summary>
-    Private Shared FSessionsIDsByIdentityHash As ConcurrentDictionary(Of Integer, String) = New ConcurrentDictionary(Of Integer, String)
+    Private Shared FSessionsIDsByIdentityHash As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)
     Private Shared FSessionEndTimer As Timers.Timer = New Timers.Timer()
     Private Shared FTokenUpdateTimer As Timers.Timer = New Timers.Timer()
 
@@ -41,7 +41,7 @@ Public Class SessionHelper
                     If cookie IsNot Nothing Then
                         Result = cookie.Value
                     ElseIf IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                        Dim sessionIDFound As Boolean = FSessionsIDsByIdentityHash.TryGetValue(HttpContext.Current.User.Identity.GetHashCode(), Result)
+                        Dim sessionIDFound As Boolean = FSessionsIDsByIdentityHash.TryGetValue(HttpContext.Current.User.Identity.Name, Result)
                         If sessionIDFound Then
                             AddSessionIdToCookie(Result)
                         Else
@@ -155,13 +155,15 @@ Public Class SessionHelper
             _SessionID = Guid.NewGuid.ToString
             AddSessionIdToCookie(_SessionID)
             If IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                FSessionsIDsByIdentityHash.AddOrUpdate(HttpContext.Current.User.Identity.GetHashCode(), _SessionID, Function(Key As Integer, OldId As String) _SessionID)
+                FSessionsIDsByIdentityHash.AddOrUpdate(HttpContext.Current.User.Identity.Name, _SessionID, Function(Key As String, OldId As String) _SessionID)
             End If
         End If
         If Not String.IsNullOrEmpty(_SessionID) AndAlso Not FSessionIDs.ContainsKey(_SessionID) Then
 
-            FSessionIDs.TryAdd(_SessionID, DateTime.Now)
-            RaiseEvent OnSessionStart(HttpContext.Current, _SessionID)
+            ' Only the request whose add succeeds starts the session.
+            If FSessionIDs.TryAdd(_SessionID, DateTime.Now) Then
+                RaiseEvent OnSessionStart(HttpContext.Current, _SessionID)
+            End If
         End If
     End Sub
 
@@ -219,7 +221,7 @@ Public Class SessionHelper
 
         If (RemoveFromIdentityHash AndAlso IsUserIndentityAvailable AndAlso System.Web.HttpContext.Current.User.Identity.IsAuthenticated) Then
             ' Removes the current user's entry whatever session ID it holds, not necessarily Id.
-            FSessionsIDsByIdentityHash.TryRemove(System.Web.HttpContext.Current.User.Identity.GetHashCode, Id)
+            FSessionsIDsByIdentityHash.TryRemove(System.Web.HttpContext.Current.User.Identity.Name, Id)
         End If
     End Sub
 
@@ -273,8 +275,9 @@ Public Class SessionHelper
     ''' False for unknown or already swept tokens. True resets the idle clock the sweep checks.
     ''' </summary>
     Public Shared Function TokenKeepAlive(ByVal TokenID As String) As Boolean
-        If FTokensByID.ContainsKey(TokenID) Then
-            FTokensByID(TokenID).LastAccessTime = DateTime.Now
+        Dim Token As UserOperationToken = Nothing
+        If FTokensByID.TryGetValue(TokenID, Token) Then
+            Token.LastAccessTime = DateTime.Now
             Return True
         End If
         Return False

@@ -89,6 +89,17 @@ Public Class SessionTests
                 Assert.False(Utils.IsTablet OrElse Utils.IsSmartphone OrElse Utils.IsIEMobile)
             End Sub)
             InRequest("WAUID=another-session", Sub() Assert.False(Utils.IsMobile OrElse SH.Session("Basket") IsNot Nothing))
+            ' A signed-in user back without the cookie, with a new identity object, gets his session again.
+            Dim Visitor = Sub() HttpContext.Current.User = New System.Security.Principal.GenericPrincipal(New System.Security.Principal.GenericIdentity("visitor"), Nothing)
+            InRequest("", Sub()
+                Visitor()
+                SH.AssignSessionId()
+                Issued = SH.SessionID
+            End Sub)
+            InRequest("", Sub()
+                Visitor()
+                Assert.Equal(Issued, SH.SessionID)
+            End Sub)
         End Sub)
     End Sub
 
