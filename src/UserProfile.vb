@@ -438,7 +438,7 @@ Public Class UserProfile
     End Property
 
     Public Function GetMaxUserFilterID(ReferenceCode As String) As Integer
-        Dim MaxUserFilterID = ReferenceUserFilters(ReferenceCode).Count - 1
+        Dim MaxUserFilterID = ReferenceUserFilters(ReferenceCode).Keys.OrderBy(Function(ID) CInt(ID)).LastOrDefault()
         If Not String.IsNullOrEmpty(MaxUserFilterID) Then
             Return MaxUserFilterID
         End If

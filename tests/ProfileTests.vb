@@ -48,6 +48,10 @@ Public Class ProfileTests
             Assert.Empty(Profile.ReferenceUserFilters("Departments"))
             Assert.Equal("", Profile.ReferenceFilterExpression("Departments", "1"))
             Assert.Equal("{}", Profile.ReferenceColumnsFilterValuesAsJSON("Departments", "1"))
+            ' The highest ID stays the highest when a lower one is removed.
+            Assert.True(Profile.AddNewUserFilter("Departments", "1", "Mine") AndAlso Profile.AddNewUserFilter("Departments", "2", "Theirs"))
+            Profile.ReferenceFilterRemove("Departments", "1")
+            Assert.Equal(2, Profile.GetMaxUserFilterID("Departments"))
         End Sub, Cookies:="WAUID=profile-both")
     End Sub
 
