@@ -291,13 +291,13 @@ Public Class ModelFactory
                 VersionCache = New DocumentVersionsCacheItem(Versions, Document.Modified, isCanChangeUser)
                 ModelFactory.DocumentVersionsCache.Update(Document.ID, VersionCache)
             Else
-                Versions = VersionCache.Versions
+                Versions = VersionCache.Versions.Select(Function(Ver) Ver.Copy()).ToList()
                 CacheHitCount.Increment()
 
                 ' Cached version models sit in a cache shared by all users, so on every cache
                 ' hit the lock state is rewritten from the global lock info, and whether the
-                ' database lock is the current user's, into those same objects. Freshly built
-                ' lists skip this loop.
+                ' database lock is the current user's, into this request's copies of them.
+                ' Freshly built lists skip this loop.
                 For Each Ver In Versions
                     Ver.DatabaseLock.IsLockedByMe = Ver.DatabaseLock.IsLocked AndAlso Ver.DatabaseLock.LockedByUser.ToUpper = WebSession.Context.CurrentUser.Name.ToUpper
                     Dim lockInfo As API.LockInfo = WebSession.Context.GetGlobalLockInfo(Ver.ID, API.LockObjectType.EDocumentVersion)
@@ -308,8 +308,8 @@ Public Class ModelFactory
                         ' User names are compared case-insensitively through ToUpper.
                         Ver.Lock.IsLockedByMe = lockInfo.LockedByUser.ToUpper = WebSession.Context.CurrentUser.Name.ToUpper
                     Else
-                        ' Clearing every lock field matters because the object may still carry
-                        ' the lock state from an earlier request.
+                        ' Clearing every lock field matters because the copy still carries the
+                        ' lock state the list was cached with.
                         Ver.Lock.LockedByUser = ""
                         Ver.Lock.LockTime = DateTime.MinValue
                         Ver.Lock.IsLockedByMe = False

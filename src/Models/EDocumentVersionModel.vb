@@ -44,5 +44,16 @@ Namespace Models
                 DatabaseLock = New LockModel(.DatabaseLock)
             End With
         End Sub
+
+        ''' <summary>
+        ''' A copy with lock models of its own, so one user's lock state can be written into it
+        ''' while the cached original stays as it was.
+        ''' </summary>
+        Friend Function Copy() As EDocumentVersionModel
+            Dim Result = DirectCast(MemberwiseClone(), EDocumentVersionModel)
+            Result.[Lock] = [Lock].Copy()
+            Result.DatabaseLock = DatabaseLock.Copy()
+            Return Result
+        End Function
     End Class
 End Namespace

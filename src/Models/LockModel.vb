@@ -35,5 +35,9 @@ Namespace Models
                 IsLockedByMe = False
             End If
         End Sub
+
+        Friend Function Copy() As LockModel
+            Return DirectCast(MemberwiseClone(), LockModel)
+        End Function
     End Class
 End Namespace
