@@ -103,9 +103,9 @@ Public Class EDocumentVersionViewModel
         Dim extension As String = EVer.Editor.Extension
         Dim Title = IIf(Utils.IsMobile(), extension.ToUpper(), EVer.Editor.Name)
 
-        Return String.Format("<img class=""VerIcon"" src=""{0}"" alt=""{1}"" {2} />",
+        Return String.Format("<img class=""VerIcon{2}"" src=""{0}"" alt=""{1}"" />",
                 Settings.View.ImgByExtension(extension.ToLower()),
-                Title, IIf(Utils.IsMobile(), "class=""ico""", ""))
+                Title, IIf(Utils.IsMobile(), " ico", ""))
 
     End Function
 
