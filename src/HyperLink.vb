@@ -38,7 +38,8 @@ Public Class HyperLink
       While i < Url.Length
         If Url.Chars(i) = "&" Then
           pos = Url.IndexOf("=", i)
-          If pos <> -1 Then
+          ' A parameter without "=" before the next "&" has no value and is skipped.
+          If pos <> -1 AndAlso pos < Url.IndexOf("&", i + 1) Then
             key = Url.Substring(i + 1, pos - i - 1)
             i = pos + 1
             ' A value starting with a double quote runs to the next quote, so it can contain
