@@ -604,7 +604,9 @@ Public Class ModelFactory
                 End Select
                 Return Nothing
             End Function
-        Return Folder.Contents(ContentType, Requisites, False, GetModelFunc).Cast(Of Models.BaseContentItemViewModel)
+        ' A PageSize of 0 or less returns every item without paging; pages are numbered from 0.
+        Dim Items = Folder.Contents(ContentType, Requisites, False, GetModelFunc).Cast(Of Models.BaseContentItemViewModel)
+        Return If(PageSize > 0, Items.Skip(PageNumber * PageSize).Take(PageSize), Items)
     End Function
 
     Public Function GetContent(ByVal ContentQuery As API.ContentQueryChain,
