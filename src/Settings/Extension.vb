@@ -67,9 +67,12 @@ Namespace Settings
             Dim ext As Extension
             SyncLock (FExtensionListSync)
                 ' The list is rebuilt from scratch, so extensions whose files were removed
-                ' disappear on reload. It is published only when complete, so a reader never
-                ' sees it empty or partly filled.
+                ' disappear on reload. A reload publishes it only when complete, so a reader never
+                ' sees it empty or partly filled. The first load runs in the type's initializer,
+                ' which no other thread can read through; its own log messages read the list as it
+                ' is being built, as they would otherwise load it again and again.
                 Dim ExtensionList As New Dictionary(Of String, Extension)
+                If FExtensions Is Nothing Then FExtensions = ExtensionList
                 ' The language folder is scanned before its parent. If both hold the same
                 ' extension name, the second Add fails and the first one stays.
                 Dim Directories() As String = {ExtensionDir, ParentDirectory(ExtensionDir)}
