@@ -367,12 +367,12 @@ Public Class WebServer
         Else
             TracingEnabled = FDiagnosticSettings.Tracing.IsEnabled
             CountersEnabled = FDiagnosticSettings.Counters.IsEnabled
-            ClientStatisticEnabled = FDiagnosticSettings.СlientStatistic.IsEnabled
-            ClientLogsEnabled = FDiagnosticSettings.СlientLogs.IsEnabled
+            ClientStatisticEnabled = FDiagnosticSettings.ClientStatistic.IsEnabled
+            ClientLogsEnabled = FDiagnosticSettings.ClientLogs.IsEnabled
             TracerFolderPath = FDiagnosticSettings.Tracing.LogFolderPath
             CountersFolderPath = FDiagnosticSettings.Counters.LogFolderPath
-            ClientStatisticsFolderPath = FDiagnosticSettings.СlientStatistic.LogFolderPath
-            ClientLogsFolderPath = FDiagnosticSettings.СlientLogs.FolderPath
+            ClientStatisticsFolderPath = FDiagnosticSettings.ClientStatistic.LogFolderPath
+            ClientLogsFolderPath = FDiagnosticSettings.ClientLogs.FolderPath
         End If
 
         ' Трассировка запросов FRequestTracer

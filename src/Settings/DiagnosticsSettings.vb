@@ -33,11 +33,11 @@ Namespace Settings
 		''' In configuration the element is named clientStatistic.
 		''' </summary>
 		<ConfigurationProperty("clientStatistic")>
-		Public Property СlientStatistic As СlientStatisticSetting
+		Public Property ClientStatistic As ClientStatisticSetting
 			Get
-				Return DirectCast(Me("clientStatistic"), СlientStatisticSetting)
+				Return DirectCast(Me("clientStatistic"), ClientStatisticSetting)
 			End Get
-			Set(value As СlientStatisticSetting)
+			Set(value As ClientStatisticSetting)
 				Me("clientStatistic") = value
 			End Set
 		End Property
@@ -47,11 +47,11 @@ Namespace Settings
 		''' plural.
 		''' </summary>
 		<ConfigurationProperty("clientLog")>
-		Public Property СlientLogs As СlientLogSetting
+		Public Property ClientLogs As ClientLogSetting
 			Get
-				Return DirectCast(Me("clientLog"), СlientLogSetting)
+				Return DirectCast(Me("clientLog"), ClientLogSetting)
 			End Get
-			Set(value As СlientLogSetting)
+			Set(value As ClientLogSetting)
 				Me("clientLog") = value
 			End Set
 		End Property

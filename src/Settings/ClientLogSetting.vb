@@ -2,7 +2,7 @@ Imports System.Configuration
 
 Namespace Settings
 
-	Public Class СlientLogSetting
+	Public Class ClientLogSetting
 		Inherits ConfigurationElement
 
 		<ConfigurationProperty("level", IsRequired:=False)>

@@ -2,7 +2,7 @@ Imports System.Configuration
 
 Namespace Settings
 
-	Public Class СlientStatisticSetting
+	Public Class ClientStatisticSetting
 		Inherits ConfigurationElement
 
 		<ConfigurationProperty("logFolder", IsRequired:=True)>
