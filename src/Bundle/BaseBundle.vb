@@ -248,12 +248,10 @@ Public MustInherit Class BaseBundle
         ' Tries up to five reads, pausing 300 ms after each failure (about 1.5 s in all), then
         ' gives up with an IOException.
         Dim Attempts = 1
-        Dim FileContent As Byte()
 
         Do
             Try
-                FileContent = System.IO.File.ReadAllBytes(FileName)
-                Return FileContent
+                Return System.IO.File.ReadAllBytes(FileName)
             Catch ioEx As System.IO.IOException
                 Log.LogWarning("!Trying read file ""{0}"" error: ""{1}"".", FileName, ioEx.Message)
             End Try
@@ -311,12 +309,10 @@ Public Class CSSBundle
         ' Style sheets get no source map, so the shared settings must not pass one into
         ' MinifyStyleSheet.
         Settings.SymbolsMap = Nothing
-        Dim Result = Minifier.MinifyStyleSheet(FileContent, New CssSettings() With {
+        Return Minifier.MinifyStyleSheet(FileContent, New CssSettings() With {
                 .TermSemicolons = True,
                 .IgnoreErrorList = "CSS1062" '"More than one @import rule might break parallelism."
                 }, Settings)
-
-        Return Result
     End Function
 
     Protected Overrides Function RenderTag(ByVal FileName As String, ByVal Hash As String) As String

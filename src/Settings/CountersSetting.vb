@@ -35,9 +35,7 @@ Namespace Settings
 		<ConfigurationProperty("", IsDefaultCollection:=True)>
 		Public ReadOnly Property Samplers As CountersSamplingSettingCollection
 			Get
-				Dim p As CountersSamplingSettingCollection
-				p = DirectCast(Me(""), CountersSamplingSettingCollection)
-				Return p
+				Return DirectCast(Me(""), CountersSamplingSettingCollection)
 			End Get
 		End Property
 

@@ -295,8 +295,7 @@ Namespace Settings
         End Sub
 
         Protected Overrides Function CreateItem(BaseItem As ContextMenuSettings, Node As XElement) As ContextMenuSettings
-            Dim Result As ContextMenuSettings = MyBase.CreateItem(BaseItem, Node)
-            Return Result
+            Return MyBase.CreateItem(BaseItem, Node)
         End Function
 
         Private Function Serialize() As Object
