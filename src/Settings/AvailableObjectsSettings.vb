@@ -161,7 +161,7 @@ Public Class AvailableObjectsSettings
     Public Sub AddRange(ByVal List As AvailableObjectsSettings)
         If List Is Nothing Then Return
         If List.FReferences IsNot Nothing AndAlso List.FReferences.Values.Count > 0 Then
-            For Each Item As AvailableReference In DirectCast(List.FReferences.Values, IEnumerable(Of AvailableReference))
+            For Each Item As AvailableReference In List.FReferences.Values
                 Dim FindItem As AvailableReference = FReferences(Item.Name)
                 If FindItem IsNot Nothing Then
                     ' An unset incoming HandleEvents never changes the existing one.
@@ -187,7 +187,7 @@ Public Class AvailableObjectsSettings
         ' Nothing.
         FReferences.RemainsAccessMode = CType(Math.Max(CType(FReferences.RemainsAccessMode, Integer), CType(List.FReferences.RemainsAccessMode, Integer)), ItemAccessMode)
         If List.FEDocTypes IsNot Nothing AndAlso List.FEDocTypes.Values.Count > 0 Then
-            For Each Item As AvailableEDocType In DirectCast(List.FEDocTypes.Values, IEnumerable(Of AvailableEDocType))
+            For Each Item As AvailableEDocType In List.FEDocTypes.Values
                 Dim FindItem As AvailableEDocType = FEDocTypes(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
@@ -196,7 +196,7 @@ Public Class AvailableObjectsSettings
             Next
         End If
         If List.FEDocKinds IsNot Nothing AndAlso List.FEDocKinds.Values.Count > 0 Then
-            For Each Item As AvailableObject In DirectCast(List.FEDocKinds.Values, IEnumerable(Of AvailableObject))
+            For Each Item As AvailableObject In List.FEDocKinds.Values
                 Dim FindItem As SettingsItem = FEDocKinds(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
@@ -205,7 +205,7 @@ Public Class AvailableObjectsSettings
             Next
         End If
         If List.FStandardRoutes IsNot Nothing AndAlso List.FStandardRoutes.Values.Count > 0 Then
-            For Each Item As AvailableObject In DirectCast(List.FStandardRoutes.Values, IEnumerable(Of AvailableObject))
+            For Each Item As AvailableObject In List.FStandardRoutes.Values
                 Dim FindItem As SettingsItem = FStandardRoutes(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
@@ -214,7 +214,7 @@ Public Class AvailableObjectsSettings
             Next
         End If
         If List.FWizards IsNot Nothing AndAlso List.FWizards.Values.Count > 0 Then
-            For Each Item As AvailableObject In DirectCast(List.FWizards.Values, IEnumerable(Of AvailableObject))
+            For Each Item As AvailableObject In List.FWizards.Values
                 Dim FindItem As SettingsItem = FWizards(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else
@@ -223,7 +223,7 @@ Public Class AvailableObjectsSettings
             Next
         End If
         If List.FReports IsNot Nothing AndAlso List.FReports.Values.Count > 0 Then
-            For Each Item As AvailableReport In DirectCast(List.FReports.Values, IEnumerable(Of AvailableReport))
+            For Each Item As AvailableReport In List.FReports.Values
                 Dim FindItem As SettingsItem = FReports(Item.Name)
                 If FindItem IsNot Nothing Then
                 Else

@@ -85,7 +85,7 @@ Namespace Settings
 					cdWrapper = en.Current
 					' en.Current is a boxed DictionaryEntry, and Value is read through late
 					' binding.
-					cd = DirectCast(CObj(cdWrapper).Value, ColumnDescribe)
+					cd = DirectCast(cdWrapper.Value, ColumnDescribe)
 
 					If cd.IsSorted Then
 						' SortPriority must parse as an integer and be unique among sorted

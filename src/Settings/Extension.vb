@@ -609,7 +609,7 @@ Namespace Settings
         ''' Covers built from a URL keep the default IsEnabled value of True.
         ''' </summary>
         Public Sub New(URL As String)
-            MyBase.New(CType(Nothing, XElement))
+            MyBase.New(Nothing)
             FURL = URL
         End Sub
     End Class
