@@ -418,7 +418,6 @@ Namespace Settings
             Dim ClassName As String
             Dim CardNode As XElement
             Dim FolderCoverSettings As FolderCoverSettings
-            Dim DefaultCardsSettings As CardSettings
 
             FName = Document.Root.@name
             ' A document without a name gets a fresh GUID on every load, so it never collides with
@@ -498,8 +497,7 @@ Namespace Settings
                 ' The built-in cards from resources are added after the document's cards and tool
                 ' panel cards.
                 For Each CardNode In XElement.Parse(My.Resources.cards).<Card>
-                    DefaultCardsSettings = New CardSettings(Nothing, CardNode)
-                    FCardsSettings.Add(DefaultCardsSettings)
+                    FCardsSettings.Add(New CardSettings(Nothing, CardNode))
                 Next
 
                 FSideBarSettings = New SideBarSettings(Nothing, Document.Root.<SideBar>.FirstOrDefault)
