@@ -101,12 +101,12 @@ Namespace Settings
             End Get
         End Property
 
-        Friend Sub New(ByVal BaseCollection As ToolItemSettings, ByVal Node As XElement)
+        Friend Sub New(ByVal BaseItem As ToolItemSettings, ByVal Node As XElement)
             MyBase.New(Node)
             ' Assigned after MyBase.New, so it overrides whatever the base set. A search named
             ' "Docs" gets "CustomSearch('Docs', this)".
             FJSAction = "CustomSearch('" & FName & "', this)"
-            ' Criteria come from this node only. BaseCollection is not used and no base collection
+            ' Criteria come from this node only. BaseItem is not used and no base collection
             ' is passed.
             FCriterions = New SettingsCollection(Of SearchCriterion)(Nothing, Node, "Criterion", Nothing)
         End Sub
