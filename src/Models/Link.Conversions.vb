@@ -85,7 +85,7 @@ Namespace Models
             Try
                 Me.ID = Link("ID")
                 Me.Kind = ObjectType2String(CInt(IIf(Link.ContainsKey("Kind"), Link("Kind"), Link("Type"))))
-                If Link.ContainsKey("CompCode") Then Me.CompCode = Utils.DecodeStr(IIf(Link.ContainsKey("CompCode"), Link("CompCode"), Link("CompCode")))
+                If Link.ContainsKey("CompCode") Then Me.CompCode = Utils.DecodeStr(Link("CompCode"))
             Catch ex As Exception
                 Log.LogException(ex)
                 Throw New Exception(WebSession.L("ERR_LINK_FORMAT_ERROR") + Environment.NewLine + ex.Message)
