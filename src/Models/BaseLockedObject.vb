@@ -16,7 +16,7 @@ Namespace Models
 
         Sub New(ByVal BaseObject As BaseDataObject)
             MyBase.New(BaseObject)
-            Me.Lock = New LockModel(DirectCast(BaseObject, BaseDataObject).GlobalLock)
+            Me.Lock = New LockModel(BaseObject.GlobalLock)
         End Sub
 
     End Class

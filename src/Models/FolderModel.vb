@@ -17,7 +17,7 @@ Namespace Models
         End Sub
 
         Sub New(Fol As Folder)
-            MyBase.New(DirectCast(Fol, BaseDataObject))
+            MyBase.New(Fol)
             Me.ContentType = Fol.ContentType
             Me.FolderType = Fol.FolderType
         End Sub

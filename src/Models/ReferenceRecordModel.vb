@@ -14,7 +14,7 @@ Namespace Models
         ''' record's own Name is stored separately.
         ''' </summary>
         Sub New(Record As API.ReferenceRecord)
-            MyBase.New(DirectCast(Record, BaseDataObject))
+            MyBase.New(Record)
             With Record
                 ReferenceCode = .ParentReference.Name
                 Name = .Name
