@@ -452,13 +452,12 @@ Namespace Models
         ''' The editor must not be Nothing, because every field reads from it.
         ''' </summary>
         Public Sub New(ByVal Editor As EDocumentEditor)
-            Dim Editor_ As EDocumentEditor = Editor
-            Me.EditorCode = Editor_.Code
-            Me.Extension = Editor_.Extension
-            Me.Name = Editor_.Name
-            Me.EditorID = Editor_.ID
-            Me.CloseObservingType = Editor_.CloseObservingType
-            Me.Icon32Url = Settings.View.ImgByExtension(Editor_.Extension, 32)
+            Me.EditorCode = Editor.Code
+            Me.Extension = Editor.Extension
+            Me.Name = Editor.Name
+            Me.EditorID = Editor.ID
+            Me.CloseObservingType = Editor.CloseObservingType
+            Me.Icon32Url = Settings.View.ImgByExtension(Editor.Extension, 32)
         End Sub
     End Class
 
