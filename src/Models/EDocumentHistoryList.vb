@@ -18,8 +18,7 @@ Public Class EDocumentHistoryList
         Dim TmpRecords As New List(Of EDocumentHistoryRecord)
         Dim i = 0
         For Each Hr In SortedHistory
-            Dim R As New EDocumentHistoryRecord(Hr)
-            TmpRecords.Add(R)
+            TmpRecords.Add(New EDocumentHistoryRecord(Hr))
             i = i + 1
             ' Only mobile clients with ShowAll off are capped, at MAX_ROWS (16) records.
             If Utils.IsMobile() AndAlso Not ShowAll AndAlso (i >= MAX_ROWS) Then

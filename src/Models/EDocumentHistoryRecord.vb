@@ -24,9 +24,8 @@ Public Class EDocumentHistoryRecord
     Public Sub New(ByVal Record As EDocumentHistoryEntry)
         Me.Date = Me.HTMLEncode(Record.ActionDate.ToString())
         Me.Action = Me.HTMLEncode(Record.ActionText)
-        Dim RecordAuthor As User = Record.User
         ' Record.User must be set, because its Name is read directly.
-        Me.Author = Me.HTMLEncode(RecordAuthor.Name)
+        Me.Author = Me.HTMLEncode(Record.User.Name)
         Me.VersionNumber = Me.HTMLEncode(Record.VersionNumber.ToString())
         Me.Detail = Me.HTMLEncode(Record.Detail)
         Me.HostName = Me.HTMLEncode(Record.HostName)

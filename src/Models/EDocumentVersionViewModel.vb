@@ -124,13 +124,11 @@ Public Class EDocumentVersionViewModel
             If Not CanChange Then
                 Reason = Localization.GetSiteResourceString("DOCVER_NO_MODIFY_ACCESS")
             ElseIf isEDocLock Then
-                Dim LockedByUser = EDoc.DatabaseLock.LockedByUser
-                Reason = String.Format(Localization.GetSiteResourceString("DOCVER_DOCUMENT_LOCKED"), LockedByUser, EDoc.DatabaseLock.LockTime)
+                Reason = String.Format(Localization.GetSiteResourceString("DOCVER_DOCUMENT_LOCKED"), EDoc.DatabaseLock.LockedByUser, EDoc.DatabaseLock.LockTime)
             ElseIf isSigned Then
                 Reason = Localization.GetSiteResourceString("DOCVER_SIGNED")
             ElseIf Ver IsNot Nothing AndAlso Ver.DatabaseLock.IsLocked Then
-                Dim LockedByUser = Ver.DatabaseLock.LockedByUser
-                Reason = String.Format(Localization.GetSiteResourceString("DOCVER_VERSION_LOCKED"), LockedByUser, Ver.DatabaseLock.LockTime)
+                Reason = String.Format(Localization.GetSiteResourceString("DOCVER_VERSION_LOCKED"), Ver.DatabaseLock.LockedByUser, Ver.DatabaseLock.LockTime)
             ElseIf isSeansLock Then
                 Reason = String.Format(Localization.GetSiteResourceString("DOCVER_VERSION_EDIT"), Ver.Lock.LockedByUser, Ver.Lock.LockTime)
             ElseIf Not CanEditDBLock Then
