@@ -59,7 +59,7 @@ Namespace Models
             ' default None. A null value gives 0.
             If Row.Table.Columns.Contains(EDMSEntityRequisites.REQ_STATUS) Then
                 If Row.IsNull(EDMSEntityRequisites.REQ_STATUS) Then
-                    Status = 0
+                    Status = UserObjectStatus.None
                 Else
                     Status = UserMarkConv.FromString(Row(EDMSEntityRequisites.REQ_STATUS))
                 End If

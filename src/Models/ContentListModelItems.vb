@@ -66,7 +66,7 @@ Namespace Models
             Me.EncryptionType = EncodeTypeConv.FromString(Row(EDocumentRequisites.REQ_ENCODE_TYPE))
             ' Plugin name and version are read only for encrypted documents. Unencrypted ones
             ' always get empty strings, so a null plugin column there is never touched.
-            If Me.EncryptionType <> 0 Then
+            If Me.EncryptionType <> EncryptionType.None Then
                 Me.EncryptionPluginName = Row(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_NAME)
                 Me.EncryptionPluginVersion = If(Row.IsNull(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION), "", Row(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION))
             Else

@@ -109,7 +109,7 @@ Namespace Models
         ''' Counts versions whose CurrentLifestage is 2. Versions must already be assigned.
         ''' </summary>
         Public Function GetCountActiveVersion() As Integer
-            Return Me.Versions.Where(Function(ver) ver.CurrentLifestage = 2).Count()
+            Return Me.Versions.Where(Function(ver) ver.CurrentLifestage = EDocumentVersion.LifeStage.Actual).Count()
         End Function
 
     End Class
