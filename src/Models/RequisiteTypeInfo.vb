@@ -2,7 +2,7 @@ Namespace Models
 ''' <summary>
 ''' Type metadata for one requisite. Its pick lists start as Nothing.
 ''' </summary>
-Friend Class RequisiteTypeinfo
+Friend Class RequisiteTypeInfo
 
     Public Name As String
     Public Type As String
