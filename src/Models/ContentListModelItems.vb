@@ -66,7 +66,7 @@ Namespace Models
             Me.EncryptionType = EncodeTypeConv.FromString(Row(EDocumentRequisites.REQ_ENCODE_TYPE))
             ' Plugin name and version are read only for encrypted documents. Unencrypted ones
             ' always get empty strings, so a null plugin column there is never touched.
-            If Me.EncryptionType <> 0 Then
+            If Me.EncryptionType <> EncryptionType.None Then
                 Me.EncryptionPluginName = Row(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_NAME)
                 Me.EncryptionPluginVersion = If(Row.IsNull(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION), "", Row(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION))
             Else
@@ -452,13 +452,12 @@ Namespace Models
         ''' The editor must not be Nothing, because every field reads from it.
         ''' </summary>
         Public Sub New(ByVal Editor As EDocumentEditor)
-            Dim Editor_ As EDocumentEditor = Editor
-            Me.EditorCode = Editor_.Code
-            Me.Extension = Editor_.Extension
-            Me.Name = Editor_.Name
-            Me.EditorID = Editor_.ID
-            Me.CloseObservingType = Editor_.CloseObservingType
-            Me.Icon32Url = Settings.View.ImgByExtension(Editor_.Extension, 32)
+            Me.EditorCode = Editor.Code
+            Me.Extension = Editor.Extension
+            Me.Name = Editor.Name
+            Me.EditorID = Editor.ID
+            Me.CloseObservingType = Editor.CloseObservingType
+            Me.Icon32Url = Settings.View.ImgByExtension(Editor.Extension, 32)
         End Sub
     End Class
 
