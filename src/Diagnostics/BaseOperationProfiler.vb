@@ -51,10 +51,10 @@ Namespace Diagnostics
 
     Public Overridable Sub SetCommonOperationParams(Obj As BaseDataObject)
       ' document query string param (if any)
-      FTraceEntry.LastOperationParams(0) = If(FRequest.QueryString("id"), "")
+      FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = If(FRequest.QueryString("id"), "")
       ' object ShortType (if any)
       If Obj IsNot Nothing Then
-        FTraceEntry.LastOperationParams(1) = String.Format("ct{0}", CType(Obj, BaseObject(Of Integer)).Type.ToString())
+        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = String.Format("ct{0}", CType(Obj, BaseObject(Of Integer)).Type.ToString())
       End If
     End Sub
 

@@ -13,25 +13,25 @@ Namespace Diagnostics
     Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
       MyBase.SetCommonOperationParams(Obj)
       If Obj IsNot Nothing Then
-        FTraceEntry.LastOperationParams(1) = If(CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Job, "ctJob", "ctTask")
+        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = If(CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Job, "ctJob", "ctTask")
         ' StandardRoute (if any)
         If CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Task AndAlso _
            CType(CType(Obj, Task), CustomWork).IsStandardRouted AndAlso _
            CType(Obj, Task).StandardRoute IsNot Nothing Then
-          FTraceEntry.LastOperationParams(35) = CType(Obj, Task).StandardRoute.Code
-          FTraceEntry.LastOperationParams(7) = CType(Obj, Task).StandardRoute.Name
-          FTraceEntry.LastOperationParams(6) = If(CType(Obj, Task).StandardRoute.RouteType = CustomWork.WorkRouteType.Hard, "wrtHard", "wrtSoft")
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteCode) = CType(Obj, Task).StandardRoute.Code
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteName) = CType(Obj, Task).StandardRoute.Name
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteType) = If(CType(Obj, Task).StandardRoute.RouteType = CustomWork.WorkRouteType.Hard, "wrtHard", "wrtSoft")
         End If
         If CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Job AndAlso _
            CType(Obj, Job).Kind = Job.JobKind.Regular AndAlso _
            CType(CType(Obj, Job), CustomWork).IsStandardRouted AndAlso _
            CType(Obj, Job).StandardRoute IsNot Nothing Then
-          FTraceEntry.LastOperationParams(35) = CType(Obj, Job).StandardRoute.Code
-          FTraceEntry.LastOperationParams(7) = CType(Obj, Job).StandardRoute.Name
-          FTraceEntry.LastOperationParams(6) = If(CType(Obj, Job).StandardRoute.RouteType = CustomWork.WorkRouteType.Hard, "wrtHard", "wrtSoft")
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteCode) = CType(Obj, Job).StandardRoute.Code
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteName) = CType(Obj, Job).StandardRoute.Name
+          FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteType) = If(CType(Obj, Job).StandardRoute.RouteType = CustomWork.WorkRouteType.Hard, "wrtHard", "wrtSoft")
         End If
       Else
-        FTraceEntry.LastOperationParams(1) = If(FRequest.RawUrl.ToLower().Contains("/job.aspx"), "ctJob", "ctTask")
+        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = If(FRequest.RawUrl.ToLower().Contains("/job.aspx"), "ctJob", "ctTask")
       End If
     End Sub
 
@@ -48,7 +48,7 @@ Namespace Diagnostics
           RequestUrl.Contains("/task.asmx/createtaskwithattachments") Then
         TraceEntry.NewOperation(ProfilingOperation.poWebWorkCreate)
         ' object ShortType (if any) - task
-        TraceEntry.LastOperationParams(1) = "ctTask"
+        TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctTask"
       ElseIf RequestUrl.Contains("/task.asmx/getworktreehtml") OrElse _
              RequestUrl.Contains("/job.asmx/getworktreehtml") Then
         TraceEntry.NewOperation(ProfilingOperation.poWebTaskTreeBuild)
@@ -62,11 +62,11 @@ Namespace Diagnostics
     Private Shared Sub SetCommonWebServiceOperationParams(TraceEntry As RequestTraceEntry, Request As Web.HttpRequest, RequestParams As Dictionary(Of String, Object))
       ' object ShortType (if any) - task
       Dim IsTask As Boolean = TraceEntry.RequestUrl.ToLower().Contains("/task.asmx/")
-      TraceEntry.LastOperationParams(1) = If(IsTask, "ctTask", "ctJob")
+      TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = If(IsTask, "ctTask", "ctJob")
       ' TaskID request param
       Dim TaskIDParamName As String = If(IsTask, "TaskID", "JobID")
       If RequestParams.ContainsKey(TaskIDParamName) Then
-        TraceEntry.LastOperationParams(0) = CType(RequestParams(TaskIDParamName), String)
+        TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams(TaskIDParamName), String)
       End If
     End Sub
 

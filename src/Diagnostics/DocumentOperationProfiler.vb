@@ -5,7 +5,7 @@ Imports TelreLor.WebAccess.Management
 Namespace Diagnostics
     ''' <summary>
     ''' Turns document web-service and handler calls into document profiling operations. Parameters
-    ''' are written by raw list index: 1 is the object kind, 0 the ID, 36 the version, and 12 and 13
+    ''' are written by list index: 1 is the object kind, 0 the ID, 36 the version, and 12 and 13
     ''' the card type and kind codes.
     ''' </summary>
     Public Class DocumentOperationProfiler
@@ -17,13 +17,13 @@ Namespace Diagnostics
 
         Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
             MyBase.SetCommonOperationParams(Obj)
-            FTraceEntry.LastOperationParams(1) = "ctEDocument"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
             If Obj IsNot Nothing Then
                 ' Obj must be an EDocument when it is not Nothing. The codes are written only when
                 ' Kind or CardType is set.
                 With CType(Obj, EDocument)
-                    If .Kind IsNot Nothing Then FTraceEntry.LastOperationParams(13) = .Kind.Code
-                    If .CardType IsNot Nothing Then FTraceEntry.LastOperationParams(12) = .CardType.Code
+                    If .Kind IsNot Nothing Then FTraceEntry.LastOperationParams(ProfilingOperationParam.ppEDocKind) = .Kind.Code
+                    If .CardType IsNot Nothing Then FTraceEntry.LastOperationParams(ProfilingOperationParam.ppCardType) = .CardType.Code
                 End With
             End If
         End Sub
@@ -31,7 +31,7 @@ Namespace Diagnostics
         Public Overridable Overloads Function SetOperation(Operation As ProfilingOperation, Obj As BaseDataObject, VersionNumber As String) As RequestTraceEntry
             MyBase.SetOperation(Operation, Obj)
 
-            FTraceEntry.LastOperationParams(36) = VersionNumber
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppEDocVersionNumber) = VersionNumber
 
             Return FTraceEntry
         End Function
@@ -75,7 +75,7 @@ Namespace Diagnostics
 
             ElseIf url.Contains("/factories.asmx/createpreconfigurededocumentfromtemplate") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebEDocumentCreate)
-                TraceEntry.LastOperationParams(1) = "ctEDocument"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
 
             ElseIf url.Contains("/cardform.asmx/save") AndAlso RequestParams.ContainsKey("Obj") Then
                 Dim Obj = Utils.FromJSON(Of Dictionary(Of String, Object))(CType(RequestParams("Obj"), String))
@@ -83,25 +83,25 @@ Namespace Diagnostics
                 ' profilers.
                 If Obj.ContainsKey("Kind") AndAlso Obj("Kind") IsNot Nothing AndAlso CType(Obj("Kind"), String).ToLower = "edoc" Then
                     TraceEntry.NewOperation(ProfilingOperation.poWebEDocumentSaveCard)
-                    TraceEntry.LastOperationParams(1) = "ctEDocument"
-                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
+                    TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
+                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(Obj("ID"), String)
                 End If
             End If
         End Sub
 
         Private Shared Sub SetCommonWebServiceOperationParams(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
-            TraceEntry.LastOperationParams(1) = "ctEDocument"
+            TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
             ' The ID is taken from DocumentID first, then EDocID, then ID. If none is present, the
             ' slot stays "".
             If RequestParams.ContainsKey("DocumentID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("DocumentID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("DocumentID"), String)
             ElseIf RequestParams.ContainsKey("EDocID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("EDocID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("EDocID"), String)
             ElseIf RequestParams.ContainsKey("ID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("ID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("ID"), String)
             End If
             If RequestParams.ContainsKey("VersionNumber") Then
-                TraceEntry.LastOperationParams(36) = CType(RequestParams("VersionNumber"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppEDocVersionNumber) = CType(RequestParams("VersionNumber"), String)
             End If
         End Sub
 
@@ -114,13 +114,13 @@ Namespace Diagnostics
             Dim url = TraceEntry.RequestUrl.ToLower
             If url.Contains("/dyncontrol.ashx") AndAlso (If(Request.QueryString("c"), "").ToLower = "dyn_import") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebEDocumentSaveVersion)
-                TraceEntry.LastOperationParams(1) = "ctEDocument"
-                TraceEntry.LastOperationParams(0) = Request.Form("import_edocid")
-                TraceEntry.LastOperationParams(36) = Request.Form("export_version_number")
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = Request.Form("import_edocid")
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppEDocVersionNumber) = Request.Form("export_version_number")
 
             ElseIf url.Contains("/dyncontrol.ashx") AndAlso (If(Request.QueryString("c"), "").ToLower = "dyn_new_document") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebEDocumentCreate)
-                TraceEntry.LastOperationParams(1) = "ctEDocument"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctEDocument"
             End If
         End Sub
     End Class

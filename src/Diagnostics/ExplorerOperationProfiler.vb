@@ -15,7 +15,7 @@ Namespace Diagnostics
         ''' </summary>
         Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
             MyBase.SetCommonOperationParams(Obj)
-            FTraceEntry.LastOperationParams(1) = "ctFolder"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
         End Sub
 
         Public Sub SearchOperation()
@@ -23,27 +23,27 @@ Namespace Diagnostics
 
             ' A search is not about one object. The ID and kind slots that SetOperation filled are
             ' therefore cleared.
-            FTraceEntry.LastOperationParams(0) = ""
-            FTraceEntry.LastOperationParams(1) = ""
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = ""
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = ""
 
             Dim SearchName = (If(FRequest.QueryString("searchname"), "")).ToLower()
             ' An unknown or missing searchname leaves slots 2 and 3 empty, but the search
             ' operation is still recorded.
             Select Case SearchName
                 Case "srchgeneral"
-                    FTraceEntry.LastOperationParams(2) = "GENERAL_SEARCH"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "GENERAL_SEARCH"
                 Case "srchdoc"
-                    FTraceEntry.LastOperationParams(2) = "EDOCUMENT_SEARCH"
-                    FTraceEntry.LastOperationParams(3) = "ckEDocument"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "EDOCUMENT_SEARCH"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckEDocument"
                 Case "srchjob"
-                    FTraceEntry.LastOperationParams(2) = "JOB_SEARCH"
-                    FTraceEntry.LastOperationParams(3) = "ckJob"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "JOB_SEARCH"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckJob"
                 Case "srchtask"
-                    FTraceEntry.LastOperationParams(2) = "TASK_SEARCH"
-                    FTraceEntry.LastOperationParams(3) = "ckTask"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "TASK_SEARCH"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckTask"
                 Case "srchfol"
-                    FTraceEntry.LastOperationParams(2) = "FOLDER_SEARCH"
-                    FTraceEntry.LastOperationParams(3) = "ckFolder"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "FOLDER_SEARCH"
+                    FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckFolder"
             End Select
         End Sub
 
@@ -51,14 +51,14 @@ Namespace Diagnostics
             ' NewOperation is called directly, so unlike SearchOperation no common object
             ' parameters are set.
             FTraceEntry.NewOperation(ProfilingOperation.poWebExplorerExecuteSearch)
-            FTraceEntry.LastOperationParams(2) = "ATTACHED_TO_TASK_SEARCH"
-            FTraceEntry.LastOperationParams(3) = "ckTask"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "ATTACHED_TO_TASK_SEARCH"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckTask"
         End Sub
 
         Public Sub SetPlacedInOperation()
             FTraceEntry.NewOperation(ProfilingOperation.poWebExplorerExecuteSearch)
-            FTraceEntry.LastOperationParams(2) = "IN_FOLDER_SEARCH"
-            FTraceEntry.LastOperationParams(3) = "ckFolder"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppName) = "IN_FOLDER_SEARCH"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppContentType) = "ckFolder"
         End Sub
     End Class
 End Namespace

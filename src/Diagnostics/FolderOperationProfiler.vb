@@ -15,11 +15,11 @@ Namespace Diagnostics
 
         Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
             MyBase.SetCommonOperationParams(Obj)
-            FTraceEntry.LastOperationParams(1) = "ctFolder"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
             If Obj IsNot Nothing Then
                 ' The folder type enum name gets an "ft" prefix; a value named X is logged as
                 ' "ftX".
-                FTraceEntry.LastOperationParams(16) = String.Format("ft{0}", CType(Obj, Folder).FolderType.ToString())
+                FTraceEntry.LastOperationParams(ProfilingOperationParam.ppFolderType) = String.Format("ft{0}", CType(Obj, Folder).FolderType.ToString())
             End If
         End Sub
 
@@ -31,7 +31,7 @@ Namespace Diagnostics
 
             ElseIf url.Contains("/factories.asmx/createpreconfiguredfolder") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebFolderCreate)
-                TraceEntry.LastOperationParams(1) = "ctFolder"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
 
             ElseIf url.Contains("/folder.asmx/contentaslinks") OrElse
                url.Contains("/folder.asmx/contentashrefs") Then
@@ -46,26 +46,26 @@ Namespace Diagnostics
             ElseIf url.Contains("/session.asmx/pastelinks") AndAlso RequestParams.ContainsKey("DestType") AndAlso
                (CStr(If(RequestParams("DestType"), "")).ToLower = "folder") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebFolderModifyContent)
-                TraceEntry.LastOperationParams(1) = "ctFolder"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
                 If RequestParams.ContainsKey("DestID") Then
-                    TraceEntry.LastOperationParams(0) = If(RequestParams("DestID"), "")
+                    TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = If(RequestParams("DestID"), "")
                 End If
 
             ElseIf url.Contains("/session.asmx/deletelinks") AndAlso RequestParams.ContainsKey("SourceType") AndAlso
                (CStr(If(RequestParams("SourceType"), "")).ToLower = "folder") Then
                 TraceEntry.NewOperation(ProfilingOperation.poWebFolderModifyContent)
-                TraceEntry.LastOperationParams(1) = "ctFolder"
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
                 If RequestParams.ContainsKey("SourceID") Then
-                    TraceEntry.LastOperationParams(0) = If(RequestParams("SourceID"), "")
+                    TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = If(RequestParams("SourceID"), "")
                 End If
             End If
         End Sub
 
         Private Shared Sub SetCommonWebServiceOperationParams(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
             ' Only FolderID is read. Without it, the ID slot stays "".
-            TraceEntry.LastOperationParams(1) = "ctFolder"
+            TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctFolder"
             If RequestParams.ContainsKey("FolderID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("FolderID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("FolderID"), String)
             End If
         End Sub
     End Class

@@ -16,13 +16,13 @@ Namespace Diagnostics
 
         Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
             MyBase.SetCommonOperationParams(Obj)
-            FTraceEntry.LastOperationParams(1) = "ctReference"
+            FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctReference"
             If Obj IsNot Nothing Then
-                FTraceEntry.LastOperationParams(5) = CType(Obj, ReferenceRecord).ParentReference.Name
+                FTraceEntry.LastOperationParams(ProfilingOperationParam.ppReferenceType) = CType(Obj, ReferenceRecord).ParentReference.Name
             Else
                 ' With no record object, the reference code comes from the "compcode" URL
                 ' parameter, read with the encoding guessed for the request.
-                FTraceEntry.LastOperationParams(5) = Utils.GetParamInURL(Utils.GuessEncoding(FRequest), "compcode", "")
+                FTraceEntry.LastOperationParams(ProfilingOperationParam.ppReferenceType) = Utils.GetParamInURL(Utils.GuessEncoding(FRequest), "compcode", "")
             End If
         End Sub
 
@@ -64,9 +64,9 @@ Namespace Diagnostics
                 ' The ID and reference code come from the card JSON, not from the request keys.
                 If Obj.ContainsKey("Kind") AndAlso CType(Obj("Kind"), String).ToLower = "ref" Then
                     TraceEntry.NewOperation(ProfilingOperation.poWebReferenceSave)
-                    TraceEntry.LastOperationParams(1) = "ctReference"
-                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(0) = CType(Obj("ID"), String)
-                    If Obj.ContainsKey("CompCode") Then TraceEntry.LastOperationParams(5) = CType(Obj("CompCode"), String)
+                    TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctReference"
+                    If Obj.ContainsKey("ID") Then TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(Obj("ID"), String)
+                    If Obj.ContainsKey("CompCode") Then TraceEntry.LastOperationParams(ProfilingOperationParam.ppReferenceType) = CType(Obj("CompCode"), String)
                 End If
             End If
         End Sub
@@ -76,16 +76,16 @@ Namespace Diagnostics
         ''' leaves its slot "".
         ''' </summary>
         Private Shared Sub ParseCommonWebServiceParams(TraceEntry As RequestTraceEntry, Request As HttpRequest, RequestParams As Dictionary(Of String, Object))
-            TraceEntry.LastOperationParams(1) = "ctReference"
+            TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = "ctReference"
             If RequestParams.ContainsKey("ReferenceCode") Then
-                TraceEntry.LastOperationParams(5) = CType(RequestParams("ReferenceCode"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppReferenceType) = CType(RequestParams("ReferenceCode"), String)
             ElseIf RequestParams.ContainsKey("RefCode") Then
-                TraceEntry.LastOperationParams(5) = CType(RequestParams("RefCode"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppReferenceType) = CType(RequestParams("RefCode"), String)
             End If
             If RequestParams.ContainsKey("RecordID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("RecordID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("RecordID"), String)
             ElseIf RequestParams.ContainsKey("RecID") Then
-                TraceEntry.LastOperationParams(0) = CType(RequestParams("RecID"), String)
+                TraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = CType(RequestParams("RecID"), String)
             End If
         End Sub
     End Class
