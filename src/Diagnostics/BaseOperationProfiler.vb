@@ -54,7 +54,7 @@ Namespace Diagnostics
       FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectID) = If(FRequest.QueryString("id"), "")
       ' object ShortType (if any)
       If Obj IsNot Nothing Then
-        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = String.Format("ct{0}", CType(Obj, BaseObject(Of Integer)).Type.ToString())
+        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = String.Format("ct{0}", Obj.Type.ToString())
       End If
     End Sub
 

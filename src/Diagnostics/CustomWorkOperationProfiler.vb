@@ -13,18 +13,18 @@ Namespace Diagnostics
     Public Overrides Sub SetCommonOperationParams(Obj As BaseDataObject)
       MyBase.SetCommonOperationParams(Obj)
       If Obj IsNot Nothing Then
-        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = If(CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Job, "ctJob", "ctTask")
+        FTraceEntry.LastOperationParams(ProfilingOperationParam.ppObjectType) = If(Obj.Type = ObjectType.Job, "ctJob", "ctTask")
         ' StandardRoute (if any)
-        If CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Task AndAlso _
-           CType(CType(Obj, Task), CustomWork).IsStandardRouted AndAlso _
+        If Obj.Type = ObjectType.Task AndAlso _
+           CType(Obj, Task).IsStandardRouted AndAlso _
            CType(Obj, Task).StandardRoute IsNot Nothing Then
           FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteCode) = CType(Obj, Task).StandardRoute.Code
           FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteName) = CType(Obj, Task).StandardRoute.Name
           FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteType) = If(CType(Obj, Task).StandardRoute.RouteType = CustomWork.WorkRouteType.Hard, "wrtHard", "wrtSoft")
         End If
-        If CType(Obj, BaseObject(Of Integer)).Type = ObjectType.Job AndAlso _
+        If Obj.Type = ObjectType.Job AndAlso _
            CType(Obj, Job).Kind = Job.JobKind.Regular AndAlso _
-           CType(CType(Obj, Job), CustomWork).IsStandardRouted AndAlso _
+           CType(Obj, Job).IsStandardRouted AndAlso _
            CType(Obj, Job).StandardRoute IsNot Nothing Then
           FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteCode) = CType(Obj, Job).StandardRoute.Code
           FTraceEntry.LastOperationParams(ProfilingOperationParam.ppRouteName) = CType(Obj, Job).StandardRoute.Name
