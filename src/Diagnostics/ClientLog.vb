@@ -47,7 +47,7 @@ Namespace Diagnostics
 
     Public Sub WriteSeparator(UserName As String)
       If FLog Is Nothing Then
-        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, "ClientLog" & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
+        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, LOG_FILE_NAME & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
       End If
       Log.LogString("-----------" & vbTab & "-----------" & vbTab & "-" & vbTab & "-----------" & vbTab & "------------" & vbTab & UserName & vbTab & "------------")
     End Sub
@@ -55,7 +55,7 @@ Namespace Diagnostics
 
     Public Sub Write(ActionDate As Date, LogLevel As String, Tag As String, Message As String, UserName As String, UserAgent As String)
       If FLog Is Nothing Then
-        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, "ClientLog" & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
+        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, LOG_FILE_NAME & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
       End If
       Log.LogString(ActionDate.ToString(API.Application.DefaultCulture.DateTimeFormat.ShortDatePattern) & vbTab & _
                     ActionDate.ToString(API.Application.DefaultCulture.DateTimeFormat.LongTimePattern) & "." & _

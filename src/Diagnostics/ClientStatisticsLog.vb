@@ -48,7 +48,7 @@ Namespace Diagnostics
 
     Public Sub Write(ActionDate As Date, Page As String, Action As String, Area As String, Target As String, UserName As String, UserAgent As String)
       If FLog Is Nothing Then
-        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, "ClientStatistic" & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
+        FLog = New DiagnosticLog(IO.Path.Combine(FLogFolderPath, LOG_FILE_NAME & "." & Date.Now.ToString("yyyy.MM.dd_HH.mm.ss")), ".log", LOG_FILE_MAX_LINES)
       End If
       Log.LogString(ActionDate.ToString(API.Application.DefaultCulture.DateTimeFormat.ShortDatePattern) & vbTab & _
                     ActionDate.ToString(API.Application.DefaultCulture.DateTimeFormat.ShortTimePattern) & vbTab & _
