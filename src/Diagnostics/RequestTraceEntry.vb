@@ -24,9 +24,9 @@ Namespace Diagnostics
             ' The list gets one "" per ProfilingOperationParam value (names sharing a value share a
             ' slot). Indexed writes therefore stay in range, and unset slots log as empty fields.
             LastOperationParams = New List(Of String)
-            For Each ParamName In System.Enum.GetValues(GetType(ProfilingOperationParam)).Cast(Of Integer).Distinct()
+            For Each ParamValue In System.Enum.GetValues(GetType(ProfilingOperationParam)).Cast(Of Integer).Distinct()
                 LastOperationParams.Add("")
-            Next ParamName
+            Next ParamValue
             Return LastOperationParams
         End Function
 
