@@ -1266,7 +1266,7 @@ Public Class Utils
     End Sub
 
     Public Shared Function GetFolderCover(ByVal Folder As Folder) As String
-        If WebSession.Context.SBConfiguration("WebFoldersAllowed", "", True) = "Y" Then
+        If WebSession.Context.SBConfiguration(Constants.FOLDERS_COVER_ALLOWED_KEY_NAME, "", True) = Constants.FOLDERS_COVER_ALLOWED_VALUE_YES Then
             Dim Url As Object = Folder.Requisites("URL").Value
             If Not String.IsNullOrEmpty(CStr(Url)) Then
                 Dim M As Match = Regex.Match(CStr(Url), "doc\.asp\?.*id=(\d+)", RegexOptions.IgnoreCase)
@@ -1289,10 +1289,10 @@ Public Class Utils
         Dim Version As EDocumentVersion
         Try
             CoverPath = HttpContext.Current.Server.MapPath("~/users/foldercovers/" & CStr(Folder.ID))
-            If File.Exists(Path.Combine(CoverPath, "index.htm")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < 30 Then
+            If File.Exists(Path.Combine(CoverPath, "index.htm")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < Constants.COVER_CACHE_LIMIT Then
                 Return "index.htm"
             End If
-            If File.Exists(Path.Combine(CoverPath, "index.html")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < 30 Then
+            If File.Exists(Path.Combine(CoverPath, "index.html")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < Constants.COVER_CACHE_LIMIT Then
                 Return "index.html"
             End If
             SyncLock FolderCoverCreatedDate
@@ -1540,7 +1540,7 @@ Public Class Utils
                     RelativePath = RelativePath.Substring(2)
                 End If
                 If File.Exists(FilePath) Then
-                    If File.GetCreationTime(FilePath).AddMinutes(2) > DateTime.Now Then
+                    If File.GetCreationTime(FilePath).AddMinutes(Constants.IMAGE_CASH_TIME) > DateTime.Now Then
                         Return RelativePath
                     End If
                     File.Delete(FilePath)
@@ -1618,7 +1618,7 @@ Public Class Utils
     Private Shared ReadOnly Property Resources() As ResourceManager
         Get
             If FResourceManager Is Nothing Then
-                FResourceManager = New ResourceManager("Resource", Reflection.Assembly.GetExecutingAssembly())
+                FResourceManager = New ResourceManager(Constants.RESOURCE_NAME, Reflection.Assembly.GetExecutingAssembly())
             End If
             Return FResourceManager
         End Get
