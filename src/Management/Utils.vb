@@ -701,23 +701,19 @@ Public Class Utils
     End Function
 
     Public Shared Function MakeLinksList(ByVal LinkModels As IEnumerable(Of Models.Link)) As List(Of API.Link)
-        Dim Link As API.Link
         Dim Links As New List(Of API.Link)
         For Each LinkModel As Models.Link In LinkModels
-            Link = ConvertLink_ModelToObject(LinkModel)
-            Links.Add(Link)
+            Links.Add(ConvertLink_ModelToObject(LinkModel))
         Next
         Return Links
     End Function
 
     Public Shared Function CopyLinks(ByVal LinkModels As IEnumerable(Of Models.Link)) As Integer
         Dim Links As List(Of API.Link)
-        Dim Count As Integer = 0
         Links = MakeLinksList(LinkModels)
         WebSession.Context.Session("IsCutted") = False
         WebSession.Context.Session("LinksIDBuffer") = Links
-        Count = Links.Count
-        Return Count
+        Return Links.Count
     End Function
 
     Public Shared Function PasteLinksToFolder(ByVal FolderID As Integer, Optional ByVal Links As List(Of API.Link) = Nothing) As Integer
