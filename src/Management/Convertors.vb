@@ -164,7 +164,7 @@ Namespace Management
         ' TotalSeconds includes fractions, so 00:00:00.5 counts as having a time. Only exact
         ' midnight gives the date alone.
         If dt.TimeOfDay.TotalSeconds = 0 Then
-          result = dt.ToShortDateString.ToString(System.Threading.Thread.CurrentThread.CurrentCulture)
+          result = dt.ToShortDateString
         Else
           result = dt.ToString(System.Threading.Thread.CurrentThread.CurrentCulture)
         End If
