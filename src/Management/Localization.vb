@@ -22,12 +22,12 @@ Namespace Management
     ''' </summary>
     Public Shared Function GetResourceString(ByVal StringCode As String) As String
       Dim stringValue As String = Nothing
-      Dim LangTest = System.Threading.Thread.CurrentThread.CurrentCulture.ToString
+      Dim cultureName = System.Threading.Thread.CurrentThread.CurrentCulture.ToString
       Dim fallbackValue As String
-      If LangTest = "" Then
+      If cultureName = "" Then
         fallbackValue = StringCode + " (neutral)"
       Else
-        fallbackValue = StringCode + " (" + LangTest + ")"
+        fallbackValue = StringCode + " (" + cultureName + ")"
       End If
       If String.IsNullOrEmpty(StringCode) Then
         Return fallbackValue
