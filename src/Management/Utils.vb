@@ -285,13 +285,13 @@ Public Class Utils
         Do
             M = Regex.Match(InputStr, Pattern)
             If Not String.IsNullOrEmpty(M.Value) Then
-                InputStr = Rx.Replace(InputStr, Processing(M), 1)
+                InputStr = Rx.Replace(InputStr, BadCharsReplacement(M), 1)
             End If
         Loop While Not String.IsNullOrEmpty(M.Value)
         Return HttpUtility.HtmlEncode(InputStr)
     End Function
 
-    Private Shared Function Processing(ByVal m As Match) As String
+    Private Shared Function BadCharsReplacement(ByVal m As Match) As String
         Dim Result As String = Nothing
         Dim PrevIndex As Integer = m.Index - 1
         Dim NextIndex As Integer = PrevIndex + m.Value.Length + 1
