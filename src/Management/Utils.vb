@@ -285,13 +285,13 @@ Public Class Utils
         Do
             M = Regex.Match(InputStr, Pattern)
             If Not String.IsNullOrEmpty(M.Value) Then
-                InputStr = Rx.Replace(InputStr, Processing(M), 1)
+                InputStr = Rx.Replace(InputStr, BadCharsReplacement(M), 1)
             End If
         Loop While Not String.IsNullOrEmpty(M.Value)
         Return HttpUtility.HtmlEncode(InputStr)
     End Function
 
-    Private Shared Function Processing(ByVal m As Match) As String
+    Private Shared Function BadCharsReplacement(ByVal m As Match) As String
         Dim Result As String = Nothing
         Dim PrevIndex As Integer = m.Index - 1
         Dim NextIndex As Integer = PrevIndex + m.Value.Length + 1
@@ -701,23 +701,19 @@ Public Class Utils
     End Function
 
     Public Shared Function MakeLinksList(ByVal LinkModels As IEnumerable(Of Models.Link)) As List(Of API.Link)
-        Dim Link As API.Link
         Dim Links As New List(Of API.Link)
         For Each LinkModel As Models.Link In LinkModels
-            Link = ConvertLink_ModelToObject(LinkModel)
-            Links.Add(Link)
+            Links.Add(ConvertLink_ModelToObject(LinkModel))
         Next
         Return Links
     End Function
 
     Public Shared Function CopyLinks(ByVal LinkModels As IEnumerable(Of Models.Link)) As Integer
         Dim Links As List(Of API.Link)
-        Dim Count As Integer = 0
         Links = MakeLinksList(LinkModels)
         WebSession.Context.Session("IsCutted") = False
         WebSession.Context.Session("LinksIDBuffer") = Links
-        Count = Links.Count
-        Return Count
+        Return Links.Count
     End Function
 
     Public Shared Function PasteLinksToFolder(ByVal FolderID As Integer, Optional ByVal Links As List(Of API.Link) = Nothing) As Integer
@@ -1266,7 +1262,7 @@ Public Class Utils
     End Sub
 
     Public Shared Function GetFolderCover(ByVal Folder As Folder) As String
-        If WebSession.Context.SBConfiguration("WebFoldersAllowed", "", True) = "Y" Then
+        If WebSession.Context.SBConfiguration(Constants.FOLDERS_COVER_ALLOWED_KEY_NAME, "", True) = Constants.FOLDERS_COVER_ALLOWED_VALUE_YES Then
             Dim Url As Object = Folder.Requisites("URL").Value
             If Not String.IsNullOrEmpty(CStr(Url)) Then
                 Dim M As Match = Regex.Match(CStr(Url), "doc\.asp\?.*id=(\d+)", RegexOptions.IgnoreCase)
@@ -1289,10 +1285,10 @@ Public Class Utils
         Dim Version As EDocumentVersion
         Try
             CoverPath = HttpContext.Current.Server.MapPath("~/users/foldercovers/" & CStr(Folder.ID))
-            If File.Exists(Path.Combine(CoverPath, "index.htm")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < 30 Then
+            If File.Exists(Path.Combine(CoverPath, "index.htm")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < Constants.COVER_CACHE_LIMIT Then
                 Return "index.htm"
             End If
-            If File.Exists(Path.Combine(CoverPath, "index.html")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < 30 Then
+            If File.Exists(Path.Combine(CoverPath, "index.html")) AndAlso FolderCoverCreatedDate.ContainsKey(Folder.ID) AndAlso DateDiff(DateInterval.Minute, FolderCoverCreatedDate(Folder.ID), Now) < Constants.COVER_CACHE_LIMIT Then
                 Return "index.html"
             End If
             SyncLock FolderCoverCreatedDate
@@ -1540,7 +1536,7 @@ Public Class Utils
                     RelativePath = RelativePath.Substring(2)
                 End If
                 If File.Exists(FilePath) Then
-                    If File.GetCreationTime(FilePath).AddMinutes(2) > DateTime.Now Then
+                    If File.GetCreationTime(FilePath).AddMinutes(Constants.IMAGE_CASH_TIME) > DateTime.Now Then
                         Return RelativePath
                     End If
                     File.Delete(FilePath)
@@ -1618,7 +1614,7 @@ Public Class Utils
     Private Shared ReadOnly Property Resources() As ResourceManager
         Get
             If FResourceManager Is Nothing Then
-                FResourceManager = New ResourceManager("Resource", Reflection.Assembly.GetExecutingAssembly())
+                FResourceManager = New ResourceManager(Constants.RESOURCE_NAME, Reflection.Assembly.GetExecutingAssembly())
             End If
             Return FResourceManager
         End Get
