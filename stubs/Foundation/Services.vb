@@ -1,5 +1,5 @@
 ' Stand-in for TelreLor.Foundation.Services, part of the maker's general library TelreLor.Foundation, which can't
-' be had: the logger interface that the library's components write through (Log2 and API.Logger implement it) and
+' be had: the logger interface that the library's components write through (LogAdapter and API.Logger implement it) and
 ' its severity and activity enums.
 Imports System.Collections.Generic
 

@@ -6,7 +6,7 @@ Imports Services = TelreLor.Foundation.Services
 ''' Routes ILogger calls into Log. Messages are written as Information whatever SeverityLevel is
 ''' passed, and environments is passed as a format argument.
 ''' </summary>
-Public Class Log2
+Public Class LogAdapter
   Implements Services.ILogger
 
   Private Shared FInstance As Services.ILogger
@@ -16,7 +16,7 @@ Public Class Log2
   ''' </summary>
   Public Shared ReadOnly Property Instance As Services.ILogger
     Get
-      If FInstance Is Nothing Then FInstance = New Log2
+      If FInstance Is Nothing Then FInstance = New LogAdapter
       Return FInstance
     End Get
   End Property
