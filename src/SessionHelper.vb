@@ -37,7 +37,7 @@ Public Class SessionHelper
             Dim Result As String = String.Empty
             Try
                 If IsHttpContextAvailable AndAlso HttpContext.Current.Request IsNot Nothing Then
-                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies("WAUID")
+                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies(Constants.COOKIE_WEB_ACCESS_USER_UID)
                     If cookie IsNot Nothing Then
                         Result = cookie.Value
                     ElseIf IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
@@ -73,7 +73,7 @@ Public Class SessionHelper
             Dim Result As UserOperationToken = Nothing
             Try
                 If IsHttpContextAvailable AndAlso HttpContext.Current.Request IsNot Nothing Then
-                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies("WAOPTOKEN")
+                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies(Constants.COOKIE_WEB_ACCESS_USER_OPTOKEN)
                     If cookie IsNot Nothing Then
                         FTokensByID.TryGetValue(cookie.Value, Result)
                     End If
@@ -170,7 +170,7 @@ Public Class SessionHelper
     Private Shared Sub AddSessionIdToCookie(ByVal Id As Object)
         ' HttpOnly hides the ID from client script. With no Expires set, the cookie lasts only for
         ' the browser session.
-        Dim id_cookie As New HttpCookie("WAUID", Id)
+        Dim id_cookie As New HttpCookie(Constants.COOKIE_WEB_ACCESS_USER_UID, Id)
         id_cookie.HttpOnly = True
         HttpContext.Current.Response.Cookies.Add(id_cookie)
         ' The issuing request reads its own new ID too (Mono does not copy response cookies to the request).
@@ -182,7 +182,7 @@ Public Class SessionHelper
             Dim sid As String = SessionID
             EndSession(sid, HttpContext.Current)
 
-            Dim id_cookie As New HttpCookie("WAUID")
+            Dim id_cookie As New HttpCookie(Constants.COOKIE_WEB_ACCESS_USER_UID)
             ' A past expiry date makes the browser delete the cookie.
             id_cookie.Expires = DateTime.Now.AddDays(-1)
             HttpContext.Current.Response.Cookies.Add(id_cookie)

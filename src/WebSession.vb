@@ -98,8 +98,8 @@ Public Class WebSession
 
                 ' Both cookies must be present and both equal "1". A missing cookie gives
                 ' False. The names are matched exactly as written.
-                If Not HttpContext.Current.Request.Cookies("IsAgentIstalled") Is Nothing AndAlso Not HttpContext.Current.Request.Cookies("IsAgentAvailable") Is Nothing Then
-                    If HttpContext.Current.Request.Cookies("IsAgentIstalled").Value <> "1" OrElse HttpContext.Current.Request.Cookies("IsAgentAvailable").Value <> "1" Then
+                If Not HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_INSTALLED) Is Nothing AndAlso Not HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_AVAILABLE) Is Nothing Then
+                    If HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_INSTALLED).Value <> "1" OrElse HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_AVAILABLE).Value <> "1" Then
                         Return False
                     Else
                         Return True
