@@ -806,8 +806,8 @@ Public Class UserProfile
         Dim LastObjects = FLastObjectsDictByType(ObjType)
         LastObjects.RemoveAll(Function(link) link.Equals(Obj))
         LastObjects.Add(Obj)
-        If LastObjects.Count > 20 Then
-            LastObjects.RemoveRange(0, LastObjects.Count - 20)
+        If LastObjects.Count > Constants.MAX_LAST_OBJECTS Then
+            LastObjects.RemoveRange(0, LastObjects.Count - Constants.MAX_LAST_OBJECTS)
         End If
     End Sub
 
@@ -820,8 +820,8 @@ Public Class UserProfile
         Dim LRC As List(Of String) = LastRunComponents
         LRC.Remove(ComponentID)
         LRC.Add(ComponentID)
-        If LRC.Count > 10 Then
-            LRC.RemoveRange(0, LRC.Count - 10)
+        If LRC.Count > Constants.MAX_RUNS_SAVE Then
+            LRC.RemoveRange(0, LRC.Count - Constants.MAX_RUNS_SAVE)
         End If
         FSysUserProfile.Settings("Explorer_LastRunComponents", True) = TelreLor.WebAccess.Management.Utils.ToJSON(LRC)
     End Sub
