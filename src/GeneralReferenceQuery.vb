@@ -32,7 +32,7 @@ Friend Class GeneralReferenceQuery
         Me.FFilterRequisites = Nothing
         Me.FSelectRequisites = New List(Of String)
         Me.FSortRequisite = ""
-        Me.FSortDirection = CType(1, API.SortDirection)
+        Me.FSortDirection = API.SortDirection.Ascending
         Me.FQueryOptions = ReferenceQueryOption.None
         Me.FExpression = ""
     End Sub
@@ -78,7 +78,7 @@ Friend Class GeneralReferenceQuery
         Return Me
     End Function
 
-    Public Function OrderBy(Requisite As String, Optional Direction As API.SortDirection = CType(1, API.SortDirection)) As IReferenceQuery Implements IReferenceQuery.OrderBy
+    Public Function OrderBy(Requisite As String, Optional Direction As API.SortDirection = API.SortDirection.Ascending) As IReferenceQuery Implements IReferenceQuery.OrderBy
         Me.FSelectRequisites.Add(Requisite)
         Me.FSortRequisite = Requisite
         Me.FSortDirection = Direction
