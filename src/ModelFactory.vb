@@ -336,7 +336,7 @@ Public Class ModelFactory
         ' first version in the list, or Nothing when the list is empty. For example,
         ' lifestages [1, 2, 2] pick the second version and [1, 1] pick the first.
         For Each ver In Versions
-            If ver.CurrentLifestage = 2 Then
+            If ver.CurrentLifestage = API.EDocumentVersion.LifeStage.Actual Then
                 LastVersion = ver
                 Exit For
             Else
