@@ -219,7 +219,7 @@ Public Class ModelFactory
     End Function
 
     Private Sub FillWorkTreeToModel(ByRef CustomWork As API.CustomWork, ByRef Model As Models.CustomWorkModel)
-        Dim CacheCounters = WebServer.CustomWorkCacheQueryCounter, CacheHitCount = WebServer.CustomWorkCacheHitCounter
+        Dim CacheQueryCount = WebServer.CustomWorkCacheQueryCounter, CacheHitCount = WebServer.CustomWorkCacheHitCounter
         ' Tasks in process or completed, and active jobs, always read the work tree directly
         ' and never touch the cache or its counters.
         If ModelFactory.WorkTreeCache IsNot Nothing AndAlso Not CustomWork.IsNew AndAlso
@@ -249,7 +249,7 @@ Public Class ModelFactory
             End Try
             ' Counted on both hit and miss; the hit counter is incremented only when cached
             ' XML is used.
-            CacheCounters.Increment()
+            CacheQueryCount.Increment()
             Model.WorkTree = FamilyXml
         Else
             Model.WorkTree = CustomWork.WorkTree.OuterXml
