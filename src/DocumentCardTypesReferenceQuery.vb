@@ -18,14 +18,14 @@ Friend Class DocumentCardTypesReferenceQuery
         If result Then
             If Extension.AvailableObjectsSettings.EDocTypes IsNot Nothing Then
                 Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
-                Dim orConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocTypes.Values _
+                Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocTypes.Values _
                     .Where(Function(CardType) Not CardType.IsVisible) _
                     .Select(Function(CardType) String.Format("[{0}]!=""{1}""", SBRSE.Constants.DocumentCardTypesReference.REQ_NAME, CardType.Name))
-                If orConditions.Count > 0 Then
+                If andConditions.Count > 0 Then
                     If String.IsNullOrEmpty(Me.FExpression) Then
-                        Me.FExpression = "(" & String.Join("&", orConditions.ToArray()) & ")"
+                        Me.FExpression = "(" & String.Join("&", andConditions.ToArray()) & ")"
                     Else
-                        Me.FExpression &= " & (" & String.Join("&", orConditions.ToArray()) & ")"
+                        Me.FExpression &= " & (" & String.Join("&", andConditions.ToArray()) & ")"
                     End If
                 Else
                     result = True

@@ -20,15 +20,15 @@ Friend Class StandardRoutesReferenceQuery
             If Not FQueryOptions.HasFlag(ReferenceQueryOption.ShowAllStandartRoute) Then
                 If Extension.AvailableObjectsSettings.StandardRoutes IsNot Nothing Then
                     Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
-                    Dim orConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.StandardRoutes.Values _
+                    Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.StandardRoutes.Values _
                         .Where(Function(Route) Not Route.IsVisible) _
                         .Select(Function(Route) New With {Route, .Code = Route.Name.PadLeft(reqCount, " "c)}) _
                         .Select(Function(e) String.Format("[{0}]!=""{1}""", SBRSE.Constants.ReferenceRequisites.REQ_CODE, e.Code))
-                    If orConditions.Count > 0 Then
+                    If andConditions.Count > 0 Then
                         If String.IsNullOrEmpty(Me.FExpression) Then
-                            Me.FExpression = "(" & String.Join("&", orConditions.ToArray()) & ")"
+                            Me.FExpression = "(" & String.Join("&", andConditions.ToArray()) & ")"
                         Else
-                            Me.FExpression &= " & (" & String.Join("&", orConditions.ToArray()) & ")"
+                            Me.FExpression &= " & (" & String.Join("&", andConditions.ToArray()) & ")"
                         End If
                     Else
                         result = True
