@@ -17,7 +17,7 @@ Friend Class DocumentCardTypesReferenceQuery
         Dim result As Boolean = MyBase.PrepareExecution()
         If result Then
             If Extension.AvailableObjectsSettings.EDocTypes IsNot Nothing Then
-                Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                Dim reqCount As Integer = Me.FReference.RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, API.RequisiteDescription.RequisiteSectionNumber.Header).Count
                 Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocTypes.Values _
                     .Where(Function(CardType) Not CardType.IsVisible) _
                     .Select(Function(CardType) String.Format("[{0}]!=""{1}""", SBRSE.Constants.DocumentCardTypesReference.REQ_NAME, CardType.Name))

@@ -17,7 +17,7 @@ Friend Class DocumentKindsReferenceQuery
         Dim result As Boolean = MyBase.PrepareExecution()
         If result Then
             If Extension.AvailableObjectsSettings.EDocKinds IsNot Nothing Then
-                Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                Dim reqCount As Integer = Me.FReference.RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, API.RequisiteDescription.RequisiteSectionNumber.Header).Count
                 Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.EDocKinds.Values _
                     .Where(Function(Kind) Not Kind.IsVisible) _
                     .Select(Function(Kind) New With {Kind, .Code = Kind.Name.PadLeft(reqCount, " "c)}) _

@@ -19,7 +19,7 @@ Friend Class StandardRoutesReferenceQuery
         If result Then
             If Not FQueryOptions.HasFlag(ReferenceQueryOption.ShowAllStandartRoute) Then
                 If Extension.AvailableObjectsSettings.StandardRoutes IsNot Nothing Then
-                    Dim reqCount As Integer = CType(Me.FReference, API.BaseDataObjectFactory).RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, 0).Count
+                    Dim reqCount As Integer = Me.FReference.RequisitesDescriptions(SBRSE.Constants.ReferenceRequisites.REQ_CODE, API.RequisiteDescription.RequisiteSectionNumber.Header).Count
                     Dim andConditions As IEnumerable(Of String) = Extension.AvailableObjectsSettings.StandardRoutes.Values _
                         .Where(Function(Route) Not Route.IsVisible) _
                         .Select(Function(Route) New With {Route, .Code = Route.Name.PadLeft(reqCount, " "c)}) _
