@@ -232,17 +232,17 @@ Public Class Extension
        ''' </summary>
        Public Shared ReadOnly Property IsReferenceAvailableForWrite(ByVal ReferenceName As String) As Boolean
            Get
-               Dim CheckBkResult As Boolean = True
+               Dim IsWritable As Boolean = True
 
                With AvailableObjectsSettings
                    If Not .References Is Nothing Then
                        If .References.Contains(ReferenceName) Then
                            If .References(ReferenceName).AccessMode <= ItemAccessMode.ReadOnly Then
-                               CheckBkResult = False
+                               IsWritable = False
                            End If
                        Else
                            If .References.RemainsAccessMode > ItemAccessMode.ReadOnly Then
-                               CheckBkResult = True
+                               IsWritable = True
                            End If
                        End If
                    End If
@@ -250,10 +250,10 @@ Public Class Extension
 
                ' CanChange is asked only when the settings allow writing, there is a Context and
                ' the reference exists. It then has the last word.
-               If CheckBkResult AndAlso Context IsNot Nothing AndAlso Context.References.IsReferenceExist(ReferenceName) Then
+               If IsWritable AndAlso Context IsNot Nothing AndAlso Context.References.IsReferenceExist(ReferenceName) Then
                    Return Context.References(ReferenceName).CanChange
                Else
-                   Return CheckBkResult
+                   Return IsWritable
                End If
 
            End Get
