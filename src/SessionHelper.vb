@@ -24,7 +24,7 @@ Public Class SessionHelper
     ''' Keyed by the authenticated identity's name, so a later request of the same user finds its
     ''' entry whatever identity object it carries, and no two users share one.
     ''' </summary>
-    Private Shared FSessionsIDsByIdentityHash As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)
+    Private Shared FSessionIDsByIdentityName As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)
     Private Shared FSessionEndTimer As Timers.Timer = New Timers.Timer()
     Private Shared FTokenUpdateTimer As Timers.Timer = New Timers.Timer()
 
@@ -41,7 +41,7 @@ Public Class SessionHelper
                     If cookie IsNot Nothing Then
                         Result = cookie.Value
                     ElseIf IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                        Dim sessionIDFound As Boolean = FSessionsIDsByIdentityHash.TryGetValue(HttpContext.Current.User.Identity.Name, Result)
+                        Dim sessionIDFound As Boolean = FSessionIDsByIdentityName.TryGetValue(HttpContext.Current.User.Identity.Name, Result)
                         If sessionIDFound Then
                             AddSessionIdToCookie(Result)
                         Else
@@ -155,7 +155,7 @@ Public Class SessionHelper
             _SessionID = Guid.NewGuid.ToString
             AddSessionIdToCookie(_SessionID)
             If IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                FSessionsIDsByIdentityHash.AddOrUpdate(HttpContext.Current.User.Identity.Name, _SessionID, Function(Key As String, OldId As String) _SessionID)
+                FSessionIDsByIdentityName.AddOrUpdate(HttpContext.Current.User.Identity.Name, _SessionID, Function(Key As String, OldId As String) _SessionID)
             End If
         End If
         If Not String.IsNullOrEmpty(_SessionID) AndAlso Not FSessionIDs.ContainsKey(_SessionID) Then
@@ -197,7 +197,7 @@ Public Class SessionHelper
         For Each kvp As KeyValuePair(Of String, DateTime) In FSessionIDs.ToArray()
             EndSession(kvp.Key, Nothing, False)
         Next
-        FSessionsIDsByIdentityHash.Clear()
+        FSessionIDsByIdentityName.Clear()
     End Sub
 
     Private Shared Sub EndAllSessionsByTimer(ByVal source As Object, ByVal e As ElapsedEventArgs)
@@ -211,7 +211,7 @@ Public Class SessionHelper
         Next
     End Sub
 
-    Private Shared Sub EndSession(ByVal Id As String, Optional ByVal HttpContext As HttpContext = Nothing, Optional ByVal RemoveFromIdentityHash As Boolean = True)
+    Private Shared Sub EndSession(ByVal Id As String, Optional ByVal HttpContext As HttpContext = Nothing, Optional ByVal RemoveFromIdentityMap As Boolean = True)
         Dim v As DateTime = New DateTime()
 
         ' Raised before removal, so handlers still see the ID as tracked.
@@ -219,9 +219,9 @@ Public Class SessionHelper
 
         FSessionIDs.TryRemove(Id, v)
 
-        If (RemoveFromIdentityHash AndAlso IsUserIndentityAvailable AndAlso System.Web.HttpContext.Current.User.Identity.IsAuthenticated) Then
+        If (RemoveFromIdentityMap AndAlso IsUserIndentityAvailable AndAlso System.Web.HttpContext.Current.User.Identity.IsAuthenticated) Then
             ' Removes the current user's entry whatever session ID it holds, not necessarily Id.
-            FSessionsIDsByIdentityHash.TryRemove(System.Web.HttpContext.Current.User.Identity.Name, Id)
+            FSessionIDsByIdentityName.TryRemove(System.Web.HttpContext.Current.User.Identity.Name, Id)
         End If
     End Sub
 
