@@ -237,19 +237,17 @@ Public Class SessionHelper
     ''' </summary>
     Public Shared Sub ReleaseToken(ByVal TokenID As String)
         Dim v As UserOperationToken = Nothing
-        Dim VL As List(Of UserOperationToken) = Nothing
         FTokensByID.TryRemove(TokenID, v)
     End Sub
 
     Public Shared Function GenerateUserToken(ByVal SessionID As String, ByVal Operation As UserOperationToken.OperationCode, ByVal Parameters() As Object) As String
         ' Needs HttpContext.Current; records the client address with the token.
-        Dim L As UserOperationToken = New UserOperationToken(HttpContext.Current.Request.UserHostAddress())
-        L.OpCode = Operation
-        L.OpParams = Parameters
-        L.UserSessionID = SessionID
-        L.LastAccessTime = DateTime.Now
+        Dim NewToken As UserOperationToken = New UserOperationToken(HttpContext.Current.Request.UserHostAddress())
+        NewToken.OpCode = Operation
+        NewToken.OpParams = Parameters
+        NewToken.UserSessionID = SessionID
+        NewToken.LastAccessTime = DateTime.Now
 
-        Dim NewToken As UserOperationToken = L
         Dim NewTokenIDStr As String
         ' Retries until the key is unique, so an existing token is never overwritten.
         Do
