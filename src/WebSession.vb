@@ -64,7 +64,7 @@ Public Class WebSession
             Dim CurrentContext As API.Context = Context
             If Not CurrentContext Is Nothing Then
                 ' Nothing until Login has stored the profile for this session.
-                Return CObj(CurrentContext.Session("UserProfile"))
+                Return CurrentContext.Session("UserProfile")
             End If
             Return Nothing
         End Get
@@ -144,7 +144,7 @@ Public Class WebSession
                 If CurrentContext.Session("ModelFactory") Is Nothing Then
                     CurrentContext.Session("ModelFactory") = New ModelFactory(CurrentContext)
                 End If
-                Return CObj(CurrentContext.Session("ModelFactory"))
+                Return CurrentContext.Session("ModelFactory")
             End If
             Return Nothing
         End Get
