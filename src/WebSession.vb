@@ -379,8 +379,7 @@ Public Class WebSession
                         ' Thread.CurrentPrincipal is set to the impersonated S4U identity,
                         ' with no roles, so the Auto login below sees that account. The
                         ' Finally block restores the old principal even if Login throws.
-                        Dim myprincipal = New GenericPrincipal(WindowsIdentity.GetCurrent, Nothing)
-                        Threading.Thread.CurrentPrincipal = myprincipal
+                        Threading.Thread.CurrentPrincipal = New GenericPrincipal(WindowsIdentity.GetCurrent, Nothing)
 
                         ' авторизация по windows логину
 
