@@ -32,8 +32,7 @@ Public Class HelpSystemHelper
     ''' the same URL.
     ''' </summary>
     Private Shared Function GetLinksByObjectID(ByVal ObjectID As String) As Dictionary(Of String, String)
-        Dim result As Dictionary(Of String, String) = Nothing
-        result = Singleton(Of StandardHelpSystem).Instance.GetLinksByObjectID(ObjectID)
+        Dim result As Dictionary(Of String, String) = Singleton(Of StandardHelpSystem).Instance.GetLinksByObjectID(ObjectID)
 
         Dim extResult = Singleton(Of ExternalHelpSystem).Instance.GetLinksByObjectID(ObjectID)
         If extResult IsNot Nothing Then

@@ -20,10 +20,8 @@ Public Class Log
 	''' later entry.
 	''' </summary>
 	Shared Sub New()
-		Dim assembly As FSystem.Reflection.Assembly = Nothing
-		assembly = FSystem.Reflection.Assembly.GetExecutingAssembly
-		Dim name As FSystem.Reflection.AssemblyName
-		name = assembly.GetName
+		Dim assembly As FSystem.Reflection.Assembly = FSystem.Reflection.Assembly.GetExecutingAssembly
+		Dim name As FSystem.Reflection.AssemblyName = assembly.GetName
 		FAssembly = String.Format("{0}, {1}", name.Name, FSystem.Diagnostics.FileVersionInfo.GetVersionInfo(assembly.Location).FileVersion)
 		FLogger = New API.Logger("Server")
 	End Sub
