@@ -139,28 +139,28 @@ Public Class ExternalHelpSystem : Inherits BaseHelpSystem(Of ExternalHelpSystem)
         If Not String.IsNullOrEmpty(ReferenceName) Then
             Dim reference_ = Context.References(ReferenceName)
             If reference_ IsNot Nothing AndAlso reference_.RequisitesDescriptions(ObjectIDRequisiteName) IsNot Nothing Then
-                Dim objectIDRequisite As String
-                Dim urlRequisite As String
-                Dim urlRequisite_ As Requisite
-                Dim captionRequisite As String
-                Dim captionRequisite_ As Requisite
+                Dim objectID As String
+                Dim url As String
+                Dim urlRequisite As Requisite
+                Dim caption As String
+                Dim captionRequisite As Requisite
                 For Each record_ In reference_.GetAllRecords({ObjectIDRequisiteName, CaptionRequisiteName, URLRequisiteName}, "", SortDirection.Asc, 0, Integer.MaxValue, Nothing, "", Nothing)
-                    objectIDRequisite = CStr(record_.Requisites(ObjectIDRequisiteName).Value)
-                    urlRequisite_ = record_.Requisites(URLRequisiteName)
+                    objectID = CStr(record_.Requisites(ObjectIDRequisiteName).Value)
+                    urlRequisite = record_.Requisites(URLRequisiteName)
                     ' Records without a URL are skipped. A missing caption requisite gets
                     ' EMPTY_CAPTION, and other captions are HTML-encoded.
-                    If urlRequisite_ IsNot Nothing AndAlso Not urlRequisite_.IsNull AndAlso Not String.IsNullOrEmpty(urlRequisite_.DisplayValue) Then
-                        urlRequisite = urlRequisite_.DisplayValue
-                        captionRequisite_ = record_.Requisites(CaptionRequisiteName)
-                        captionRequisite = If(captionRequisite_ Is Nothing, WebSession.L("EMPTY_CAPTION"), HttpUtility.HtmlEncode(captionRequisite_.DisplayValue))
+                    If urlRequisite IsNot Nothing AndAlso Not urlRequisite.IsNull AndAlso Not String.IsNullOrEmpty(urlRequisite.DisplayValue) Then
+                        url = urlRequisite.DisplayValue
+                        captionRequisite = record_.Requisites(CaptionRequisiteName)
+                        caption = If(captionRequisite Is Nothing, WebSession.L("EMPTY_CAPTION"), HttpUtility.HtmlEncode(captionRequisite.DisplayValue))
 
-                        If Not FLinksCache(Language).ContainsKey(objectIDRequisite) Then
-                            FLinksCache(Language)(objectIDRequisite) = New Dictionary(Of String, String)
+                        If Not FLinksCache(Language).ContainsKey(objectID) Then
+                            FLinksCache(Language)(objectID) = New Dictionary(Of String, String)
                         End If
 
                         ' When one object ID has the same URL twice, the caption read last is
                         ' kept.
-                        FLinksCache(Language)(objectIDRequisite)(urlRequisite) = captionRequisite
+                        FLinksCache(Language)(objectID)(url) = caption
                     End If
                 Next
             End If
