@@ -467,8 +467,7 @@ Public Class UserProfile
     ''' </summary>
     Public Sub RemoveReferenceFilterExpression(ReferenceName As String, Optional FilterID As String = "0")
         If Not FilterID = "-1" Then
-            Dim FilterKey As Object = GetKey("Reference_Filter", ReferenceName, FilterID)
-            FSysUserProfile.RemoveParam(FilterKey)
+            FSysUserProfile.RemoveParam(GetKey("Reference_Filter", ReferenceName, FilterID))
         End If
     End Sub
 
@@ -485,8 +484,7 @@ Public Class UserProfile
     End Property
 
     Public Sub RemoveReferenceFilterDisplayValue(ReferenceName As String, Optional FilterID As String = "0")
-        Dim FilterKey As Object = GetKey("Reference_DisplayFilter", ReferenceName, FilterID)
-        FSysUserProfile.RemoveParam(FilterKey)
+        FSysUserProfile.RemoveParam(GetKey("Reference_DisplayFilter", ReferenceName, FilterID))
     End Sub
 
     Public Property ReferenceColumnsFilterValuesAsJSON(ReferenceName As String, Optional FilterID As String = "0") As String
@@ -496,8 +494,7 @@ Public Class UserProfile
         End Get
         Set(value As String)
             If Not FilterID = "-1" Then
-                Dim FilterKey = JoinKey("Reference_ColumnFilters", ReferenceName, FilterID)
-                FSysUserProfile.Settings(FilterKey) = value
+                FSysUserProfile.Settings(JoinKey("Reference_ColumnFilters", ReferenceName, FilterID)) = value
             End If
         End Set
     End Property
