@@ -179,8 +179,7 @@ Public Class SessionHelper
 
     Public Shared Sub EndSessionAndRemoveCookie()
         If IsHttpContextAvailable Then
-            Dim sid As String = SessionID
-            EndSession(sid, HttpContext.Current)
+            EndSession(SessionID, HttpContext.Current)
 
             Dim id_cookie As New HttpCookie(Constants.COOKIE_WEB_ACCESS_USER_UID)
             ' A past expiry date makes the browser delete the cookie.
@@ -226,10 +225,9 @@ Public Class SessionHelper
     End Sub
 
     Public Shared Function AcquireToken(ByVal Operation As UserOperationToken.OperationCode, ByVal ParamArray Parameters() As Object) As String
-        Dim SID As String = SessionID
         ' Each parameter is stored as its ToString() text; a Nothing parameter throws
         ' NullReferenceException.
-        Return GenerateUserToken(SID, Operation, Parameters.Select(Function(P As Object) P.ToString()).ToArray)
+        Return GenerateUserToken(SessionID, Operation, Parameters.Select(Function(P As Object) P.ToString()).ToArray)
     End Function
 
     ''' <summary>

@@ -522,8 +522,7 @@ Public Class WebSession
     ''' <param name="UserContext">Контекст пользователя</param>
     Public Shared Sub ClearUserTempDirectory(ByVal UserContext As API.Context)
         ' Requires TempDirectory to have been set by CreateUserTempDirectory.
-        Dim userDir As String = HttpContext.Current.Request.MapPath(UserContext.TempDirectory)
-        ClearDirectory(userDir)
+        ClearDirectory(HttpContext.Current.Request.MapPath(UserContext.TempDirectory))
     End Sub
     Private Shared Sub ClearDirectory(ByVal Path As String)
         'добавляем удаление директории пользователя
