@@ -144,7 +144,7 @@ Public Class ExternalHelpSystem : Inherits BaseHelpSystem(Of ExternalHelpSystem)
                 Dim urlRequisite As Requisite
                 Dim caption As String
                 Dim captionRequisite As Requisite
-                For Each record_ In reference_.GetAllRecords({ObjectIDRequisiteName, CaptionRequisiteName, URLRequisiteName}, "", SortDirection.Asc, 0, Integer.MaxValue, Nothing, "", Nothing)
+                For Each record_ In reference_.GetAllRecords({ObjectIDRequisiteName, CaptionRequisiteName, URLRequisiteName}, "", SortDirection.Ascending, 0, Integer.MaxValue, Nothing, "", Nothing)
                     objectID = CStr(record_.Requisites(ObjectIDRequisiteName).Value)
                     urlRequisite = record_.Requisites(URLRequisiteName)
                     ' Records without a URL are skipped. A missing caption requisite gets
