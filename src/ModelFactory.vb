@@ -219,7 +219,7 @@ Public Class ModelFactory
     End Function
 
     Private Sub FillWorkTreeToModel(ByRef CustomWork As API.CustomWork, ByRef Model As Models.CustomWorkModel)
-        Dim CacheCounters = WebServer.CustomWorkCacheQueryCounter, CacheHitCount = WebServer.CustomWorkCacheHitCounter
+        Dim CacheQueryCount = WebServer.CustomWorkCacheQueryCounter, CacheHitCount = WebServer.CustomWorkCacheHitCounter
         ' Tasks in process or completed, and active jobs, always read the work tree directly
         ' and never touch the cache or its counters.
         If ModelFactory.WorkTreeCache IsNot Nothing AndAlso Not CustomWork.IsNew AndAlso
@@ -249,7 +249,7 @@ Public Class ModelFactory
             End Try
             ' Counted on both hit and miss; the hit counter is incremented only when cached
             ' XML is used.
-            CacheCounters.Increment()
+            CacheQueryCount.Increment()
             Model.WorkTree = FamilyXml
         Else
             Model.WorkTree = CustomWork.WorkTree.OuterXml
@@ -336,7 +336,7 @@ Public Class ModelFactory
         ' first version in the list, or Nothing when the list is empty. For example,
         ' lifestages [1, 2, 2] pick the second version and [1, 1] pick the first.
         For Each ver In Versions
-            If ver.CurrentLifestage = 2 Then
+            If ver.CurrentLifestage = API.EDocumentVersion.LifeStage.Actual Then
                 LastVersion = ver
                 Exit For
             Else

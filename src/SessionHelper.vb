@@ -24,7 +24,7 @@ Public Class SessionHelper
     ''' Keyed by the authenticated identity's name, so a later request of the same user finds its
     ''' entry whatever identity object it carries, and no two users share one.
     ''' </summary>
-    Private Shared FSessionsIDsByIdentityHash As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)
+    Private Shared FSessionIDsByIdentityName As ConcurrentDictionary(Of String, String) = New ConcurrentDictionary(Of String, String)
     Private Shared FSessionEndTimer As Timers.Timer = New Timers.Timer()
     Private Shared FTokenUpdateTimer As Timers.Timer = New Timers.Timer()
 
@@ -37,11 +37,11 @@ Public Class SessionHelper
             Dim Result As String = String.Empty
             Try
                 If IsHttpContextAvailable AndAlso HttpContext.Current.Request IsNot Nothing Then
-                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies("WAUID")
+                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies(Constants.COOKIE_WEB_ACCESS_USER_UID)
                     If cookie IsNot Nothing Then
                         Result = cookie.Value
                     ElseIf IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                        Dim sessionIDFound As Boolean = FSessionsIDsByIdentityHash.TryGetValue(HttpContext.Current.User.Identity.Name, Result)
+                        Dim sessionIDFound As Boolean = FSessionIDsByIdentityName.TryGetValue(HttpContext.Current.User.Identity.Name, Result)
                         If sessionIDFound Then
                             AddSessionIdToCookie(Result)
                         Else
@@ -73,7 +73,7 @@ Public Class SessionHelper
             Dim Result As UserOperationToken = Nothing
             Try
                 If IsHttpContextAvailable AndAlso HttpContext.Current.Request IsNot Nothing Then
-                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies("WAOPTOKEN")
+                    Dim cookie As HttpCookie = HttpContext.Current.Request.Cookies(Constants.COOKIE_WEB_ACCESS_USER_OPTOKEN)
                     If cookie IsNot Nothing Then
                         FTokensByID.TryGetValue(cookie.Value, Result)
                     End If
@@ -155,7 +155,7 @@ Public Class SessionHelper
             _SessionID = Guid.NewGuid.ToString
             AddSessionIdToCookie(_SessionID)
             If IsUserIndentityAvailable AndAlso HttpContext.Current.User.Identity.IsAuthenticated Then
-                FSessionsIDsByIdentityHash.AddOrUpdate(HttpContext.Current.User.Identity.Name, _SessionID, Function(Key As String, OldId As String) _SessionID)
+                FSessionIDsByIdentityName.AddOrUpdate(HttpContext.Current.User.Identity.Name, _SessionID, Function(Key As String, OldId As String) _SessionID)
             End If
         End If
         If Not String.IsNullOrEmpty(_SessionID) AndAlso Not FSessionIDs.ContainsKey(_SessionID) Then
@@ -170,7 +170,7 @@ Public Class SessionHelper
     Private Shared Sub AddSessionIdToCookie(ByVal Id As Object)
         ' HttpOnly hides the ID from client script. With no Expires set, the cookie lasts only for
         ' the browser session.
-        Dim id_cookie As New HttpCookie("WAUID", Id)
+        Dim id_cookie As New HttpCookie(Constants.COOKIE_WEB_ACCESS_USER_UID, Id)
         id_cookie.HttpOnly = True
         HttpContext.Current.Response.Cookies.Add(id_cookie)
         ' The issuing request reads its own new ID too (Mono does not copy response cookies to the request).
@@ -179,10 +179,9 @@ Public Class SessionHelper
 
     Public Shared Sub EndSessionAndRemoveCookie()
         If IsHttpContextAvailable Then
-            Dim sid As String = SessionID
-            EndSession(sid, HttpContext.Current)
+            EndSession(SessionID, HttpContext.Current)
 
-            Dim id_cookie As New HttpCookie("WAUID")
+            Dim id_cookie As New HttpCookie(Constants.COOKIE_WEB_ACCESS_USER_UID)
             ' A past expiry date makes the browser delete the cookie.
             id_cookie.Expires = DateTime.Now.AddDays(-1)
             HttpContext.Current.Response.Cookies.Add(id_cookie)
@@ -197,7 +196,7 @@ Public Class SessionHelper
         For Each kvp As KeyValuePair(Of String, DateTime) In FSessionIDs.ToArray()
             EndSession(kvp.Key, Nothing, False)
         Next
-        FSessionsIDsByIdentityHash.Clear()
+        FSessionIDsByIdentityName.Clear()
     End Sub
 
     Private Shared Sub EndAllSessionsByTimer(ByVal source As Object, ByVal e As ElapsedEventArgs)
@@ -211,7 +210,7 @@ Public Class SessionHelper
         Next
     End Sub
 
-    Private Shared Sub EndSession(ByVal Id As String, Optional ByVal HttpContext As HttpContext = Nothing, Optional ByVal RemoveFromIdentityHash As Boolean = True)
+    Private Shared Sub EndSession(ByVal Id As String, Optional ByVal HttpContext As HttpContext = Nothing, Optional ByVal RemoveFromIdentityMap As Boolean = True)
         Dim v As DateTime = New DateTime()
 
         ' Raised before removal, so handlers still see the ID as tracked.
@@ -219,17 +218,16 @@ Public Class SessionHelper
 
         FSessionIDs.TryRemove(Id, v)
 
-        If (RemoveFromIdentityHash AndAlso IsUserIndentityAvailable AndAlso System.Web.HttpContext.Current.User.Identity.IsAuthenticated) Then
+        If (RemoveFromIdentityMap AndAlso IsUserIndentityAvailable AndAlso System.Web.HttpContext.Current.User.Identity.IsAuthenticated) Then
             ' Removes the current user's entry whatever session ID it holds, not necessarily Id.
-            FSessionsIDsByIdentityHash.TryRemove(System.Web.HttpContext.Current.User.Identity.Name, Id)
+            FSessionIDsByIdentityName.TryRemove(System.Web.HttpContext.Current.User.Identity.Name, Id)
         End If
     End Sub
 
     Public Shared Function AcquireToken(ByVal Operation As UserOperationToken.OperationCode, ByVal ParamArray Parameters() As Object) As String
-        Dim SID As String = SessionID
         ' Each parameter is stored as its ToString() text; a Nothing parameter throws
         ' NullReferenceException.
-        Return GenerateUserToken(SID, Operation, Parameters.Select(Function(P As Object) P.ToString()).ToArray)
+        Return GenerateUserToken(SessionID, Operation, Parameters.Select(Function(P As Object) P.ToString()).ToArray)
     End Function
 
     ''' <summary>
@@ -237,19 +235,17 @@ Public Class SessionHelper
     ''' </summary>
     Public Shared Sub ReleaseToken(ByVal TokenID As String)
         Dim v As UserOperationToken = Nothing
-        Dim VL As List(Of UserOperationToken) = Nothing
         FTokensByID.TryRemove(TokenID, v)
     End Sub
 
     Public Shared Function GenerateUserToken(ByVal SessionID As String, ByVal Operation As UserOperationToken.OperationCode, ByVal Parameters() As Object) As String
         ' Needs HttpContext.Current; records the client address with the token.
-        Dim L As UserOperationToken = New UserOperationToken(HttpContext.Current.Request.UserHostAddress())
-        L.OpCode = Operation
-        L.OpParams = Parameters
-        L.UserSessionID = SessionID
-        L.LastAccessTime = DateTime.Now
+        Dim NewToken As UserOperationToken = New UserOperationToken(HttpContext.Current.Request.UserHostAddress())
+        NewToken.OpCode = Operation
+        NewToken.OpParams = Parameters
+        NewToken.UserSessionID = SessionID
+        NewToken.LastAccessTime = DateTime.Now
 
-        Dim NewToken As UserOperationToken = L
         Dim NewTokenIDStr As String
         ' Retries until the key is unique, so an existing token is never overwritten.
         Do

@@ -64,7 +64,7 @@ Public Class WebSession
             Dim CurrentContext As API.Context = Context
             If Not CurrentContext Is Nothing Then
                 ' Nothing until Login has stored the profile for this session.
-                Return CObj(CurrentContext.Session("UserProfile"))
+                Return CurrentContext.Session("UserProfile")
             End If
             Return Nothing
         End Get
@@ -98,8 +98,8 @@ Public Class WebSession
 
                 ' Both cookies must be present and both equal "1". A missing cookie gives
                 ' False. The names are matched exactly as written.
-                If Not HttpContext.Current.Request.Cookies("IsAgentIstalled") Is Nothing AndAlso Not HttpContext.Current.Request.Cookies("IsAgentAvailable") Is Nothing Then
-                    If HttpContext.Current.Request.Cookies("IsAgentIstalled").Value <> "1" OrElse HttpContext.Current.Request.Cookies("IsAgentAvailable").Value <> "1" Then
+                If Not HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_INSTALLED) Is Nothing AndAlso Not HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_AVAILABLE) Is Nothing Then
+                    If HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_INSTALLED).Value <> "1" OrElse HttpContext.Current.Request.Cookies(Constants.COOKIE_IS_AGENT_AVAILABLE).Value <> "1" Then
                         Return False
                     Else
                         Return True
@@ -144,7 +144,7 @@ Public Class WebSession
                 If CurrentContext.Session("ModelFactory") Is Nothing Then
                     CurrentContext.Session("ModelFactory") = New ModelFactory(CurrentContext)
                 End If
-                Return CObj(CurrentContext.Session("ModelFactory"))
+                Return CurrentContext.Session("ModelFactory")
             End If
             Return Nothing
         End Get
@@ -379,8 +379,7 @@ Public Class WebSession
                         ' Thread.CurrentPrincipal is set to the impersonated S4U identity,
                         ' with no roles, so the Auto login below sees that account. The
                         ' Finally block restores the old principal even if Login throws.
-                        Dim myprincipal = New GenericPrincipal(WindowsIdentity.GetCurrent, Nothing)
-                        Threading.Thread.CurrentPrincipal = myprincipal
+                        Threading.Thread.CurrentPrincipal = New GenericPrincipal(WindowsIdentity.GetCurrent, Nothing)
 
                         ' авторизация по windows логину
 
@@ -523,8 +522,7 @@ Public Class WebSession
     ''' <param name="UserContext">Контекст пользователя</param>
     Public Shared Sub ClearUserTempDirectory(ByVal UserContext As API.Context)
         ' Requires TempDirectory to have been set by CreateUserTempDirectory.
-        Dim userDir As String = HttpContext.Current.Request.MapPath(UserContext.TempDirectory)
-        ClearDirectory(userDir)
+        ClearDirectory(HttpContext.Current.Request.MapPath(UserContext.TempDirectory))
     End Sub
     Private Shared Sub ClearDirectory(ByVal Path As String)
         'добавляем удаление директории пользователя
