@@ -24,7 +24,7 @@ Namespace API
             Return If(Value, Miscellaneous.YES_VALUE, "N")
         End Function
 
-        Private Shared Function IDOrNull(Value As Object) As Object
+        Private Shared Function NullIfEmpty(Value As Object) As Object
             Return If(Value Is Nothing OrElse CStr(Value) = "", DBNull.Value, Value)
         End Function
 
@@ -32,7 +32,7 @@ Namespace API
             Dim Values As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
             Dim Data = Obj.FData
             Values(MainSectionRequisites.REQ_ID) = Obj.ID
-            Values(EDMSEntityRequisites.REQ_STATUS) = IDOrNull(Data.Value(EDMSEntityRequisites.REQ_STATUS))
+            Values(EDMSEntityRequisites.REQ_STATUS) = NullIfEmpty(Data.Value(EDMSEntityRequisites.REQ_STATUS))
             Dim Author = Obj.Author
             Values("Author") = If(Author Is Nothing, CObj(DBNull.Value), Author.ID)
             Values(Utilities.GetDisplayTextRequisiteFieldName("Author")) = If(Author Is Nothing, "", Author.FullName)
@@ -44,7 +44,7 @@ Namespace API
                     Values(EDocumentRequisites.REQ_MODIFIED) = Doc.Modified
                     Values(EDocumentRequisites.REQ_ENCODE_TYPE) = CStr(If(Data.Value(EDocumentRequisites.REQ_ENCODE_TYPE), "N"))
                     Values(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_NAME) = Doc.EncryptionPluginName
-                    Values(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION) = IDOrNull(Doc.EncryptionPluginVersion)
+                    Values(EDocumentRequisites.REQ_SESSION_KEY_PLUGIN_VERSION) = NullIfEmpty(Doc.EncryptionPluginVersion)
                     Values(EDocumentRequisites.REQ_USER_OBJECT_ACCESS_RIGHTS_CODE) = Doc.RightsCode()
                     Values(EDocumentRequisites.REQ_HAS_BOUND_DOCUMENTS) = Doc.HasBoundDocuments
                     Values(EDocumentRequisites.REQ_EDITOR) = CInt(If(Data.Value(EDocumentRequisites.REQ_EDITOR), 0))
@@ -70,14 +70,14 @@ Namespace API
                 Case ObjectType.ReferenceRecord
                     Dim Rec = DirectCast(Obj, ReferenceRecord)
                     Values(MainSectionRequisites.REQ_VID) = Rec.ParentReference.ID
-                    Values(ReferenceRequisites.REQ_NAME) = IDOrNull(Rec.Name)
-                    Values(ReferenceRequisites.REQ_CREATED) = IDOrNull(Data.Value(ReferenceRequisites.REQ_CREATED))
-                    Values(ReferenceRequisites.REQ_MODIFIED) = IDOrNull(Data.Value(ReferenceRequisites.REQ_MODIFIED))
+                    Values(ReferenceRequisites.REQ_NAME) = NullIfEmpty(Rec.Name)
+                    Values(ReferenceRequisites.REQ_CREATED) = NullIfEmpty(Data.Value(ReferenceRequisites.REQ_CREATED))
+                    Values(ReferenceRequisites.REQ_MODIFIED) = NullIfEmpty(Data.Value(ReferenceRequisites.REQ_MODIFIED))
                 Case ObjectType.Task, ObjectType.Job
                     Dim Work = DirectCast(Obj, CustomWork)
                     Values(CustomWorkRequisites.REQ_ENCODE_TYPE) = CStr(If(Data.Value(CustomWorkRequisites.REQ_ENCODE_TYPE), "N"))
                     Values(CustomWorkRequisites.REQ_SESSION_KEY_PLUGIN_NAME) = Work.EncryptionPluginName
-                    Values(CustomWorkRequisites.REQ_SESSION_KEY_PLUGIN_VERSION) = IDOrNull(Work.EncryptionPluginVersion)
+                    Values(CustomWorkRequisites.REQ_SESSION_KEY_PLUGIN_VERSION) = NullIfEmpty(Work.EncryptionPluginVersion)
                     Values(CustomWorkRequisites.REQ_SUBJECT) = Work.Subject
                     Values(CustomWorkRequisites.REQ_START_DATE) = If(Work.Created = Date.MinValue, CObj(DBNull.Value), Work.Created)
                     Values(CustomWorkRequisites.REQ_MODIFIED) = Work.Modified
