@@ -67,7 +67,6 @@ Namespace API
         ''' the login and password against the users the server holds; other methods need a
         ''' Windows or directory account, which the server here has none of. Nothing when the
         ''' user is unknown, closed or the password is wrong.
-
         ''' </summary>
         Public Shared Function Login(SessionID As String, Credentials As AuthenticationCredentials, Culture As CultureInfo, Usage As ContextUsage) As Context
             Dim Store = Application.Store
