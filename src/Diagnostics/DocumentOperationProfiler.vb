@@ -5,8 +5,7 @@ Imports TelreLor.WebAccess.Management
 Namespace Diagnostics
     ''' <summary>
     ''' Turns document web-service and handler calls into document profiling operations. Parameters
-    ''' are written by list index: 1 is the object kind, 0 the ID, 36 the version, and 12 and 13
-    ''' the card type and kind codes.
+    ''' written: the object kind, the ID, the version, and the card type and kind codes.
     ''' </summary>
     Public Class DocumentOperationProfiler
         Inherits BaseOperationProfiler(Of DocumentOperationProfiler)
